@@ -145,7 +145,7 @@ Partial Public Class CLECSGCHI
                 '---------------------------------CONTROLLO ARTICOLO SE NON VENGA DICHIARATO NULL OPPURE NESSUN ARTICOLO NELLA CAUSALE CORRELATA
                 If NTSCStr(dtrAttcd.Item("acd_codart")).Trim = "" And _
                         (NTSCStr(dttconDare.Rows(0).Item("ac_richarti")) = "S" Or NTSCStr(dttconAvere.Rows(0).Item("ac_richarti")) = "S") Then
-                    ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 129666848009443359, "ATTENZIONE: impossibile salvare la registrazione delle lavorazioni in Contabilità analitica DC:" & vbCrLf & "il conto DARE e/o il conto AVERE richiedono l'articolo che non risulta essere stato indicato sulla lavorazione.")))
+                    ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129666848009443359, "ATTENZIONE: impossibile salvare la registrazione delle lavorazioni in Contabilità analitica DC:" & vbCrLf & "il conto DARE e/o il conto AVERE richiedono l'articolo che non risulta essere stato indicato sulla lavorazione.")))
                     SalvaChiamata_CompilaCa2 = False
                     Exit Function
                 End If
@@ -164,9 +164,9 @@ Partial Public Class CLECSGCHI
             ' When the error is not rethrown it is raised as a remote event, and the function
             ' returns False because its result was never assigned.
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(ex, Me, "", oApp.InfoError, "", False))
+                Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", _
+                ThrowRemoteEvent(New NTSEventArgs("", _
                     GestError(ex, Me, "", oApp.InfoError, "", False)))
             End If
         Finally
@@ -193,13 +193,13 @@ Partial Public Class CLECSGCHI
                 If dtrCaus.Length <> 0 Then
                     dtrCaca = dtrCaus(0)
                 Else
-                    ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 129666822686904297, "ATTENZIONE: impossibile salvare la registrazione delle lavorazioni in Contabilità analitica DC: causale '|" + dtrPecs.Item("tb_codcaca" & CStr(nAcdRiga)).ToString + "|' non presente nelle causali di CA.")))
+                    ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129666822686904297, "ATTENZIONE: impossibile salvare la registrazione delle lavorazioni in Contabilità analitica DC: causale '|" + dtrPecs.Item("tb_codcaca" & CStr(nAcdRiga)).ToString + "|' non presente nelle causali di CA.")))
                     Return False
                 End If
                 ' A reason without a credit account cannot produce a posting, because the credit
                 ' side comes only from the reason.
                 If NTSCInt(dtrCaca.Item("tb_acontoca")) = 0 Then
-                    ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 129666824988544922, "ATTENZIONE: impossibile salvare la registrazione delle lavorazioni in Contabilità analitica DC: nella causale di CA '|" + dtrPecs.Item("tb_codcaca" & CStr(nAcdRiga)).ToString + "|' non è presente il conto di contropartita AVERE.")))
+                    ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129666824988544922, "ATTENZIONE: impossibile salvare la registrazione delle lavorazioni in Contabilità analitica DC: nella causale di CA '|" + dtrPecs.Item("tb_codcaca" & CStr(nAcdRiga)).ToString + "|' non è presente il conto di contropartita AVERE.")))
                     Return False
                 End If
             Else
@@ -209,9 +209,9 @@ Partial Public Class CLECSGCHI
             Return True
         Catch ex As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(ex, Me, "", oApp.InfoError, "", False))
+                Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", _
+                ThrowRemoteEvent(New NTSEventArgs("", _
                     GestError(ex, Me, "", oApp.InfoError, "", False)))
             End If
         End Try
@@ -231,7 +231,7 @@ Partial Public Class CLECSGCHI
                 If dtrEscos.Length <> 0 Then
                     dtrEsco = dtrEscos(0)
                 Else
-                    ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 129666829112929687, "ATTENZIONE: non è stato trovato nessun esercizio contabile che contenga la data '|" + dtDataEsec.ToShortDateString + "|'")))
+                    ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129666829112929687, "ATTENZIONE: non è stato trovato nessun esercizio contabile che contenga la data '|" + dtDataEsec.ToShortDateString + "|'")))
                     Return False
                 End If
             Else
@@ -240,9 +240,9 @@ Partial Public Class CLECSGCHI
             Return True
         Catch ex As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(ex, Me, "", oApp.InfoError, "", False))
+                Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", _
+                ThrowRemoteEvent(New NTSEventArgs("", _
                     GestError(ex, Me, "", oApp.InfoError, "", False)))
             End If
         End Try
@@ -255,12 +255,12 @@ Partial Public Class CLECSGCHI
         Try
 
             If Not oCldGchi.ValCodiceDb(NTSCStr(lContoDare), strDittaCorrente, "ANAGCA", "N", "", dttConDare) Then
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 129666841263652345, "Il conto DARE |" & lContoDare.ToString & "| non è stato trovato tra i sottoconti del PDC CADC")))
+                ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129666841263652345, "Il conto DARE |" & lContoDare.ToString & "| non è stato trovato tra i sottoconti del PDC CADC")))
                 Return False
             End If
 
             If Not oCldGchi.ValCodiceDb(NTSCStr(lContoAvere), strDittaCorrente, "ANAGCA", "N", "", dttConAvere) Then
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 129666841263652346, "Il conto AVERE |" & lContoAvere.ToString & "| non è stato trovato tra i sottoconti del PDC CADC")))
+                ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129666841263652346, "Il conto AVERE |" & lContoAvere.ToString & "| non è stato trovato tra i sottoconti del PDC CADC")))
                 Return False
             End If
 
@@ -268,7 +268,7 @@ Partial Public Class CLECSGCHI
             ' N passes, while S with S and N with S are both refused.
             If (NTSCStr(dttConDare.Rows(0).Item("ac_accperi")) <> NTSCStr(dttConAvere.Rows(0).Item("ac_accperi"))) Or _
             NTSCStr(dttConDare.Rows(0).Item("ac_accperi")) = "S" Then
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 129666841263652344, "ATTENZIONE: impossibile salvare la registrazione della lavorazione '|" & nAcdriga.ToString & "|' in Contabilità analitica DC:" & vbCrLf & _
+                ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129666841263652344, "ATTENZIONE: impossibile salvare la registrazione della lavorazione '|" & nAcdriga.ToString & "|' in Contabilità analitica DC:" & vbCrLf & _
                                                          "Il conto DARE |" & lContoDare.ToString & "| non ha la stessa gestione date di competenza del conto AVERE |" & lContoAvere.ToString & _
                                                          "| oppure i conti sono gestiti a 'Periodo di competenza economica'")))
                 Return False
@@ -280,7 +280,7 @@ Partial Public Class CLECSGCHI
             NTSCStr(dttConAvere.Rows(0).Item("ac_richdivi")) = "S" Or _
             NTSCStr(dttConDare.Rows(0).Item("ac_richstab")) = "S" Or _
             NTSCStr(dttConAvere.Rows(0).Item("ac_richstab")) = "S" Then
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 129666848258808594, "ATTENZIONE: impossibile salvare la registrazione delle lavorazioni in Contabilità analitica DC:" & vbCrLf & _
+                ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129666848258808594, "ATTENZIONE: impossibile salvare la registrazione delle lavorazioni in Contabilità analitica DC:" & vbCrLf & _
                 "il conto DARE e/o il conto AVERE richiedono la divisione e/o lo stabilimento che non possono essere gestita in questo contesto")))
                 Return False
             End If
@@ -288,9 +288,9 @@ Partial Public Class CLECSGCHI
             Return True
         Catch ex As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(ex, Me, "", oApp.InfoError, "", False))
+                Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", _
+                ThrowRemoteEvent(New NTSEventArgs("", _
                     GestError(ex, Me, "", oApp.InfoError, "", False)))
             End If
         End Try
@@ -304,18 +304,18 @@ Partial Public Class CLECSGCHI
         Try
             With dtrNnchiam
                 If NTSCInt(.Item("op_codcena")) = 0 And (NTSCStr(dttConDare.Rows(0).Item("ac_richcena")) = "S" Or NTSCStr(dttConAvere.Rows(0).Item("ac_richcena")) = "S") Then
-                    ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 129666848796640625, "ATTENZIONE: impossibile salvare la registrazione delle lavorazioni in Contabilità analitica DC:" & vbCrLf & _
+                    ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129666848796640625, "ATTENZIONE: impossibile salvare la registrazione delle lavorazioni in Contabilità analitica DC:" & vbCrLf & _
                                                               "il conto DARE e/o il conto AVERE richiedono il centro che non risulta essere stato indicato")))
                     Return False
                 End If
                 If NTSCStr(.Item("op_codcfam")).Trim = "" And _
                 (NTSCStr(dttConDare.Rows(0).Item("ac_richcfam")) = "S" Or NTSCStr(dttConAvere.Rows(0).Item("ac_richcfam")) = "S") Then
-                    ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 129666848822080078, "ATTENZIONE: impossibile salvare la registrazione delle lavorazioni in Contabilità analitica DC:" & vbCrLf & _
+                    ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129666848822080078, "ATTENZIONE: impossibile salvare la registrazione delle lavorazioni in Contabilità analitica DC:" & vbCrLf & _
                                                              "il conto DARE e/o il conto AVERE richiedono la linea/famiglia che non risulta essere stata indicata")))
                     Return False
                 End If
                 If NTSCInt(.Item("op_commeca")) = 0 And (NTSCStr(dttConDare.Rows(0).Item("ac_richcomm")) = "S" Or NTSCStr(dttConAvere.Rows(0).Item("ac_richcomm")) = "S") Then
-                    ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 129666843832197266, "ATTENZIONE: impossibile salvare la registrazione delle lavorazioni in Contabilità analitica DC:" & vbCrLf & _
+                    ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129666843832197266, "ATTENZIONE: impossibile salvare la registrazione delle lavorazioni in Contabilità analitica DC:" & vbCrLf & _
                                                                "il conto DARE e/o il conto AVERE richiedono la commessa che non risulta essere stata indicata")))
                     Return False
                 End If
@@ -323,9 +323,9 @@ Partial Public Class CLECSGCHI
             Return True
         Catch ex As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(ex, Me, "", oApp.InfoError, "", False))
+                Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", _
+                ThrowRemoteEvent(New NTSEventArgs("", _
                     GestError(ex, Me, "", oApp.InfoError, "", False)))
             End If
         End Try
@@ -376,9 +376,9 @@ Partial Public Class CLECSGCHI
             SalvaChiamata_CompilaPriana2 = Ris
         Catch ex As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(ex, Me, "", oApp.InfoError, "", False))
+                Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", _
+                ThrowRemoteEvent(New NTSEventArgs("", _
                 GestError(ex, Me, "", oApp.InfoError, "", False)))
             End If
         End Try

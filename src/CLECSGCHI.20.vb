@@ -51,7 +51,7 @@ Partial Public Class CLECSGCHI
                     ' The cost lookup uses lConto1/lCoddest1 and the caller's value type. The
                     ' price lookup below uses lConto/lCoddest, type "P", the lead's price list and
                     ' the unit of measure. Both are dated Now.
-                    Dim oCommercialeTempTabtass As SOLNONEXCondCommerciali = IstanziaSOLNONEXCondCommerciali()
+                    Dim oCommercialeTempTabtass As NTSCondCommerciali = IstanziaNTSCondCommerciali()
                     oCommercialeTempTabtass.bCalcolaPrezzo = True
                     With oCommercialeTempTabtass
                         .Input.strDitta = strDittaCorrente
@@ -120,9 +120,9 @@ Partial Public Class CLECSGCHI
             ' When errors are not rethrown, a remote event is raised and the method returns
             ' normally, so functions return False.
             If CLN__STD.GestErrorCallThrow() Then
-                Throw New SOLNONEXException(CLN__STD.GestError(ex, Me, "", oApp.InfoError, "", False))
+                Throw New NTSException(CLN__STD.GestError(ex, Me, "", oApp.InfoError, "", False))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", CLN__STD.GestError(ex, Me, "", oApp.InfoError, "", False)))
+                ThrowRemoteEvent(New NTSEventArgs("", CLN__STD.GestError(ex, Me, "", oApp.InfoError, "", False)))
             End If
 
         End Try
@@ -221,9 +221,9 @@ Partial Public Class CLECSGCHI
         Catch ex As Exception
 
             If CLN__STD.GestErrorCallThrow() Then
-                Throw New SOLNONEXException(CLN__STD.GestError(ex, Me, "", oApp.InfoError, "", False))
+                Throw New NTSException(CLN__STD.GestError(ex, Me, "", oApp.InfoError, "", False))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", CLN__STD.GestError(ex, Me, "", oApp.InfoError, "", False)))
+                ThrowRemoteEvent(New NTSEventArgs("", CLN__STD.GestError(ex, Me, "", oApp.InfoError, "", False)))
             End If
 
         End Try
@@ -320,9 +320,9 @@ Partial Public Class CLECSGCHI
         Catch ex As Exception
 
             If CLN__STD.GestErrorCallThrow() Then
-                Throw New SOLNONEXException(CLN__STD.GestError(ex, Me, "", oApp.InfoError, "", False))
+                Throw New NTSException(CLN__STD.GestError(ex, Me, "", oApp.InfoError, "", False))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", CLN__STD.GestError(ex, Me, "", oApp.InfoError, "", False)))
+                ThrowRemoteEvent(New NTSEventArgs("", CLN__STD.GestError(ex, Me, "", oApp.InfoError, "", False)))
             End If
 
         End Try
@@ -355,9 +355,9 @@ Partial Public Class CLECSGCHI
 
         Catch ex As Exception
             If CLN__STD.GestErrorCallThrow() Then
-                Throw New SOLNONEXException(CLN__STD.GestError(ex, Me, "", oApp.InfoError, "", False))
+                Throw New NTSException(CLN__STD.GestError(ex, Me, "", oApp.InfoError, "", False))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", CLN__STD.GestError(ex, Me, "", oApp.InfoError, "", False)))
+                ThrowRemoteEvent(New NTSEventArgs("", CLN__STD.GestError(ex, Me, "", oApp.InfoError, "", False)))
             End If
         End Try
 

@@ -8,7 +8,7 @@ Partial Public Class CLECSGCHI
   ' *********************************************************************
   '   Controlla se la chiamata è stata modificata quando l'utente apre in modifica.
   ' *********************************************************************
-  Public Overridable Function CheckTimeStamp(ByVal ds As DataSet, ByVal strTimestamp As String, ByVal strCodChia As String) As Boolean
+  Public Overridable Function CheckTimeStamp(ByVal ds As DataSet, Optional ByVal strTimestamp As String = "", Optional ByVal strCodChia As String = "") As Boolean
     '
     Try
       '

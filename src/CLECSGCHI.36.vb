@@ -21,7 +21,7 @@ Partial Public Class CLECSGCHI
             If dtr.Length = 0 Then Return True
             For i = 0 To dtr.Length - 1
                 If NTSCStr(dtr(i).Item("cm_codart")) = "" Then
-                    ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 128562811152841708, "Articolo obbligatorio.")))
+                    ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128562811152841708, "Articolo obbligatorio.")))
                     Return False
                 End If
             Next
@@ -33,7 +33,7 @@ Partial Public Class CLECSGCHI
                                                       " AND cm_matric = " & CStrSQL(NTSCStr(dtr(0)!cm_matric)))
 
             If dtr2.Length > 1 Then
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 128812445890722584, "Esiste gia una riga con le stesse caratteristiche")))
+                ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128812445890722584, "Esiste gia una riga con le stesse caratteristiche")))
                 Return False
             End If
 
@@ -43,9 +43,9 @@ Partial Public Class CLECSGCHI
             ' GestErrorCallThrow decides whether the error is rethrown to the caller or only
             ' reported as a remote event. On the event path this function returns False.
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(exc, Me, "", oApp.InfoError, "", False))
+                Throw New NTSException(GestError(exc, Me, "", oApp.InfoError, "", False))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(exc, Me, "", oApp.InfoError, "", False)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(exc, Me, "", oApp.InfoError, "", False)))
                 Return False
             End If
         End Try
@@ -92,9 +92,9 @@ Partial Public Class CLECSGCHI
 
         Catch exc As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(exc, Me, "", oApp.InfoError, "", False))
+                Throw New NTSException(GestError(exc, Me, "", oApp.InfoError, "", False))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(exc, Me, "", oApp.InfoError, "", False)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(exc, Me, "", oApp.InfoError, "", False)))
             End If
         End Try
     End Function
@@ -104,9 +104,9 @@ Partial Public Class CLECSGCHI
             strQuery = oCldGchi.GetQueryMatricoleFromContoCoddestcodart(lConto, lCoddest, strCodart)
         Catch exc As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(exc, Me, "", oApp.InfoError, "", False))
+                Throw New NTSException(GestError(exc, Me, "", oApp.InfoError, "", False))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(exc, Me, "", oApp.InfoError, "", False)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(exc, Me, "", oApp.InfoError, "", False)))
             End If
         End Try
         ' If the data layer fails and the error is only reported, an empty query string is
@@ -123,9 +123,9 @@ Partial Public Class CLECSGCHI
             Return True
         Catch exc As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(exc, Me, "", oApp.InfoError, "", False))
+                Throw New NTSException(GestError(exc, Me, "", oApp.InfoError, "", False))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(exc, Me, "", oApp.InfoError, "", False)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(exc, Me, "", oApp.InfoError, "", False)))
             End If
         End Try
     End Function
@@ -143,9 +143,9 @@ Partial Public Class CLECSGCHI
             Return True
         Catch exc As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(exc, Me, "", oApp.InfoError, "", False))
+                Throw New NTSException(GestError(exc, Me, "", oApp.InfoError, "", False))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(exc, Me, "", oApp.InfoError, "", False)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(exc, Me, "", oApp.InfoError, "", False)))
             End If
         End Try
     End Function
@@ -158,9 +158,9 @@ Partial Public Class CLECSGCHI
             Return True
         Catch exc As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(exc, Me, "", oApp.InfoError, "", False))
+                Throw New NTSException(GestError(exc, Me, "", oApp.InfoError, "", False))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(exc, Me, "", oApp.InfoError, "", False)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(exc, Me, "", oApp.InfoError, "", False)))
             End If
         End Try
     End Function
@@ -172,9 +172,9 @@ Partial Public Class CLECSGCHI
             Return True
         Catch exc As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(exc, Me, "", oApp.InfoError, "", False))
+                Throw New NTSException(GestError(exc, Me, "", oApp.InfoError, "", False))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(exc, Me, "", oApp.InfoError, "", False)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(exc, Me, "", oApp.InfoError, "", False)))
             End If
         End Try
     End Function
@@ -184,9 +184,9 @@ Partial Public Class CLECSGCHI
             Return True
         Catch exc As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(exc, Me, "", oApp.InfoError, "", False))
+                Throw New NTSException(GestError(exc, Me, "", oApp.InfoError, "", False))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(exc, Me, "", oApp.InfoError, "", False)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(exc, Me, "", oApp.InfoError, "", False)))
             End If
         End Try
     End Function
@@ -197,9 +197,9 @@ Partial Public Class CLECSGCHI
             Return oCldGchi.RitornaCalendario(strDittaCorrente, nCodcal, nAsatAnno, dttCalop, dttCalend)
         Catch exc As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(exc, Me, "", oApp.InfoError, "", False))
+                Throw New NTSException(GestError(exc, Me, "", oApp.InfoError, "", False))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(exc, Me, "", oApp.InfoError, "", False)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(exc, Me, "", oApp.InfoError, "", False)))
             End If
         End Try
     End Function
@@ -210,9 +210,9 @@ Partial Public Class CLECSGCHI
             Return oCldGchi.RitornaCalendarioDaIncaricato(Me.strDittaCorrente, lAsatOpinc, nCodcal, Me.nAsatAnno)
         Catch exc As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(exc, Me, "", oApp.InfoError, "", False))
+                Throw New NTSException(GestError(exc, Me, "", oApp.InfoError, "", False))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(exc, Me, "", oApp.InfoError, "", False)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(exc, Me, "", oApp.InfoError, "", False)))
             End If
         End Try
     End Function
@@ -227,9 +227,9 @@ Partial Public Class CLECSGCHI
             Return oCldGchi.AggiornaStatusChiamata(strDittaCorrente, lCodchia, strStatus)
         Catch exc As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(exc, Me, "", oApp.InfoError, "", False))
+                Throw New NTSException(GestError(exc, Me, "", oApp.InfoError, "", False))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(exc, Me, "", oApp.InfoError, "", False)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(exc, Me, "", oApp.InfoError, "", False)))
             End If
         End Try
     End Function
@@ -239,9 +239,9 @@ Partial Public Class CLECSGCHI
             Return oCldGchi.ApriElencoChiamate(strDittaCorrente, ds)
         Catch exc As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(exc, Me, "", oApp.InfoError, "", False))
+                Throw New NTSException(GestError(exc, Me, "", oApp.InfoError, "", False))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(exc, Me, "", oApp.InfoError, "", False)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(exc, Me, "", oApp.InfoError, "", False)))
             End If
         End Try
     End Function
@@ -250,9 +250,9 @@ Partial Public Class CLECSGCHI
             Return oCldGchi.ApriElencoAttprevc(strDittaCorrente, nCodiceChiamata, ds)
         Catch exc As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(exc, Me, "", oApp.InfoError, "", False))
+                Throw New NTSException(GestError(exc, Me, "", oApp.InfoError, "", False))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(exc, Me, "", oApp.InfoError, "", False)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(exc, Me, "", oApp.InfoError, "", False)))
             End If
         End Try
     End Function
@@ -261,16 +261,16 @@ Partial Public Class CLECSGCHI
             Return oCldGchi.AttivitaDaSvolgere(strDittaCorrente, lCodchia)
         Catch exc As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(exc, Me, "", oApp.InfoError, "", False))
+                Throw New NTSException(GestError(exc, Me, "", oApp.InfoError, "", False))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(exc, Me, "", oApp.InfoError, "", False)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(exc, Me, "", oApp.InfoError, "", False)))
             End If
         End Try
     End Function
     Public Overridable Function NnricambiTestPreSalva2() As Boolean
         Dim dtrGestmatr() As DataRow, i As Integer = 0
         Dim dttTmp As New DataTable
-        Dim SOLNONEXEvent As SOLNONEXEventArgs = Nothing
+        Dim SOLNONEXEvent As NTSEventArgs = Nothing
 
         Try
             ' Only new or edited spare-part rows are checked. The checks run in a fixed order and
@@ -278,19 +278,19 @@ Partial Public Class CLECSGCHI
             dtrGestmatr = dsShared.Tables("RICAMBI").Select(Nothing, Nothing, DataViewRowState.ModifiedCurrent Or DataViewRowState.Added)
             For i = 0 To dtrGestmatr.Length - 1
                 If NTSCStr(dtrGestmatr(i).Item("ri_codart")).Trim = "" Then
-                    ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 129876940700585937, "Articolo ricambio obbligatorio.")))
+                    ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129876940700585937, "Articolo ricambio obbligatorio.")))
                     Return False
                 End If
                 If NTSCInt(dtrGestmatr(i).Item("ri_codiva")) = 0 Then
-                    ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 129876940728457031, "Codice IVA sulla riga del ricambio obbligatorio.")))
+                    ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129876940728457031, "Codice IVA sulla riga del ricambio obbligatorio.")))
                     Return False
                 End If
                 If NTSCInt(dtrGestmatr(i).Item("ri_controp")) = 0 Then
-                    ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 129876940755605469, "Codice Contropartita sulla riga del ricambio obbligatorio.")))
+                    ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129876940755605469, "Codice Contropartita sulla riga del ricambio obbligatorio.")))
                     Return False
                 End If
                 If NTSCInt(dtrGestmatr(i).Item("ri_codmaga")) = 0 Then
-                    ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 129876940776806640, "Codice Magazzino sulla riga del ricambio obbligatorio.")))
+                    ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129876940776806640, "Codice Magazzino sulla riga del ricambio obbligatorio.")))
                     Return False
                 End If
 
@@ -303,7 +303,7 @@ Partial Public Class CLECSGCHI
                 ' quantity of 2 or 0.5 is rejected. The article is read from the first row of
                 ' dttTmp, so the lookup must return at least one row.
                 If NTSCStr(dttTmp.Rows(0).Item("ar_gestmatr")) = "S" And Not NTSCDec(dtrGestmatr(i).Item("ri_quant")) = 1 And Not NTSCDec(dtrGestmatr(i).Item("ri_quant")) = 0 Then
-                    ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 129876940802246094, "Attenzione!" & ControlChars.NewLine & "L'articolo è gestito a matricole, pertanto la quantità da addebitare deve essere 1 o 0.")))
+                    ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129876940802246094, "Attenzione!" & ControlChars.NewLine & "L'articolo è gestito a matricole, pertanto la quantità da addebitare deve essere 1 o 0.")))
                     Return False
                 End If
 
@@ -317,9 +317,9 @@ Partial Public Class CLECSGCHI
             Return True
         Catch exc As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(exc, Me, "", oApp.InfoError, "", False))
+                Throw New NTSException(GestError(exc, Me, "", oApp.InfoError, "", False))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(exc, Me, "", oApp.InfoError, "", False)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(exc, Me, "", oApp.InfoError, "", False)))
                 Return False
             End If
         Finally
@@ -334,9 +334,9 @@ Partial Public Class CLECSGCHI
             Return oCldGchi.RitornaAttprevcDaChiamata(strDittaCorrente, lCodchia)
         Catch exc As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(exc, Me, "", oApp.InfoError, "", False))
+                Throw New NTSException(GestError(exc, Me, "", oApp.InfoError, "", False))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(exc, Me, "", oApp.InfoError, "", False)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(exc, Me, "", oApp.InfoError, "", False)))
             End If
         End Try
     End Function
@@ -353,9 +353,9 @@ Partial Public Class CLECSGCHI
             Return oCldGchi.GetDataGriFilt(strDittaCorrente, strFiltDataDa, strFiltDataA, nFiltTipoatt, nFiltTipochia, lFiltLead, strFiltStatus, nFiltZona, lFiltOperat, ds)
         Catch exc As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(exc, Me, "", oApp.InfoError, "", False))
+                Throw New NTSException(GestError(exc, Me, "", oApp.InfoError, "", False))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(exc, Me, "", oApp.InfoError, "", False)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(exc, Me, "", oApp.InfoError, "", False)))
             End If
         End Try
     End Function
@@ -365,9 +365,9 @@ Partial Public Class CLECSGCHI
             Return oCldGchi.GetModRich(strDittaCorrente, strCodart, nCodtaco, dsOut)
         Catch exc As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(exc, Me, "", oApp.InfoError, "", False))
+                Throw New NTSException(GestError(exc, Me, "", oApp.InfoError, "", False))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(exc, Me, "", oApp.InfoError, "", False)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(exc, Me, "", oApp.InfoError, "", False)))
             End If
         End Try
     End Function
@@ -377,9 +377,9 @@ Partial Public Class CLECSGCHI
             Return oCldGchi.CheckEsistenzaChiamataAperta(strDittaCorrente, lCodlead, strCodart, strMatric1, nCodtchi, dttTmp)
         Catch exc As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(exc, Me, "", oApp.InfoError, "", False))
+                Throw New NTSException(GestError(exc, Me, "", oApp.InfoError, "", False))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(exc, Me, "", oApp.InfoError, "", False)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(exc, Me, "", oApp.InfoError, "", False)))
             End If
         End Try
     End Function
@@ -392,9 +392,9 @@ Partial Public Class CLECSGCHI
             Return oCldGchi.AggiornaAttivitaLegataOfferta(strDittaCorrente, lCodchia, lCodattp, dsShared)
         Catch exc As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(exc, Me, "", oApp.InfoError, "", False))
+                Throw New NTSException(GestError(exc, Me, "", oApp.InfoError, "", False))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(exc, Me, "", oApp.InfoError, "", False)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(exc, Me, "", oApp.InfoError, "", False)))
             End If
         End Try
     End Function

@@ -12,7 +12,7 @@ Public Class CLD__BASE
     Private Shared oChiavi As New Dictionary(Of String, String()) From {
         {"LEADS", {"le_codlead", "le_descr1"}}, {"ORGANIG", {"og_progr", "og_descont"}},
         {"ARTICO", {"ar_codart", "ar_descr"}}, {"COMMESS", {"co_comme", "co_descr1"}},
-        {"ANAGRA", {"an_conto", "an_descr1"}}, {"ANAGCA", {"acc_conto", "acc_descr1"}},
+        {"ANAGRA", {"an_conto", "an_descr1"}}, {"ANAGCA", {"ac_conto", "ac_descr1"}},
         {"NNCHIAM", {"op_codchia", "op_oggetto"}}, {"NNCHIMAT", {"cm_matric", "cm_codart"}}}
 
     Public Overridable Function Init(ByRef App As CLE__APP) As Boolean
@@ -104,7 +104,7 @@ Public Class CLD__BASE
         Dim aCols() As String = Nothing
         If oChiavi.TryGetValue(strTab, aCols) Then
             strChiave = aCols(0) : strDes = aCols(1)
-        ElseIf strTab.StartsWith("TABPE") Then
+        ElseIf strTab.StartsWith("TABPE") OrElse strTab = "TABANAZ" Then
             ' company settings: one row for each company, whatever the code
         ElseIf strTab.StartsWith("TAB") Then
             strChiave = "tb_cod" & strTab.Substring(3).ToLower
@@ -130,7 +130,7 @@ Public Class CLD__BASE
         Return NTSCStr(dtt.Rows(0)(0))
     End Function
 
-    Public Function SaveSettingBus(ByVal strProg As String, ByVal strSezione As String, ByVal strSottoSez As String, ByVal strChiave As String, ByVal strValore As String, ByVal strPar6 As String, ByVal strPar7 As String, ByVal strPar8 As String) As Boolean
+    Public Function SaveSettingBus(ByVal strProg As String, ByVal strSezione As String, ByVal strSottoSez As String, ByVal strChiave As String, ByVal strValore As String, ByVal strPar6 As String, ByVal strPar7 As String, ByVal strPar8 As String, ByVal strPar9 As String) As Boolean
         Execute("DELETE FROM SETTINGS WHERE se_prog = @p0 AND se_sezione = @p1 AND se_sottosez = @p2 AND se_chiave = @p3", strProg, strSezione, strSottoSez, strChiave)
         Execute("INSERT INTO SETTINGS (se_prog, se_sezione, se_sottosez, se_chiave, se_valore) VALUES (@p0, @p1, @p2, @p3, @p4)", strProg, strSezione, strSottoSez, strChiave, strValore)
         Return True

@@ -13,6 +13,11 @@ Public Class CLE__BASE
     Public bModuloCRM As Boolean = False
     Public bIsCRMUser As Boolean = False
     Public strProgChiamante As String = ""
+    ' the entity's activity log: "-1" asks for it
+    Public strActLog As String = "0"
+    Public strActLogProg As String = ""
+    Public strActLogNomOggLog As String = ""
+    Public strActLogDesLog As String = ""
     Protected nDbVersioneMaj As Integer = 0
     Protected nDbVersioneMin As Integer = 0
 
@@ -37,6 +42,19 @@ Public Class CLE__BASE
         nDbVersioneMaj = nMaj
         nDbVersioneMin = nMin
     End Sub
+
+    ''' <summary>The modules licensed to the company: there is no licence server here, so none is.</summary>
+    Public Function ModuliDittaDitt(ByVal strDitta As String) As Integer
+        Return 0
+    End Function
+
+    Public Function ModuliExtDittaDitt(ByVal strDitta As String) As Integer
+        Return 0
+    End Function
+
+    Public Function ModuliSupDittaDitt(ByVal strDitta As String) As Integer
+        Return 0
+    End Function
 
     ''' <summary>Raises RemoteEvent at once, so the host can answer through e.RetValue before it returns.</summary>
     Public Sub ThrowRemoteEvent(ByRef e As NTSEventArgs)

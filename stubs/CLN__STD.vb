@@ -73,6 +73,11 @@ Public Module CLN__STD
         End Try
     End Function
 
+    ''' <summary>Rounds to nDec decimals, halves away from zero.</summary>
+    Public Function ArrDbl(ByVal dVal As Decimal, ByVal nDec As Integer) As Decimal
+        Return Math.Round(dVal, nDec, MidpointRounding.AwayFromZero)
+    End Function
+
     Public Function CStrSQL(ByVal o As Object) As String
         Return "'" & NTSCStr(o).Replace("'", "''") & "'"
     End Function
