@@ -1,4 +1,4 @@
-' The host's part: opens the database, loads the entity by name, starts it and prints what it loaded.
+' The host's part: opens the database, loads the entity by name, starts it, opens a new call, fills it, saves it and prints what was saved.
 Imports System.Globalization
 Imports System.IO
 Imports System.Threading
@@ -19,10 +19,37 @@ Module Esempio
         End If
         Dim oCle As CLECSGCHI = CType(oEntity, CLECSGCHI)
         AddHandler oCle.RemoteEvent, AddressOf Messaggio
-        oCle.Init(oApp, Nothing, Nothing, "", False, "", "")
+        Dim oComm As New CLELBMENU(oApp)
+        oCle.Init(oApp, Nothing, oComm, "", False, "", "")
         If Not oCle.InitExt() Then Return
         Console.WriteLine("Personalizzazione vendite: scorporo " & oCle.strScorpoPeve & ", tipo bolla " & oCle.nTipoBfPeve & ", contropartita " & oCle.nContropPeve & ", magazzino " & oCle.nMagazPeve & ", causale " & oCle.nCaustraPeve)
         Console.WriteLine("Pagamento predefinito offerte " & oCle.nCodpagapredefinito & ", costo manodopera da tabcope " & oCle.bCostoManDaTabcope & ", prezzo manodopera da tabcope " & oCle.bPrezzoManDaTabcope & ", manodopera in timesheet " & oCle.bRilevaManodoperaInTimesheet)
+
+        ' what the host loads after InitExt
+        oCle.LeggiTabpecs()
+        oCle.LeggiTabpeve()
+        oCle.LeggiContoScarico()
+
+        ' a new call, filled as a user would in the screen
+        Dim ds As New DataSet
+        oCle.strEditMode = "I"
+        If Not oCle.ApriChiamata(-1, ds) Then Return
+        Dim dtrChia As DataRow = ds.Tables("NNCHIAM").Rows(0)
+        dtrChia("op_codlead") = 1
+        dtrChia("op_oggetto") = "La caldaia non si accende"
+        dtrChia("op_codtchi") = 1
+        dtrChia("op_prior") = 1
+        If Not oCle.SalvaChiamata(ds) Then Return
+        oCle.strEditMode = "N"
+        Dim lCodchia As Integer = NTSCInt(dtrChia("op_codchia"))
+
+        ' opened again from the database
+        ds = New DataSet
+        If Not oCle.ApriChiamata(lCodchia, ds) Then Return
+        dtrChia = ds.Tables("NNCHIAM").Rows(0)
+        Console.WriteLine("Chiamata " & lCodchia & " del " & NTSCDate(dtrChia("op_datchia")).ToShortDateString & ": " & NTSCStr(dtrChia("op_oggetto")))
+        Console.WriteLine("Lead " & NTSCStr(dtrChia("op_codlead")) & " (conto " & NTSCStr(dtrChia("op_conto")) & "), tipo chiamata " & NTSCStr(dtrChia("op_codtchi")) & ", priorità " & NTSCStr(dtrChia("op_prior")))
+        Console.WriteLine("Scadenza " & NTSCDate(dtrChia("op_datscad")).ToShortDateString & " ore " & NTSCStr(dtrChia("xx_orascad")) & ", stato " & NTSCStr(dtrChia("op_status")))
     End Sub
 
     Private Sub Messaggio(ByVal sender As Object, ByRef e As NTSEventArgs)

@@ -104,7 +104,7 @@ Public Class CLD__BASE
         Dim aCols() As String = Nothing
         If oChiavi.TryGetValue(strTab, aCols) Then
             strChiave = aCols(0) : strDes = aCols(1)
-        ElseIf strTab.StartsWith("TABPE") OrElse strTab = "TABANAZ" Then
+        ElseIf Array.IndexOf({"TABPEVE", "TABPEAC", "TABPECA", "TABPECS", "TABANAZ"}, strTab) >= 0 Then
             ' company settings: one row for each company, whatever the code
         ElseIf strTab.StartsWith("TAB") Then
             strChiave = "tb_cod" & strTab.Substring(3).ToLower

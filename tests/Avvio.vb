@@ -26,7 +26,8 @@ Public Class Avvio
         Assert.True(NTSIstanziaDLL(oApp.ServerDir, oApp.NetDir, "BNCSGCHI", "BECSGCHI", oEntity, "", False, "", ""))
         oCle = CType(oEntity, CLECSGCHI)
         AddHandler oCle.RemoteEvent, AddressOf Messaggio
-        oCle.Init(oApp, Nothing, Nothing, "", False, "", "")
+        Dim oComm As New CLELBMENU(oApp)
+        oCle.Init(oApp, Nothing, oComm, "", False, "", "")
         If bInitExt Then Assert.True(oCle.InitExt())
     End Sub
 
