@@ -139,7 +139,7 @@ Public Class CLDCSGCHI
         ChiaColonne(ds.Tables("ATTCONSCD"), GetType(String), "xx_acdcontoca", "xx_acdcodlavo", "xx_acdcodart")
         ChiaColonne(ds.Tables("ATTCONSCD"), GetType(Decimal), "xxx_quant", "xxx_quantfa")
         ChiaColonne(ds.Tables("NNRICAMBI"), GetType(String), "xx_codiva", "xx_controp", "xx_causale", "xx_codmaga", "xx_contoca", "xx_codcena",
-                    "xx_codcfam", "xx_commeca", "xx_contropco", "xx_mmtiporkf")
+                    "xx_codcfam", "xx_commeca", "xx_contropco", "xx_mmtiporkf", "xx_seleziona")
         ChiaColonne(ds.Tables("NNCHIMAT"), GetType(String), "xx_codart")
 
         For Each r As DataRow In ds.Tables("NNCHIAM").Rows
@@ -853,7 +853,7 @@ Public Class CLDCSGCHI
 
     ''' <summary>Passive contracts in force on the call date whose lines cover article and serial, in table NNCONTRAS.</summary>
     Public Overridable Function PropostaIDContratto(ByVal strDitta As String, ByVal strDatchia As String, ByVal strCodart As String, ByVal strMatric As String, ByRef ds As DataSet) As Boolean
-        ds = NuovoDataSet("NNCONTRAS", OpenRecordset("SELECT * FROM NNCONTRAS WHERE codditt = @p0 AND nnc_tipo = 'P' AND nnc_status <> 'C'" &
+        ds = NuovoDataSet("NNCONTRAS", OpenRecordset("SELECT * FROM NNCONTRAS WHERE codditt = @p0 AND nnc_tipo = 'P'" &
             " AND (nnc_datini IS NULL OR date(nnc_datini) <= date(@p3)) AND (nnc_datfin IS NULL OR date(nnc_datfin) >= date(@p3))" &
             " AND EXISTS (SELECT 1 FROM NNCONSTRAS WHERE NNCONSTRAS.codditt = NNCONTRAS.codditt AND ncs_numcontr = nnc_numcontr" &
             " AND ncs_codart = @p1 AND ncs_matric = @p2) ORDER BY nnc_numcontr DESC",
@@ -865,7 +865,7 @@ Public Class CLDCSGCHI
     Public Overridable Function PropostaIDContratto2(ByVal strDitta As String, ByVal strDatchia As String, ByVal strCodart As String, ByVal strMatric As String, ByVal lConto As Integer, ByRef ds As DataSet) As Boolean
         ds = NuovoDataSet("NNCONTRAS", OpenRecordset("SELECT NNCONTRAS.*, nnr_progr, nnr_codart, nnr_matric, nnr_datadec, nnr_datascad, nnr_statusp" &
             " FROM NNCONTRAS INNER JOIN NNRINNOVI ON NNRINNOVI.codditt = NNCONTRAS.codditt AND nnr_numcontr = nnc_numcontr" &
-            " WHERE NNCONTRAS.codditt = @p0 AND nnc_conto = @p1 AND nnc_tipo = 'A' AND nnc_status <> 'C' AND nnr_matric = @p2" &
+            " WHERE NNCONTRAS.codditt = @p0 AND nnc_conto = @p1 AND nnc_tipo = 'A' AND nnr_matric = @p2" &
             " AND (nnr_datadec IS NULL OR date(nnr_datadec) <= date(@p3)) AND (nnr_datascad IS NULL OR date(nnr_datascad) >= date(@p3))" &
             " ORDER BY CASE WHEN nnr_codart = @p4 THEN 0 ELSE 1 END, CASE WHEN nnc_status IN ('D', 'S') THEN 1 ELSE 0 END," &
             " nnr_datascad DESC, nnc_numcontr DESC",
@@ -873,12 +873,12 @@ Public Class CLDCSGCHI
         Return ds.Tables("NNCONTRAS").Rows.Count > 0
     End Function
 
-    ''' <summary>Active contracts of account lConto (and destination lCoddest when bConsideraCoddest) in force today, neither suspended, closed, blocked nor past their cancellation date, newest first, in table NNCONTRAS.</summary>
+    ''' <summary>Active contracts of account lConto (and destination lCoddest when bConsideraCoddest) in force today, neither suspended, blocked nor past their cancellation date, newest first, in table NNCONTRAS.</summary>
     Public Overridable Function PropostaIDContratto3(ByVal strDitta As String, ByVal lConto As Integer, ByVal bConsideraCoddest As Boolean, ByVal lCoddest As Integer, ByRef ds As DataSet) As Boolean
         ds = NuovoDataSet("NNCONTRAS", OpenRecordset("SELECT * FROM NNCONTRAS WHERE codditt = @p0 AND nnc_conto = @p1 AND nnc_tipo = 'A'" &
             " AND (@p2 = 0 OR nnc_coddest = @p3)" &
             " AND (nnc_datini IS NULL OR date(nnc_datini) <= date(@p4)) AND (nnc_datfin IS NULL OR date(nnc_datfin) >= date(@p4))" &
-            " AND nnc_status NOT IN ('S', 'C') AND NOT (nnc_status = 'D' AND nnc_datdisd IS NOT NULL AND date(nnc_datdisd) <= date(@p4))" &
+            " AND nnc_status <> 'S' AND NOT (nnc_status = 'D' AND nnc_datdisd IS NOT NULL AND date(nnc_datdisd) <= date(@p4))" &
             " AND nnc_assbloc <> 'S' ORDER BY nnc_datini DESC, nnc_numcontr DESC",
             strDitta, lConto, If(bConsideraCoddest, 1, 0), lCoddest, Date.Today))
         Return ds.Tables("NNCONTRAS").Rows.Count > 0

@@ -61,23 +61,28 @@ Partial Public Class CLECSGCHI
             If NTSCStr(dTestArt.Rows(0).Item("ar_tipokit")) <> " " Then
                 sMsg = "Attenzione!" & vbCrLf & "L'articolo indicato non può essere di tipo KIT."
                 Me.ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129479386399532536, sMsg)))
+                e.ProposedValue = e.Row.Item(e.Column.ColumnName)
                 Exit Sub
             ElseIf NTSCStr(dTestArt.Rows(0).Item("ar_blocco")) = "S" Then
                 sMsg = "Attenzione!" & vbCrLf & "Non si possono indicare articoli bloccati."
                 Me.ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129479386537311892, sMsg)))
+                e.ProposedValue = e.Row.Item(e.Column.ColumnName)
                 Exit Sub
             ElseIf NTSCStr(dTestArt.Rows(0).Item("ar_tipoopz")) <> " " And NTSCStr(dTestArt.Rows(0).Item("ar_tipoopz")) <> "O" Then
                 sMsg = "Attenzione!" & vbCrLf & "Non si possono indicare articoli NON reali."
                 Me.ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129479386734317668, sMsg)))
+                e.ProposedValue = e.Row.Item(e.Column.ColumnName)
                 Exit Sub
             ElseIf NTSCInt(dTestArt.Rows(0).Item("ar_codtagl")) <> 0 Then
                 sMsg = "Attenzione!" & vbCrLf & "Non si possono indicare articoli gestiti per 'Taglie e colori'."
                 Me.ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129479386708445074, sMsg)))
+                e.ProposedValue = e.Row.Item(e.Column.ColumnName)
                 Exit Sub
             ElseIf Trim(NTSCStr(dTestArt.Rows(0).Item("ar_unmis"))) = "" And (e.ProposedValue.ToString <> "D" And e.ProposedValue.ToString <> "M") Then
                 sMsg = "Atenzione!" & vbCrLf & "L'articolo inserito non ha l'unità di misura principale." & vbCrLf & _
                        "Inserirla prima utilizzare l'articolo."
                 Me.ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129479389966532981, sMsg)))
+                e.ProposedValue = e.Row.Item(e.Column.ColumnName)
                 Exit Sub
             End If
 

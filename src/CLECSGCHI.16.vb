@@ -262,7 +262,9 @@ Partial Public Class CLECSGCHI
             aDtr = ds.Tables("ATTCONSC").Select("ac_codattp = " & dtrAttPrevc("ap_codattp").ToString)
             ' Only ac_, xx_ and xxx_ columns that exist in both tables are copied. If several
             ' completed rows match, the last one wins. If none match, the row keeps only its
-            ' planned values.
+            ' planned values. The handlers are detached so the copy is not taken for an edit.
+            RemoveHandler dsShared.Tables("ATTIVIT").ColumnChanging, AddressOf Me.AttivitBeforeColUpdate
+            RemoveHandler dsShared.Tables("ATTIVIT").ColumnChanged, AddressOf Me.AttivitAfterColUpdate
             For Each dtrAppo As DataRow In aDtr
                 For Each dcl In ds.Tables("ATTIVIT").Columns
                     If dcl.ColumnName.StartsWith("ac_") Or dcl.ColumnName.StartsWith("xx_") Or dcl.ColumnName.StartsWith("xxx_") Then
@@ -272,6 +274,8 @@ Partial Public Class CLECSGCHI
                     End If
                 Next
             Next
+            AddHandler dsShared.Tables("ATTIVIT").ColumnChanging, AddressOf Me.AttivitBeforeColUpdate
+            AddHandler dsShared.Tables("ATTIVIT").ColumnChanged, AddressOf Me.AttivitAfterColUpdate
 
             ' Accepting again keeps the values copied from ATTCONSC from counting as edits, so
             ' only later changes mark the activity as modified.

@@ -235,6 +235,7 @@ Partial Public Class CLECSGCHI
 
             AddHandler dsShared.Tables("ATTIVITD").ColumnChanging, New DataColumnChangeEventHandler(AddressOf AttivitdBeforeColUpdate)
             AddHandler dsShared.Tables("ATTIVITD").ColumnChanged, New DataColumnChangeEventHandler(AddressOf AttivitdAfterColUpdate)
+            Return True
 
         Catch Exc As Exception
             If GestErrorCallThrow() Then

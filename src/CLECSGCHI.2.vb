@@ -52,8 +52,7 @@ Partial Public Class CLECSGCHI
                     nNumGiorni = NTSCInt(dtTabTsla.Rows(0).Item("tb_ngioorealt"))
             End Select
 
-            ' With a zero count, the start date and time are written back as the deadline, without
-            ' the conversion applied below.
+            ' With a zero count, the start date and time are written back as the deadline.
             If nNumGiorni = 0 Then
             Else
 
@@ -305,10 +304,10 @@ Partial Public Class CLECSGCHI
                 dtTabTsla.Clear()
                 dtTabTsla.Dispose()
 
-                ' All arithmetic above works in decimal hours on a half-hour grid. The conversion
-                ' runs once, on the final value.
-                dOraScad = ConvOra100Ora60(dOraScad)
             End If
+            ' All arithmetic above works in decimal hours on a half-hour grid. The conversion
+            ' runs once, on the final value.
+            dOraScad = ConvOra100Ora60(dOraScad)
 
             'assegna valori alle colonne collegate
             e.Row("op_datscad") = strDatScad

@@ -22,6 +22,7 @@ Partial Public Class CLECSGCHI
         Dim dsTmp As DataSet
         Dim dsTmpC As DataSet
         Dim aRicambi() As DataRow
+        Dim lRicambiOfferta As New List(Of DataRow)
         Dim dttArtico As DataTable
         Dim dttTmp As DataTable
         Dim oEve As NTSEventArgs
@@ -575,6 +576,7 @@ Partial Public Class CLECSGCHI
                 strAttPrevEscl += " AND ri_codattp = " & aAtt(nIndex).Item("ap_codattp").ToString
 
                 aRicambi = dsShared.Tables("NNRICAMBI").Select(strAttPrevEscl)
+                lRicambiOfferta.AddRange(aRicambi)
                 For nIndex2 = 0 To aRicambi.Length - 1
                     ' Salto i vecchi ricambi senza codice articolo
                     If NTSCStr(aRicambi(nIndex2).Item("ri_codart")).Trim = "" Then
@@ -681,11 +683,9 @@ Partial Public Class CLECSGCHI
                 Return False
             End If
             ' Spare parts are marked "E" and activities "S" only after a successful save.
-            If Not aRicambi Is Nothing Then
-                For nIndex = 0 To aRicambi.Length - 1
-                    aRicambi(nIndex).Item("ri_conferm") = "E"
-                Next
-            End If
+            For Each dtrRicambio As DataRow In lRicambiOfferta
+                dtrRicambio.Item("ri_conferm") = "E"
+            Next
             ' AcceptChanges leaves these flag changes out of any later update of the shared
             ' tables, since the rows then count as unchanged.
             dsShared.Tables("NNRICAMBI").AcceptChanges()

@@ -514,6 +514,9 @@ Partial Public Class CLECSGCHI
                     strCodricamb = CLN__STD.NTSCStr(dtbArtico.Rows(0).Item("ar_cartric"))
                     If strCodricamb.Trim = "" Then
                         ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129667130818642578, "ATTENZIONE: non è possibile eseguire il documento di addebito ricambi al cliente perchè nell'anagrafica articolo '|" & CLN__STD.NTSCStr(aLegamiArticoli(i).Item("ri_codart")) & "|' non è stato specificato il cod articolo per 'Ricambio'")))
+                        ' The parts already marked in this loop are taken back, as after a failed save.
+                        bInAggiornamentoRicambi = True
+                        oCldGchi.AggiornaStornaNnRicambiRirerimScarico(strDittaCorrente, strTipork, nAnno, strSerie, lNumdoc, strListaRighe, bCaAddebitaRicambi, dsShared)
                         Return False
                     End If
                 Else

@@ -16,7 +16,7 @@ Partial Public Class CLECSGCHI
     ''' <summary>
     ''' Returns True only when strData and dOra were recomputed. When it returns False because of
     ''' unchanged inputs, both are left untouched. The SLA exits further down return False after
-    ''' both were already set to the call date and converted call time.
+    ''' both were already set to the call date and time (decimal hours).
     ''' </summary>
     Public Overridable Function CalcolaGiorniOre(ByRef strData As String, ByRef dOra As Decimal, ByVal e As System.Data.DataColumnChangeEventArgs) As Boolean
 
@@ -47,9 +47,9 @@ Partial Public Class CLECSGCHI
             End If
 
             strData = NTSCStr(e.Row("op_datchia"))
-            ' The half-hour arithmetic below works on the value from ConvOra60Ora100. The result
-            ' is converted back by ConvOra100Ora60 at the end.
-            dOra = ConvOra60Ora100(NTSCDec(e.Row("op_orachia")), 0)
+            ' op_orachia is already in decimal hours, as the half-hour arithmetic below needs. The
+            ' result is converted back by ConvOra100Ora60 at the end.
+            dOra = NTSCDec(e.Row("op_orachia"))
 
             If NTSCInt(e.Row("op_numcontr")) <> 0 Then
                 oCldGchi.CalcolaGiorniOre(strDittaCorrente, NTSCStr(e.Row("op_numcontr")), oDs)
@@ -314,9 +314,10 @@ Partial Public Class CLECSGCHI
                     End Select
                 End If
 
-                ' Runs for both modes, so the day-mode shift end is converted too.
-                dOra = ConvOra100Ora60(dOra)
             End If
+            ' Runs for both modes and for a zero count, so the day-mode shift end and the call
+            ' time are converted too.
+            dOra = ConvOra100Ora60(dOra)
 
             'Variabili per la gestione dell'impegno.
             '30/11/2007

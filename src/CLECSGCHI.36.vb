@@ -89,7 +89,7 @@ Partial Public Class CLECSGCHI
                 ' selects only Added or Modified rows, does not check them.
                 dsShared.Tables("NNCHIMAT").AcceptChanges()
             Next
-
+            Return True
         Catch exc As Exception
             If GestErrorCallThrow() Then
                 Throw New NTSException(GestError(exc, Me, "", oApp.InfoError, "", False))

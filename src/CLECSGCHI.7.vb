@@ -23,8 +23,7 @@ Partial Public Class CLECSGCHI
         Dim FiltroDs As New DataSet
         Dim MyEvent As NTSEventArgs = Nothing
         Try
-            ' Only the C-to-S transition copies. Any other change leaves iAttcons at 0, and the
-            ' RICAMBI loop below still runs.
+            ' Only the C-to-S transition copies and links the spare parts.
             If NTSCStr(e.ProposedValue) = "S" And NTSCStr(e.Row("ap_flevas")) = "C" Then
                 iAttcons = oCldGchi.LegNuma(strDittaCorrente, "C5", " ", 0, True)
                 ' The number returned here becomes ac_codattc and is stamped on every detail row
@@ -107,13 +106,12 @@ Partial Public Class CLECSGCHI
                     ' Accepting each row keeps the copied values from being left as pending edits.
                     r.AcceptChanges()
                 Next
+                ' The spare parts are linked to the completed activity.
+                For k = 0 To dsShared.Tables("RICAMBI").Rows.Count - 1
+                    dsShared.Tables("RICAMBI").Rows(k).Item("ri_codattc") = iAttcons
+                Next
+                dsShared.Tables("RICAMBI").AcceptChanges()
             End If
-            ' Outside the completion branch iAttcons is still 0, so every RICAMBI row gets
-            ' ri_codattc = 0 here.
-            For k = 0 To dsShared.Tables("RICAMBI").Rows.Count - 1
-                dsShared.Tables("RICAMBI").Rows(k).Item("ri_codattc") = iAttcons
-            Next
-            dsShared.Tables("RICAMBI").AcceptChanges()
 
             If NTSCStr(e.ProposedValue) = "C" And NTSCStr(e.Row("ap_flevas")) = "S" Then
                 MyEvent = New NTSEventArgs("MSG_NOYES", oApp.Tr(Me, 130504255711642146, "Annullare l'evasione dell'attività?"))

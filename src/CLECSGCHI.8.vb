@@ -76,7 +76,7 @@ Partial Public Class CLECSGCHI
 						e.Row("xx_quantfa") = NTSCDec(e.ProposedValue)
 					End If
 					If NTSCStr(dsShared.Tables("NNCHIAM").Rows(0).Item("nnp_fattantic")) <> "S" Then
-						e.Row("apd_valorefa") = NTSCDec(e.Row("xx_quantfa")) * NTSCDec(e.Row("apd_prezzofa"))
+						e.Row("apd_valorefa") = NTSCDec(e.Row("apd_quantfa")) * NTSCDec(e.Row("apd_prezzofa"))
 					End If
 				End If
 			End If

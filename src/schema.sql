@@ -114,15 +114,15 @@ CREATE TABLE TABPECS (codditt VARCHAR(12) PRIMARY KEY,
   tb_codtbpfarrm INT DEFAULT 0, tb_codtbpfresm INT DEFAULT 0, tb_codtacoscr INT DEFAULT 0, tb_oggettoscr VARCHAR(100) DEFAULT '',
   tb_constaddoff VARCHAR(30) DEFAULT 'P;Q', tb_constaddfic VARCHAR(30) DEFAULT '', tb_codartfric VARCHAR(50) DEFAULT 'D',
   tb_consdestcon VARCHAR(1) DEFAULT 'N', tb_consdestpre VARCHAR(1) DEFAULT 'N', tb_contrfidochi VARCHAR(1) DEFAULT 'N');
--- Call types: per detail slot x (o k c v h p t f b a d = labour, ...) an article tb_codartx and a charge type tb_tipoaddex.
+-- Call types: per detail slot x (o k c v h p t f b a d = labour, ...) an article tb_codartx and a charge type tb_tipoaddex ('.' = no line).
 CREATE TABLE TABTCHI (codditt VARCHAR(12), tb_codtchi INT DEFAULT 0, tb_destchi VARCHAR(60) DEFAULT '',
   tb_apoggetto VARCHAR(100) DEFAULT '', tb_apcodtaco INT DEFAULT 0, tb_aggcont VARCHAR(1) DEFAULT 'N', tb_codtsla INT DEFAULT 0,
   tb_codarto VARCHAR(50) DEFAULT '', tb_codartk VARCHAR(50) DEFAULT '', tb_codartc VARCHAR(50) DEFAULT '', tb_codartv VARCHAR(50) DEFAULT '',
   tb_codarth VARCHAR(50) DEFAULT '', tb_codartp VARCHAR(50) DEFAULT '', tb_codartt VARCHAR(50) DEFAULT '', tb_codartf VARCHAR(50) DEFAULT '',
   tb_codartb VARCHAR(50) DEFAULT '', tb_codarta VARCHAR(50) DEFAULT '', tb_codartd VARCHAR(50) DEFAULT '', tb_codartri VARCHAR(50) DEFAULT '',
-  tb_tipoaddeo VARCHAR(1) DEFAULT '', tb_tipoaddek VARCHAR(1) DEFAULT '', tb_tipoaddec VARCHAR(1) DEFAULT '', tb_tipoaddev VARCHAR(1) DEFAULT '',
-  tb_tipoaddeh VARCHAR(1) DEFAULT '', tb_tipoaddep VARCHAR(1) DEFAULT '', tb_tipoaddet VARCHAR(1) DEFAULT '', tb_tipoaddef VARCHAR(1) DEFAULT '',
-  tb_tipoaddeb VARCHAR(1) DEFAULT '', tb_tipoaddea VARCHAR(1) DEFAULT '', tb_tipoadded VARCHAR(1) DEFAULT '', tb_tipoadderi VARCHAR(1) DEFAULT '',
+  tb_tipoaddeo VARCHAR(1) DEFAULT '.', tb_tipoaddek VARCHAR(1) DEFAULT '.', tb_tipoaddec VARCHAR(1) DEFAULT '.', tb_tipoaddev VARCHAR(1) DEFAULT '.',
+  tb_tipoaddeh VARCHAR(1) DEFAULT '.', tb_tipoaddep VARCHAR(1) DEFAULT '.', tb_tipoaddet VARCHAR(1) DEFAULT '.', tb_tipoaddef VARCHAR(1) DEFAULT '.',
+  tb_tipoaddeb VARCHAR(1) DEFAULT '.', tb_tipoaddea VARCHAR(1) DEFAULT '.', tb_tipoadded VARCHAR(1) DEFAULT '.', tb_tipoadderi VARCHAR(1) DEFAULT '',
   PRIMARY KEY (codditt, tb_codtchi));
 -- Activity types; tb_prevcons 'N' = not a forecast type.
 CREATE TABLE TABTACO (codditt VARCHAR(12), tb_codtaco INT DEFAULT 0, tb_destaco VARCHAR(60) DEFAULT '', tb_prevcons VARCHAR(1) DEFAULT 'S',
@@ -144,7 +144,7 @@ CREATE TABLE NNMODRICH (codditt VARCHAR(12), mr_codart VARCHAR(50) DEFAULT '', m
   mr_descr VARCHAR(255) DEFAULT '', PRIMARY KEY (codditt, mr_codart, mr_codtaco, mr_riga));
 
 -- ===== Contracts, renewals, prepaid packages, serial register =====
--- Contracts. nnc_tipo 'A' active / 'P' passive; nnc_status 'D' cancelled, 'S' suspended, 'C' closed; nnc_assbloc 'S' = blocked.
+-- Contracts. nnc_tipo 'A' active / 'P' passive; nnc_status 'C' in force (confirmed), 'D' cancelled, 'S' suspended; nnc_assbloc 'S' = blocked.
 CREATE TABLE NNCONTRAS (codditt VARCHAR(12), nnc_numcontr INT DEFAULT 0, nnc_descr VARCHAR(80) DEFAULT '', nnc_tipo VARCHAR(1) DEFAULT 'A',
   nnc_conto INT DEFAULT 0, nnc_coddest INT DEFAULT 0, nnc_codtcon INT DEFAULT 0, nnc_status VARCHAR(1) DEFAULT '',
   nnc_datini DATETIME, nnc_datfin DATETIME, nnc_datdisd DATETIME, nnc_assbloc VARCHAR(1) DEFAULT 'N',
@@ -154,7 +154,7 @@ CREATE TABLE NNCONTRAS (codditt VARCHAR(12), nnc_numcontr INT DEFAULT 0, nnc_des
 CREATE TABLE NNCONSTRAS (codditt VARCHAR(12), ncs_numcontr INT DEFAULT 0, ncs_riga INT DEFAULT 0, ncs_codart VARCHAR(50) DEFAULT '',
   ncs_matric VARCHAR(40) DEFAULT '', ncs_quant DECIMAL DEFAULT 0, ncs_note VARCHAR(255) DEFAULT '',
   PRIMARY KEY (codditt, ncs_numcontr, ncs_riga));
--- Renewals (periods) of a contract; nnr_statusp = status of the period.
+-- Renewals (periods) of a contract; nnr_statusp = status of the period, 'C' in force (confirmed).
 CREATE TABLE NNRINNOVI (codditt VARCHAR(12), nnr_numcontr INT DEFAULT 0, nnr_progr INT DEFAULT 0, nnr_codart VARCHAR(50) DEFAULT '',
   nnr_matric VARCHAR(40) DEFAULT '', nnr_datadec DATETIME, nnr_datascad DATETIME, nnr_statusp VARCHAR(1) DEFAULT '',
   nnr_importo DECIMAL DEFAULT 0, PRIMARY KEY (codditt, nnr_numcontr, nnr_progr));

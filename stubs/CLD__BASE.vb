@@ -5,8 +5,9 @@ Imports Mono.Data.Sqlite
 Public Class CLD__BASE
     Public oApp As CLE__APP
 
-    Private Shared oConnessioni As New Dictionary(Of String, SqliteConnection)
-    Private Shared oTransazioni As New Dictionary(Of String, SqliteTransaction)
+    ' shared by the entities of every thread (tests run in parallel), one database file each
+    Private Shared oConnessioni As New System.Collections.Concurrent.ConcurrentDictionary(Of String, SqliteConnection)
+    Private Shared oTransazioni As New System.Collections.Concurrent.ConcurrentDictionary(Of String, SqliteTransaction)
 
     ''' <summary>Key and description columns of the tables that ValCodiceDb knows; TABxxx tables use tb_codxxx and tb_desxxx.</summary>
     Private Shared oChiavi As New Dictionary(Of String, String()) From {
@@ -64,14 +65,14 @@ Public Class CLD__BASE
 
     Public Sub CommitTrans()
         oTransazioni(oApp.DbFile).Commit()
-        oTransazioni.Remove(oApp.DbFile)
+        oTransazioni.TryRemove(oApp.DbFile, Nothing)
     End Sub
 
     Public Sub RollbackTrans()
         Dim oTran As SqliteTransaction = Nothing
         If oTransazioni.TryGetValue(oApp.DbFile, oTran) Then
             oTran.Rollback()
-            oTransazioni.Remove(oApp.DbFile)
+            oTransazioni.TryRemove(oApp.DbFile, Nothing)
         End If
     End Sub
 
@@ -159,7 +160,7 @@ Public Class CLD__BASE
         Return True
     End Function
 
-    ''' <summary>Gives the columns of ds.Tables(strTabella) the defaults of the database: its DEFAULT clause, else 0 or "".</summary>
+    ''' <summary>Gives the columns of ds.Tables(strTabella) the defaults of the database: its DEFAULT clause, else 0 or "" (the company for codditt).</summary>
     Public Sub SetTableDefaultValueFromDB(ByVal strTabella As String, ByRef ds As DataSet)
         Dim dtt As DataTable = ds.Tables(strTabella)
         If dtt Is Nothing Then Return
@@ -168,6 +169,7 @@ Public Class CLD__BASE
             If Not dtt.Columns.Contains(strCol) Then Continue For
             Dim oCol As DataColumn = dtt.Columns(strCol)
             Dim strDef As String = NTSCStr(dtrCol("dflt_value")).Trim("'"c)
+            If strCol = "codditt" AndAlso strDef = "" Then strDef = oApp.Ditta
             If oCol.DataType Is GetType(String) Then
                 oCol.DefaultValue = strDef
             ElseIf oCol.DataType Is GetType(Date) Then
