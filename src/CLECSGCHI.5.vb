@@ -248,6 +248,7 @@ Partial Public Class CLECSGCHI
             If Not oMi Is Nothing Then
                 oMi.Invoke(Me, New Object() {sender, e})
             End If
+            If ValoriUguali(e.ProposedValue.ToString, e.Row(e.Column.ColumnName).ToString) Then strPrevCelValue &= e.Column.ColumnName.ToUpper & ";"
 
         Catch ex As Exception
             If GestErrorCallThrow() Then

@@ -530,6 +530,8 @@ Partial Public Class CLECSGCHI
             Dim strSubRname As String = "BeforeColUpdate_" & e.Column.ColumnName.ToLower
             Dim oMetInfo As MethodInfo = Me.GetType.GetMethod(strSubRname)
             If oMetInfo IsNot Nothing Then oMetInfo.Invoke(Me, New Object() {sender, e})
+            ' A value that the handler put back is no change: AfterColUpdate skips it.
+            If ValoriUguali(e.ProposedValue.ToString, e.Row(e.Column.ColumnName).ToString) Then strPrevCelValue &= e.Column.ColumnName.ToUpper & ";"
 
 
         Catch ex As Exception

@@ -137,12 +137,14 @@ Public Class ChiamataTest
         Assert.Equal(10002, r("op_contofat"))
         Assert.Equal("Bianchi spa", r("xx_contofat"))
         Assert.Contains("CAMBIOLEA:|", a.Eventi)
+        r("op_respcl") = 2
         r("op_codlead") = 9
         Detto(a, "Il codice Lead indicato è inesistente.")
         r("op_codlead") = 2
         Detto(a, "Il conto associato al Lead risulta con blocco fisso.")
         Assert.Equal(1, r("op_codlead"))
         Assert.Equal(10001, r("op_conto"))
+        Assert.Equal(2, r("op_respcl"))
     End Sub
 
     <Fact>
