@@ -21,7 +21,7 @@ Public Class CLD__BASE
         Return True
     End Function
 
-    Public Function Connessione() As SqliteConnection
+    Private Function Connessione() As SqliteConnection
         Dim oConn As SqliteConnection = Nothing
         If Not oConnessioni.TryGetValue(oApp.DbFile, oConn) Then
             oConn = New SqliteConnection("Data Source=" & oApp.DbFile)
