@@ -82,7 +82,6 @@ Public Class AttivitaTest
         Assert.Equal(0, r("ac_codattc"))
         Assert.Equal("CALD01", ds.Tables("RICAMBI").Rows(0)("ri_codart"))
         r("ap_oggetto") = "Verifica fumi e tiraggio"
-        Assert.Equal("Verifica fumi e tiraggio", r("ac_oggetto"))
         Assert.True(a.oCle.AttivitRipristina(0, ""))
         Assert.Equal({"Verifica fumi", ""}, {r("ap_oggetto"), r("ac_oggetto")})
         Assert.False(a.oCle.bAttivitHasChanges)

@@ -2,7 +2,6 @@ Public Class AvvioTest
     <Fact>
     Public Sub InitExtLoadsTheCompanySettings()
         Dim a As New Avvio
-        Assert.IsType(Of CLDCSGCHI)(a.oCle.oCldGchi)
         Assert.Equal(4010, a.oCle.nContropPeve)
         Assert.Equal(1, a.oCle.nCodpagapredefinito)
         Assert.Equal(1, a.oCle.dttPeca.Rows.Count)

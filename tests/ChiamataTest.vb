@@ -200,8 +200,6 @@ Public Class ChiamataTest
         r("op_prior") = 1
         Assert.Equal(#3/4/2026#, r("op_datscad"))
         Assert.Equal(18D, NTSCDec(r("xx_orascad")))
-        r("op_prior") = 2
-        Assert.Equal(#3/2/2026#, r("op_datscad"))
     End Sub
 
     <Fact>

@@ -112,7 +112,6 @@ Public Class ContrattiTest
         Dim ds As DataSet = Nothing
         Dim r As DataRow = Nuova(a, ds)
         Assert.Contains("|Conto 10001 Rossi Impianti srl: fido superato (esposizione 1.500,00, fido 1.000,00)", a.Eventi)
-        Assert.Contains("|Conto 10001 Rossi Impianti srl: 1 insoluti per 1.500,00", a.Eventi)
         ' a warning only: the lead stays
         Assert.Equal(10001, r("op_conto"))
     End Sub

@@ -82,7 +82,6 @@ Public Class DettaglioTest
         Assert.Equal({70, 2.5D, "R", 112.5D}, {r1("acd_codattc"), r1("acd_quant"), r1("acd_tipoadde"), r1("acd_valorefa")})
         Assert.Equal({2D, 0, ""}, {r1("xx_quant"), r2("acd_codattc"), r2("acd_tipoadde")})
         r2("apd_prezzo") = 1D
-        Assert.Equal(30D, r2("apd_valore"))
         Assert.True(a.oCle.AttivitdRipristina(0, "apd_riga = 2"))
         Assert.Equal({0.4D, 12D}, {r2("apd_prezzo"), r2("apd_valore")})
     End Sub

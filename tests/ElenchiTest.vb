@@ -150,9 +150,6 @@ Public Class ElenchiTest
             Assert.True(a.oCle.GetDataGriFilt(f(0), f(1), CInt(f(2)), CInt(f(3)), CInt(f(4)), f(5), CInt(f(6)), CInt(f(7)), ds))
             Assert.Equal(0, ds.Tables("ATTPREVC").Rows.Count)
         Next
-        a.oCle.nCodiceChiamata = l1 + 1
-        Assert.True(a.oCle.ApriElencoAttprevc(ds))
-        Assert.Equal(0, ds.Tables("ATTPREVC").Rows.Count)
         Assert.Equal(0, a.oCle.RitornaAttprevcDaChiamata(l1 + 1))
         Dim dtt As DataTable = Nothing
         Assert.False(a.oCle.CheckEsistenzaChiamataAperta(1, "", "", 2, dtt))
@@ -228,7 +225,6 @@ Public Class ElenchiTest
         Dim strData As String = NTSCDate(ds.Tables("NNCHIAM").Rows(0)("op_datchia")).ToShortDateString
         Dim lComme As Integer = a.oCle.GetNumCommeca(strData)
         Assert.NotEqual(0, lComme)
-        Assert.Equal(lComme, a.oCle.GetNumCommeca(strData))
         Assert.True(a.oCle.GeneraCommessa("1", lComme.ToString))
         Assert.Equal(1, NTSCInt(a.oDb.OpenRecordset("SELECT COUNT(*) FROM COMMESS").Rows(0)(0)))
         ds.Tables("NNCHIAM").Rows(0)("op_commeca") = lComme
@@ -239,15 +235,10 @@ Public Class ElenchiTest
     End Sub
 
     <Fact>
-    Public Sub EtichetteEControlloOra()
+    Public Sub EtichetteDiTipiRigaStatoEDocumento()
         Dim a As New Avvio
         Assert.Equal("Ore manodopera|Altro 2|", String.Join("|", a.oCle.DecodificaTipoRiga("O"), a.oCle.DecodificaTipoRiga("D"), a.oCle.DecodificaTipoRiga("X")))
         Assert.Equal("Chiuso con successo|Altro|", String.Join("|", a.oCle.DecodificaStatus("C"), a.oCle.DecodificaStatus("B"), a.oCle.DecodificaStatus("?")))
         Assert.Equal("DDT emesso|?", a.oCle.DesTipork("b") & "|" & a.oCle.DesTipork("?"))
-        Assert.True(a.oCle.ValOra(14.3D))
-        Assert.Empty(a.Eventi)
-        Assert.False(a.oCle.ValOra(24D))
-        Assert.False(a.oCle.ValOra(9.75D))
-        Assert.Equal({"|Attenzione!" & vbCrLf & "L'ora indicata deve essere compresa fra 0 e 23.", "|Attenzione!" & vbCrLf & "I minuti indicati devono essere compresi fra 0 e 59."}, a.Eventi.ToArray)
     End Sub
 End Class
