@@ -31,6 +31,20 @@ Public Class Avvio
         If bInitExt Then Assert.True(oCle.InitExt())
     End Sub
 
+    ''' <summary>The events received, one a line.</summary>
+    Public Function Testo() As String
+        Return String.Join(vbLf, Eventi)
+    End Function
+
+    ''' <summary>The rows of a query on the database, each as its values joined by "|".</summary>
+    Public Function Righe(ByVal strSQL As String, ByVal ParamArray aParam() As Object) As String()
+        Dim aRighe As New List(Of String)
+        For Each dtr As DataRow In oDb.OpenRecordset(strSQL, aParam).Rows
+            aRighe.Add(String.Join("|", dtr.ItemArray))
+        Next
+        Return aRighe.ToArray
+    End Function
+
     Private Sub Messaggio(ByVal sender As Object, ByRef e As NTSEventArgs)
         Eventi.Add(e.TipoEvento & "|" & e.Message)
         If e.TipoEvento.StartsWith("MSG_") Then e.RetValue = strRisposta

@@ -61,18 +61,6 @@ INSERT INTO NNRICAMBI (codditt, ri_codrica, ri_codchia, ri_codattp, ri_codlead, 
         End Select
     End Sub
 
-    Private Function Eventi() As String
-        Return String.Join(vbLf, a.Eventi)
-    End Function
-
-    Private Function Righe(ByVal strSQL As String, ByVal ParamArray aParam() As Object) As String()
-        Dim aRighe As New List(Of String)
-        For Each dtr As DataRow In a.oDb.OpenRecordset(strSQL, aParam).Rows
-            aRighe.Add(String.Join("|", dtr.ItemArray))
-        Next
-        Return aRighe.ToArray
-    End Function
-
     Private Function Ricambi(ByVal ParamArray aCol() As String) As String()
         Dim aRighe As New List(Of String)
         For Each dtr As DataRow In ds.Tables("RICAMBI").Select("", "ri_codrica")
@@ -89,20 +77,20 @@ INSERT INTO NNRICAMBI (codditt, ri_codrica, ri_codchia, ri_codattp, ri_codlead, 
     Public Sub ImpegnaRicambiMakesOneCommitmentOrderAndSkipsThePartsOnTheSecondRun()
         Avvia()
         Dim nAnno, lNumord As Integer, strSerie As String = ""
-        Assert.True(a.oCle.ImpegnaRicambi(nAnno, strSerie, lNumord), Eventi())
+        Assert.True(a.oCle.ImpegnaRicambi(nAnno, strSerie, lNumord), a.Testo())
         Assert.Equal(Today.Year, nAnno)
-        Assert.Equal({"20001|3|1|10"}, Righe("SELECT td_conto, td_tipobf, td_codchia, td_codattp FROM TESTORD WHERE td_tipork = '#' AND td_anno = @p0 AND td_numord = @p1", nAnno, lNumord))
+        Assert.Equal({"20001|3|1|10"}, a.Righe("SELECT td_conto, td_tipobf, td_codchia, td_codattp FROM TESTORD WHERE td_tipork = '#' AND td_anno = @p0 AND td_numord = @p1", nAnno, lNumord))
         ' counter-entries from the articles, with the account's agent offset when that one exists (4020 + 1)
-        Assert.Equal({"1|VALV01|2|2|4010", "2|POMPA|3|2|4021"}, Righe("SELECT mo_riga, mo_codart, CAST(mo_quant AS INT), mo_magaz, mo_controp FROM MOVORD WHERE mo_tipork = '#' AND mo_numord = @p0 ORDER BY mo_riga", lNumord))
+        Assert.Equal({"1|VALV01|2|2|4010", "2|POMPA|3|2|4021"}, a.Righe("SELECT mo_riga, mo_codart, CAST(mo_quant AS INT), mo_magaz, mo_controp FROM MOVORD WHERE mo_tipork = '#' AND mo_numord = @p0 ORDER BY mo_riga", lNumord))
         Dim strKey As String = "S|#|" & nAnno & "|" & lNumord
         Assert.Equal({strKey & "|1", strKey & "|2"}, Ricambi("ri_genimp", "ri_motipork", "ri_moanno", "ri_monumord", "ri_moriga"))
-        Assert.Equal({strKey & "|1", strKey & "|2"}, Righe("SELECT ri_genimp, ri_motipork, ri_moanno, ri_monumord, ri_moriga FROM NNRICAMBI ORDER BY ri_codrica"))
+        Assert.Equal({strKey & "|1", strKey & "|2"}, a.Righe("SELECT ri_genimp, ri_motipork, ri_moanno, ri_monumord, ri_moriga FROM NNRICAMBI ORDER BY ri_codrica"))
 
         a.Eventi.Clear()
         Assert.False(a.oCle.ImpegnaRicambi(nAnno, strSerie, lNumord))
-        Assert.Contains("Per l'articolo 'POMPA' è già stato generato:" & vbCrLf & " . Impegno di commessa n. " & lNumord & " del " & nAnno, Eventi())
-        Assert.Contains("NON impegnate e NON scaricate per la generazione degli impegni", Eventi())
-        Assert.Equal(1, Righe("SELECT td_numord FROM TESTORD").Length)
+        Assert.Contains("Per l'articolo 'POMPA' è già stato generato:" & vbCrLf & " . Impegno di commessa n. " & lNumord & " del " & nAnno, a.Testo())
+        Assert.Contains("NON impegnate e NON scaricate per la generazione degli impegni", a.Testo())
+        Assert.Equal(1, a.Righe("SELECT td_numord FROM TESTORD").Length)
     End Sub
 
     <Fact>
@@ -111,38 +99,38 @@ INSERT INTO NNRICAMBI (codditt, ri_codrica, ri_codchia, ri_codattp, ri_codlead, 
         Dim nAnno, lNumord As Integer, strSerie As String = ""
         Seleziona("N")
         Assert.False(a.oCle.ImpegnaRicambi(nAnno, strSerie, lNumord))
-        Assert.Contains("Non sono state selezionate righe dalle quali generare impegni.", Eventi())
+        Assert.Contains("Non sono state selezionate righe dalle quali generare impegni.", a.Testo())
         Seleziona("S")
         Assert.False(a.oCle.ImpegnaRicambi(nAnno, strSerie, lNumord))
-        Assert.Contains("L'articolo indicato SCHEDA gestito a matricole non può essere impegnato.", Eventi())
+        Assert.Contains("L'articolo indicato SCHEDA gestito a matricole non può essere impegnato.", a.Testo())
         ' an order with the number the series gives already exists: the save fails and the links are undone
         a.oDb.Execute("INSERT INTO TESTORD (codditt, td_tipork, td_anno, td_serie, td_numord) VALUES ('PROVA', '#', @p0, ' ', 1)", Today.Year)
         ds.Tables("RICAMBI").Select("ri_codart = 'SCHEDA'")(0)("xx_seleziona") = "N"
         Assert.False(a.oCle.ImpegnaRicambi(nAnno, strSerie, lNumord))
-        Assert.Contains("Non sono state inserite righe valide.", Eventi())
-        Assert.Equal(1, Righe("SELECT td_numord FROM TESTORD").Length)
-        Assert.Empty(Righe("SELECT mo_numord FROM MOVORD"))
+        Assert.Contains("Non sono state inserite righe valide.", a.Testo())
+        Assert.Equal(1, a.Righe("SELECT td_numord FROM TESTORD").Length)
+        Assert.Empty(a.Righe("SELECT mo_numord FROM MOVORD"))
         Assert.Equal({"N|0|0", "N|0|0", "N|0|0"}, Ricambi("ri_genimp", "ri_monumord", "ri_moriga"))
-        Assert.Equal({"N|0", "N|0", "N|0"}, Righe("SELECT ri_genimp, ri_monumord FROM NNRICAMBI ORDER BY ri_codrica"))
-        Assert.DoesNotContain("MSG_YESNO", Eventi())
+        Assert.Equal({"N|0", "N|0", "N|0"}, a.Righe("SELECT ri_genimp, ri_monumord FROM NNRICAMBI ORDER BY ri_codrica"))
+        Assert.DoesNotContain("MSG_YESNO", a.Testo())
     End Sub
 
     <Fact>
     Public Sub ScaricaRicambiDischargesThePartsThenChargesTheirReplacements()
         Avvia()
         Dim strTipork As String = "", nAnno, lNumdoc As Integer, strSerie As String = ""
-        Assert.True(a.oCle.ScaricaRicambi(strTipork, nAnno, strSerie, lNumdoc, False), Eventi())
+        Assert.True(a.oCle.ScaricaRicambi(strTipork, nAnno, strSerie, lNumdoc, False), a.Testo())
         Assert.Equal("Z", strTipork)
-        Assert.Equal({"20001|3|1"}, Righe("SELECT tm_conto, tm_tipobf, tm_codchia FROM TESTMAG WHERE tm_tipork = 'Z' AND tm_anno = @p0 AND tm_numdoc = @p1", nAnno, lNumdoc))
-        Assert.Equal({"1|VALV01|2|2", "2|POMPA|3|2"}, Righe("SELECT mm_riga, mm_codart, CAST(mm_quant AS INT), mm_magaz FROM MOVMAG WHERE mm_tipork = 'Z' AND mm_numdoc = @p0 ORDER BY mm_riga", lNumdoc))
+        Assert.Equal({"20001|3|1"}, a.Righe("SELECT tm_conto, tm_tipobf, tm_codchia FROM TESTMAG WHERE tm_tipork = 'Z' AND tm_anno = @p0 AND tm_numdoc = @p1", nAnno, lNumdoc))
+        Assert.Equal({"1|VALV01|2|2", "2|POMPA|3|2"}, a.Righe("SELECT mm_riga, mm_codart, CAST(mm_quant AS INT), mm_magaz FROM MOVMAG WHERE mm_tipork = 'Z' AND mm_numdoc = @p0 ORDER BY mm_riga", lNumdoc))
         Dim strKey As String = "S|Z|" & nAnno & "|" & lNumdoc
         Assert.Equal({strKey & "|1", strKey & "|2"}, Ricambi("ri_scamat", "ri_mmtipork", "ri_mmanno", "ri_mmnumdoc", "ri_mmriga"))
-        Assert.Equal({strKey & "|1", strKey & "|2"}, Righe("SELECT ri_scamat, ri_mmtipork, ri_mmanno, ri_mmnumdoc, ri_mmriga FROM NNRICAMBI ORDER BY ri_codrica"))
+        Assert.Equal({strKey & "|1", strKey & "|2"}, a.Righe("SELECT ri_scamat, ri_mmtipork, ri_mmanno, ri_mmnumdoc, ri_mmriga FROM NNRICAMBI ORDER BY ri_codrica"))
 
         Dim strTipoA As String = "", nAnnoA, lNumdocA As Integer, strSerieA As String = ""
-        Assert.True(a.oCle.ScaricaRicambi(strTipoA, nAnnoA, strSerieA, lNumdocA, True), Eventi())
-        Assert.Equal({"B|10001|4"}, Righe("SELECT tm_tipork, tm_conto, tm_tipobf FROM TESTMAG WHERE tm_tipork = @p0 AND tm_numdoc = @p1", strTipoA, lNumdocA))
-        Assert.Equal({"VALV01A|2|25", "POMPAA|3|80"}, Righe("SELECT mm_codart, CAST(mm_quant AS INT), CAST(mm_prezzo AS INT) FROM MOVMAG WHERE mm_tipork = 'B' AND mm_numdoc = @p0 ORDER BY mm_riga", lNumdocA))
+        Assert.True(a.oCle.ScaricaRicambi(strTipoA, nAnnoA, strSerieA, lNumdocA, True), a.Testo())
+        Assert.Equal({"B|10001|4"}, a.Righe("SELECT tm_tipork, tm_conto, tm_tipobf FROM TESTMAG WHERE tm_tipork = @p0 AND tm_numdoc = @p1", strTipoA, lNumdocA))
+        Assert.Equal({"VALV01A|2|25", "POMPAA|3|80"}, a.Righe("SELECT mm_codart, CAST(mm_quant AS INT), CAST(mm_prezzo AS INT) FROM MOVMAG WHERE mm_tipork = 'B' AND mm_numdoc = @p0 ORDER BY mm_riga", lNumdocA))
         Dim strKeyA As String = "S|B|" & nAnnoA & "|" & lNumdocA
         Assert.Equal({strKeyA & "|1", strKeyA & "|2"}, Ricambi("ri_fatturato", "ri_mmtiporkf", "ri_mmannof", "ri_mmnumdocf", "ri_mmrigaf"))
     End Sub
@@ -152,31 +140,31 @@ INSERT INTO NNRICAMBI (codditt, ri_codrica, ri_codchia, ri_codattp, ri_codlead, 
         Avvia(SCHEDA & "UPDATE ARTICO SET ar_cartric = '' WHERE ar_codart = 'POMPA';")
         Dim strTipork As String = "", nAnno, lNumdoc As Integer, strSerie As String = ""
         Assert.False(a.oCle.ScaricaRicambi(strTipork, nAnno, strSerie, lNumdoc, False))
-        Assert.Contains("L'articolo indicato 'SCHEDA' gestito a matricole deve essere specificata una matricola valida.", Eventi())
-        Assert.Empty(Righe("SELECT tm_numdoc FROM TESTMAG"))
+        Assert.Contains("L'articolo indicato 'SCHEDA' gestito a matricole deve essere specificata una matricola valida.", a.Testo())
+        Assert.Empty(a.Righe("SELECT tm_numdoc FROM TESTMAG"))
 
         ' the user types the serial number; a document with the series' next number already exists: the save fails and the marks are undone
         ds.Tables("RICAMBI").Select("ri_codart = 'SCHEDA'")(0)("ri_matric") = "S123"
         a.oDb.Execute("INSERT INTO TESTMAG (codditt, tm_tipork, tm_anno, tm_serie, tm_numdoc) VALUES ('PROVA', 'Z', @p0, ' ', 1)", Today.Year)
         Assert.False(a.oCle.ScaricaRicambi(strTipork, nAnno, strSerie, lNumdoc, False))
-        Assert.Contains("Non sono state inserite righe valide.", Eventi())
+        Assert.Contains("Non sono state inserite righe valide.", a.Testo())
         Assert.Equal({"N|0", "N|0", "N|0"}, Ricambi("ri_scamat", "ri_mmnumdoc"))
-        Assert.Equal({"N|0", "N|0", "N|0"}, Righe("SELECT ri_scamat, ri_mmnumdoc FROM NNRICAMBI ORDER BY ri_codrica"))
-        Assert.DoesNotContain("MSG_YESNO", Eventi())
+        Assert.Equal({"N|0", "N|0", "N|0"}, a.Righe("SELECT ri_scamat, ri_mmnumdoc FROM NNRICAMBI ORDER BY ri_codrica"))
+        Assert.DoesNotContain("MSG_YESNO", a.Testo())
         a.oDb.Execute("DELETE FROM TESTMAG")
 
-        Assert.True(a.oCle.ScaricaRicambi(strTipork, nAnno, strSerie, lNumdoc, False), Eventi())
-        Assert.Equal({"3|S123|1"}, Righe("SELECT mma_riga, mma_matric, CAST(mma_quant AS INT) FROM MOVMATR WHERE mma_tipork = 'Z' AND mma_numdoc = @p0", lNumdoc))
+        Assert.True(a.oCle.ScaricaRicambi(strTipork, nAnno, strSerie, lNumdoc, False), a.Testo())
+        Assert.Equal({"3|S123|1"}, a.Righe("SELECT mma_riga, mma_matric, CAST(mma_quant AS INT) FROM MOVMATR WHERE mma_tipork = 'Z' AND mma_numdoc = @p0", lNumdoc))
         a.Eventi.Clear()
         Assert.False(a.oCle.ScaricaRicambi(strTipork, nAnno, strSerie, lNumdoc, False))
-        Assert.Contains("Per l'articolo 'VALV01' è già stato generato:" & vbCrLf & " . Bolla di movimentazione interna n. " & lNumdoc & " del " & nAnno, Eventi())
-        Assert.Contains("NON scaricate per la generazione degli scarichi.", Eventi())
+        Assert.Contains("Per l'articolo 'VALV01' è già stato generato:" & vbCrLf & " . Bolla di movimentazione interna n. " & lNumdoc & " del " & nAnno, a.Testo())
+        Assert.Contains("NON scaricate per la generazione degli scarichi.", a.Testo())
 
         Assert.False(a.oCle.ScaricaRicambi(strTipork, nAnno, strSerie, lNumdoc, True))
         ' the second part has no replacement article: the run stops and the first part is not left charged
-        Assert.Contains("nell'anagrafica articolo 'POMPA' non è stato specificato il cod articolo per 'Ricambio'", Eventi())
-        Assert.Equal(1, Righe("SELECT tm_numdoc FROM TESTMAG").Length)
+        Assert.Contains("nell'anagrafica articolo 'POMPA' non è stato specificato il cod articolo per 'Ricambio'", a.Testo())
+        Assert.Equal(1, a.Righe("SELECT tm_numdoc FROM TESTMAG").Length)
         Assert.Equal({"N|0", "N|0", "N|0"}, Ricambi("ri_fatturato", "ri_mmnumdocf"))
-        Assert.Equal({"N|0", "N|0", "N|0"}, Righe("SELECT ri_fatturato, ri_mmnumdocf FROM NNRICAMBI ORDER BY ri_codrica"))
+        Assert.Equal({"N|0", "N|0", "N|0"}, a.Righe("SELECT ri_fatturato, ri_mmnumdocf FROM NNRICAMBI ORDER BY ri_codrica"))
     End Sub
 End Class

@@ -44,35 +44,23 @@ INSERT INTO MOVOFF (codditt, mo_tipork, mo_anno, mo_serie, mo_numord, mo_vers, m
         a.oCle.bNuofAnnullato = bAnnulla
     End Sub
 
-    Private Function Eventi() As String
-        Return String.Join(vbLf, a.Eventi)
-    End Function
-
-    Private Function Righe(ByVal strSQL As String, ByVal ParamArray aParam() As Object) As String()
-        Dim aRighe As New List(Of String)
-        For Each dtr As DataRow In a.oDb.OpenRecordset(strSQL, aParam).Rows
-            aRighe.Add(String.Join("|", dtr.ItemArray))
-        Next
-        Return aRighe.ToArray
-    End Function
-
     <Fact>
     Public Sub OffertaDaChiamataSavesTheBillableLinesAndMarksTheActivityQuoted()
         Dim ds As DataSet = Avvia()
         Dim nAnno, lNumord, lVers As Integer, strSerie As String = ""
-        Assert.True(a.oCle.OffertaDaChiamata(0, nAnno, strSerie, lNumord, lVers), Eventi())
-        Assert.Equal({"1|0|1|10001|1"}, Righe("SELECT td_codchia, td_codattp, td_codlead, td_conto, td_vers FROM TESTOFF WHERE td_tipork = '!' AND td_anno = @p0 AND td_numord = @p1", nAnno, lNumord))
+        Assert.True(a.oCle.OffertaDaChiamata(0, nAnno, strSerie, lNumord, lVers), a.Testo())
+        Assert.Equal({"1|0|1|10001|1"}, a.Righe("SELECT td_codchia, td_codattp, td_codlead, td_conto, td_vers FROM TESTOFF WHERE td_tipork = '!' AND td_anno = @p0 AND td_numord = @p1", nAnno, lNumord))
         Assert.Equal({"MANOD|2|40|0", "VIAGGIO|1|30|0", "RICAMBI|3|15|20"},
-                     Righe("SELECT mo_codart, CAST(mo_quant AS INT), CAST(mo_prezzo AS INT), mo_codrica FROM MOVOFF WHERE mo_anno = @p0 AND mo_numord = @p1 AND mo_codart <> 'D' ORDER BY mo_riga", nAnno, lNumord))
+                     a.Righe("SELECT mo_codart, CAST(mo_quant AS INT), CAST(mo_prezzo AS INT), mo_codrica FROM MOVOFF WHERE mo_anno = @p0 AND mo_numord = @p1 AND mo_codart <> 'D' ORDER BY mo_riga", nAnno, lNumord))
         Assert.Equal("S", ds.Tables("ATTPREVC").Rows(0)("ap_conferm"))
         Assert.Equal("E", ds.Tables("NNRICAMBI").Rows(0)("ri_conferm"))
         Assert.True(a.oCle.AggiornaAttivitaLegataOfferta(0))
-        Assert.Equal({"S|E"}, Righe("SELECT ap_conferm, ri_conferm FROM ATTPREVC, NNRICAMBI WHERE ap_codattp = 10 AND ri_codrica = 20"))
+        Assert.Equal({"S|E"}, a.Righe("SELECT ap_conferm, ri_conferm FROM ATTPREVC, NNRICAMBI WHERE ap_codattp = 10 AND ri_codrica = 20"))
         ' the user opens the activity, removes its spare part and tries to delete it
         Assert.True(a.oCle.AttivitApri(ds, ds.Tables("ATTPREVC").Rows(0)))
         ds.Tables("RICAMBI").Rows(0).Delete()
         Assert.False(a.oCle.AttivitTestPreCancella())
-        Assert.Contains("nell'Offerta N° " & lNumord & " Revisione N° 1 del " & nAnno & ".", Eventi())
+        Assert.Contains("nell'Offerta N° " & lNumord & " Revisione N° 1 del " & nAnno & ".", a.Testo())
     End Sub
 
     <Fact>
@@ -90,9 +78,9 @@ INSERT INTO MOVOFF (codditt, mo_tipork, mo_anno, mo_serie, mo_numord, mo_vers, m
         Assert.Equal(0, dsOff.Tables("TESTOFF").Rows.Count)
         Assert.True(a.oCle.GetOfferte(dsOff))
         Assert.Equal(1, dsOff.Tables("TESTOFF").Rows.Count)
-        Assert.Empty(Righe(a.oCle.GetQueryOfferteDaAgganciare(1)))
+        Assert.Empty(a.Righe(a.oCle.GetQueryOfferteDaAgganciare(1)))
         Assert.Equal("S", ds.Tables("ATTPREVC").Rows(0)("ap_conferm"))
-        Assert.Equal({"S"}, Righe("SELECT ap_conferm FROM ATTPREVC WHERE ap_codattp = 10"))
+        Assert.Equal({"S"}, a.Righe("SELECT ap_conferm FROM ATTPREVC WHERE ap_codattp = 10"))
     End Sub
 
     <Fact>
@@ -100,11 +88,11 @@ INSERT INTO MOVOFF (codditt, mo_tipork, mo_anno, mo_serie, mo_numord, mo_vers, m
         Avvia(OFFERTA & "UPDATE TESTOFF SET td_codchia = 1;")
         a.strRisposta = "NO"
         Dim nAnno, lNumord, lVers As Integer, strSerie As String = ""
-        Assert.True(a.oCle.OffertaDaChiamata(0, nAnno, strSerie, lNumord, lVers), Eventi())
+        Assert.True(a.oCle.OffertaDaChiamata(0, nAnno, strSerie, lNumord, lVers), a.Testo())
         Assert.Equal({2024, 7, 2}, {nAnno, lNumord, lVers})
-        Assert.Contains("MSG_YESNOCANC|", Eventi())
-        Assert.DoesNotContain("NUOVAOFFE:", Eventi())
-        Assert.Equal({"1|1", "2|4"}, Righe("SELECT td_vers, (SELECT COUNT(*) FROM MOVOFF WHERE mo_numord = td_numord AND mo_vers = td_vers) FROM TESTOFF WHERE td_numord = 7 ORDER BY td_vers"))
+        Assert.Contains("MSG_YESNOCANC|", a.Testo())
+        Assert.DoesNotContain("NUOVAOFFE:", a.Testo())
+        Assert.Equal({"1|1", "2|4"}, a.Righe("SELECT td_vers, (SELECT COUNT(*) FROM MOVOFF WHERE mo_numord = td_numord AND mo_vers = td_vers) FROM TESTOFF WHERE td_numord = 7 ORDER BY td_vers"))
     End Sub
 
     <Fact>
@@ -112,8 +100,8 @@ INSERT INTO MOVOFF (codditt, mo_tipork, mo_anno, mo_serie, mo_numord, mo_vers, m
         Avvia("UPDATE ATTPREVCD SET apd_tipoadde = 'R'; UPDATE NNRICAMBI SET ri_tipoadde = 'R';")
         Dim nAnno, lNumord, lVers As Integer, strSerie As String = ""
         Assert.False(a.oCle.OffertaDaChiamata(0, nAnno, strSerie, lNumord, lVers))
-        Assert.Contains("Non esistono attività da svolgere che possiedono un 'Tipo addebito' valido", Eventi())
-        Assert.Empty(Righe("SELECT * FROM TESTOFF"))
+        Assert.Contains("Non esistono attività da svolgere che possiedono un 'Tipo addebito' valido", a.Testo())
+        Assert.Empty(a.Righe("SELECT * FROM TESTOFF"))
     End Sub
 
     <Fact>
@@ -123,7 +111,7 @@ INSERT INTO MOVOFF (codditt, mo_tipork, mo_anno, mo_serie, mo_numord, mo_vers, m
         Dim nAnno, lNumord, lVers As Integer, strSerie As String = ""
         Assert.False(a.oCle.OffertaDaChiamata(0, nAnno, strSerie, lNumord, lVers))
         Assert.Contains("NUOVAOFFE:|", a.Eventi)
-        Assert.Empty(Righe("SELECT * FROM TESTOFF"))
+        Assert.Empty(a.Righe("SELECT * FROM TESTOFF"))
         Assert.Equal("N", ds.Tables("ATTPREVC").Rows(0)("ap_conferm"))
     End Sub
 
@@ -133,13 +121,13 @@ INSERT INTO MOVOFF (codditt, mo_tipork, mo_anno, mo_serie, mo_numord, mo_vers, m
         Dim nAnno, lNumdoc As Integer, strSerie As String = ""
         For Each bReso As Boolean In {False, True}
             Dim strTipo As String = If(bReso, "B", "M")
-            Assert.True(a.oCle.CreaDDTPerArrivoResoMat(nAnno, strSerie, lNumdoc, bReso), Eventi())
-            Assert.Equal({"10001|" & If(bReso, 3, 2) & "|1"}, Righe("SELECT tm_conto, tm_tipobf, tm_codchia FROM TESTMAG WHERE tm_tipork = @p0 AND tm_anno = @p1 AND tm_numdoc = @p2", strTipo, nAnno, lNumdoc))
-            Assert.Equal({"1|CALD01|2|1|" & If(bReso, 6, 5)}, Righe("SELECT mm_riga, mm_codart, CAST(mm_quant AS INT), mm_magaz, mm_causale FROM MOVMAG WHERE mm_tipork = @p0 AND mm_numdoc = @p1", strTipo, lNumdoc))
-            Assert.Equal({"1|1|M1", "1|2|M2"}, Righe("SELECT mma_riga, mma_rigaa, mma_matric FROM MOVMATR WHERE mma_tipork = @p0 AND mma_numdoc = @p1 ORDER BY mma_rigaa", strTipo, lNumdoc))
-            Assert.True(a.oCle.SalvaChiamata(ds), Eventi())
+            Assert.True(a.oCle.CreaDDTPerArrivoResoMat(nAnno, strSerie, lNumdoc, bReso), a.Testo())
+            Assert.Equal({"10001|" & If(bReso, 3, 2) & "|1"}, a.Righe("SELECT tm_conto, tm_tipobf, tm_codchia FROM TESTMAG WHERE tm_tipork = @p0 AND tm_anno = @p1 AND tm_numdoc = @p2", strTipo, nAnno, lNumdoc))
+            Assert.Equal({"1|CALD01|2|1|" & If(bReso, 6, 5)}, a.Righe("SELECT mm_riga, mm_codart, CAST(mm_quant AS INT), mm_magaz, mm_causale FROM MOVMAG WHERE mm_tipork = @p0 AND mm_numdoc = @p1", strTipo, lNumdoc))
+            Assert.Equal({"1|1|M1", "1|2|M2"}, a.Righe("SELECT mma_riga, mma_rigaa, mma_matric FROM MOVMATR WHERE mma_tipork = @p0 AND mma_numdoc = @p1 ORDER BY mma_rigaa", strTipo, lNumdoc))
+            Assert.True(a.oCle.SalvaChiamata(ds), a.Testo())
         Next
-        Assert.Equal({"S|S|S"}, Righe("SELECT op_rma, op_arrmat, op_restmat FROM NNCHIAM WHERE op_codchia = 1"))
+        Assert.Equal({"S|S|S"}, a.Righe("SELECT op_rma, op_arrmat, op_restmat FROM NNCHIAM WHERE op_codchia = 1"))
     End Sub
 
     <Fact>
@@ -148,10 +136,10 @@ INSERT INTO MOVOFF (codditt, mo_tipork, mo_anno, mo_serie, mo_numord, mo_vers, m
               " ('PROVA', 3, '2024-05-06', NULL, 'A', 1, 'CALD01');", 2)
         Dim nAnno, lNumdoc As Integer, strSerie As String = ""
         Assert.False(a.oCle.CreaDDTPerArrivoResoMat(nAnno, strSerie, lNumdoc, False))
-        Assert.Contains("Generazione documento di  carico  non possibile.", Eventi())
+        Assert.Contains("Generazione documento di  carico  non possibile.", a.Testo())
         Assert.True(a.oCle.ApriChiamata(3, New DataSet))
         Assert.False(a.oCle.CreaDDTPerArrivoResoMat(nAnno, strSerie, lNumdoc, False))
-        Assert.Contains("Il modello indicato è gestito a matricole", Eventi())
-        Assert.Empty(Righe("SELECT * FROM TESTMAG"))
+        Assert.Contains("Il modello indicato è gestito a matricole", a.Testo())
+        Assert.Empty(a.Righe("SELECT * FROM TESTMAG"))
     End Sub
 End Class
