@@ -64,6 +64,16 @@ INSERT INTO MOVOFF (codditt, mo_tipork, mo_anno, mo_serie, mo_numord, mo_vers, m
     End Sub
 
     <Fact>
+    Public Sub AWholeCallQuoteMarksTheSparePartsOfEveryActivity()
+        Dim ds As DataSet = Avvia("INSERT INTO ATTPREVC (codditt, ap_codattp, ap_codchia, ap_codlead, ap_codtchi, ap_codtaco, ap_oggetto) VALUES ('PROVA', 11, 1, 1, 1, 1, 'Verifica');
+INSERT INTO NNRICAMBI (codditt, ri_codrica, ri_codchia, ri_codattp, ri_codlead, ri_codart, ri_descr, ri_unmisfa, ri_tipoadde, ri_quantfa, ri_prezzofa, ri_valorefa)
+  VALUES ('PROVA', 21, 1, 11, 1, 'VALV', 'Valvola', 'nr', 'P', 1, 15, 15);")
+        Dim nAnno, lNumord, lVers As Integer, strSerie As String = ""
+        Assert.True(a.oCle.OffertaDaChiamata(0, nAnno, strSerie, lNumord, lVers), a.Testo())
+        Assert.Equal({"E", "E"}, (From r As DataRow In ds.Tables("NNRICAMBI").Rows Select NTSCStr(r("ri_conferm"))).ToArray)
+    End Sub
+
+    <Fact>
     Public Sub QuotesOfTheLeadAreListedAndLinkedToTheCall()
         Dim ds As DataSet = Avvia(OFFERTA)
         Dim dtt As DataTable = a.oDb.OpenRecordset(a.oCle.GetQueryOfferteDaAgganciare(1))
