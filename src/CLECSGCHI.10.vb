@@ -287,11 +287,12 @@ Partial Public Class CLECSGCHI
         Try
             If NTSCStr(e.Row.Item("ri_codart")) <> "" And oCldGchi.ValCodiceDb(NTSCStr(e.Row.Item("ri_codart")), strDittaCorrente, "ARTICO", "S", "", dQuantificaG, "", "", "") Then
                 ' Serial-tracked articles accept a chargeable quantity of 0 or 1. On a violation
-                ' the method exits before SettaValorefaRicambio.
+                ' the old value is put back and the method exits before SettaValorefaRicambio.
                 If NTSCStr(dQuantificaG.Rows(0).Item("ar_gestmatr")) = "S" AndAlso _
                     (NTSCInt(e.ProposedValue) <> 0 And NTSCInt(e.ProposedValue) <> 1) Then
                     sMsg = "Attenzione!" & vbCrLf & "L'articolo è gestito a matricole, " & _
                                           "pertanto la quantità da addebitare deve essere 1 o 0."
+                    e.ProposedValue = e.Row.Item(e.Column.ColumnName)
                     Me.ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129479533047694330, sMsg)))
                     Exit Sub
                 End If

@@ -223,6 +223,12 @@ Partial Public Class CLECSGCHI
 
             lCodchia = lCodchiaOpen
 
+            ' The last deadline's inputs belong to the call that was open before.
+            lNumcontrPrev = 0
+            strPriorPrev = ""
+            strDatchiaPrev = ""
+            dOrachiaPrev = 0
+
             If bNuova Then
                 ' A new call gets its header row only after the handlers are attached, and is
                 ' flagged as changed so it gets saved even if untouched.

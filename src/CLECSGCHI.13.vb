@@ -62,9 +62,10 @@ Partial Public Class CLECSGCHI
 
             '---------------------------INZIALIZZO DATATABLE DELLE CAUSALI E TABELLE CA2: PRIANA2
             If ds.Tables.Contains("PRIANA2") Then
-                ' Postings left from a previous save are dropped, so every save rebuilds PRIANA2
-                ' from the call rows.
+                ' Postings and timesheet rows left from a previous save are dropped, so every save
+                ' rebuilds PRIANA2 and LAVMANO from the call rows.
                 ds.Tables("PRIANA2").Clear()
+                If ds.Tables.Contains("LAVMANO") Then ds.Tables("LAVMANO").Clear()
             Else
                 If Not oCldGchi.GetTableStructure("PRIANA2", False, dttConoDPCC) Then
                     SalvaChiamata_CompilaCa2 = False

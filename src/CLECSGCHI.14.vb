@@ -127,12 +127,9 @@ Partial Public Class CLECSGCHI
         Try
 
 
-            ' LAVMANO is reused across calls and cleared, so it always holds exactly one row, the
-            ' one the entry builder reads as row 0. Structure and database defaults are loaded
-            ' only on the first call.
-            If ds.Tables.Contains("LAVMANO") Then
-                ds.Tables("LAVMANO").Clear()
-            Else
+            ' LAVMANO gets one row per labour line of the save; the entry builder reads the last
+            ' one. Structure and database defaults are loaded only on the first call.
+            If Not ds.Tables.Contains("LAVMANO") Then
                 dtbLavMano = New DataTable
                 If Not ocldBase.GetTableStructure("LAVMANO", False, dtbLavMano) Then
                     Return False
@@ -196,7 +193,7 @@ Partial Public Class CLECSGCHI
 
 
     ''' <summary>
-    ''' Builds the debit/credit analytic pair for the labour row. It reads LAVMANO row 0, so it
+    ''' Builds the debit/credit analytic pair for the labour row. It reads the last LAVMANO row, so it
     ''' needs the row built by SalvaChiamata_CompilaPriana2_ConOrigine_O_CompilaTimesheet in the
     ''' same DataSet. It also needs NNCHIAM row 0 and a PRIANA2 table.
     ''' </summary>
@@ -210,7 +207,7 @@ Partial Public Class CLECSGCHI
 
         Try
 
-            dtrLavMano = ds.Tables("LAVMANO").Rows(0)
+            dtrLavMano = ds.Tables("LAVMANO").Rows(ds.Tables("LAVMANO").Rows.Count - 1)
             nIdLavMano = CLN__STD.NTSCInt(dtrLavMano.Item("lcm_progr"))
             strNote = CLN__STD.NTSCStr(dtrLavMano.Item("lcm_note"))
             strUnmis = CLN__STD.NTSCStr(dtrLavMano.Item("lcm_unmis"))

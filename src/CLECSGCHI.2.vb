@@ -45,11 +45,11 @@ Partial Public Class CLECSGCHI
             ' value leaves the count at zero.
             Select Case NTSCDec(e.ProposedValue)
                 Case NTSCDec(0.5)
-                    nNumGiorni = NTSCInt(dtTabTsla.Rows(0).Item("tb_ngioorebas"))
+                    nNumGiorni = NTSCDec(dtTabTsla.Rows(0).Item("tb_ngioorebas"))
                 Case 1
-                    nNumGiorni = NTSCInt(dtTabTsla.Rows(0).Item("tb_ngiooremed"))
+                    nNumGiorni = NTSCDec(dtTabTsla.Rows(0).Item("tb_ngiooremed"))
                 Case 2
-                    nNumGiorni = NTSCInt(dtTabTsla.Rows(0).Item("tb_ngioorealt"))
+                    nNumGiorni = NTSCDec(dtTabTsla.Rows(0).Item("tb_ngioorealt"))
             End Select
 
             ' With a zero count, the start date and time are written back as the deadline.

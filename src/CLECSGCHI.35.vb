@@ -319,9 +319,9 @@ Partial Public Class CLECSGCHI
       End If
       '
       If nTipoAttivita = 1 Then
-        ' Type 1 reads the ATTPREVC header with the apd_ prefix. Any other value reads ATTCONSC
+        ' Type 1 reads the activity being edited (ATTIVIT) with the apd_ prefix. Any other value reads ATTCONSC
         ' with acd_.
-        drT = dsShared.Tables("ATTPREVC").Select("ap_codattp = " & NTSCStr(e.Row("apd_codattp")))
+        drT = dsShared.Tables("ATTIVIT").Select("ap_codattp = " & NTSCStr(e.Row("apd_codattp")))
       Else
         drT = dsShared.Tables("ATTCONSC").Select("ac_codattc = " & NTSCStr(e.Row("acd_codattc")))
       End If

@@ -75,11 +75,11 @@ Partial Public Class CLECSGCHI
       ' Rows change only on an explicit "YES"; any other answer leaves planned and executed prices
       ' as they are.
       If evnt.RetValue = "YES" Then
-        ' Only the first row with tipo riga "O" in the planned table gets the new cost or price,
+        ' Only the first row with tipo riga "O" of the open activity in the planned table gets the new cost or price,
         ' because of Exit For; the executed table is then handled the same way.
         For i = 0 To dsShared.Tables("ATTPREVCD").Rows.Count - 1
           rowBody = dsShared.Tables("ATTPREVCD").Rows(i)
-          If CLN__STD.NTSCStr(rowBody.Item("apd_tiporiga")).ToUpper = "O" Then
+          If CLN__STD.NTSCStr(rowBody.Item("apd_tiporiga")).ToUpper = "O" AndAlso CLN__STD.NTSCInt(rowBody.Item("apd_codattp")) = CLN__STD.NTSCInt(e.Row.Item("ap_codattp")) Then
             If bCostoManDaTabcope Then
               rowBody.Item("apd_prezzo") = mCosto
               ' Value is recomputed from the new unit cost, e.g. quantity 2.5 at 40 gives 100.

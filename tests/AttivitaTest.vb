@@ -111,6 +111,19 @@ Public Class AttivitaTest
     End Sub
 
     <Fact>
+    Public Sub OperatoreDiUnaAttivitaNonRiprezzaLeAltre()
+        Dim a As New Avvio(OPZIONI & "INSERT INTO TABCOPE (codditt, tb_codcope, tb_descope, tb_cosmedio, tb_prezzo) VALUES ('PROVA', 2, 'Specialista', 30, 55);" &
+                           "INSERT INTO ORGANIG (codditt, og_progr, og_descont, og_descont2, og_codcope) VALUES ('PROVA', 3, 'Luca', 'Bruni', 2);")
+        Dim ds As DataSet = NuovaChiamata(a)
+        a.oCle.AttivitdInserisci(1)
+        Assert.True(a.oCle.AttivitSalva(False))
+        a.oCle.AttivitNuovo(ds)
+        ds.Tables("ATTIVIT").Rows(0)("ap_opinc") = 3
+        Dim o As DataRow = ds.Tables("ATTPREVCD").Select("apd_tiporiga = 'O'")(0)
+        Assert.Equal({0D, 40D}, {o("apd_prezzo"), o("apd_prezzofa")})
+    End Sub
+
+    <Fact>
     Public Sub TipoChiamataDellAttivitaRicostruisceIlDettaglioDopoLaDomanda()
         Dim a As New Avvio(TIPI)
         Dim ds As DataSet = NuovaChiamata(a)

@@ -203,6 +203,53 @@ Public Class ChiamataTest
     End Sub
 
     <Fact>
+    Public Sub TheDeadlineInHoursCountsHalfHours()
+        Dim a As New Avvio("UPDATE TABTSLA SET tb_ggore = 'O', tb_ngioorealt = 1.5 WHERE tb_codtsla = 1;")
+        Dim r As DataRow = Nuova(a, Nothing)
+        r("op_datchia") = "02/03/2026"
+        r("xx_orachia") = "9,00"
+        r("op_prior") = 2
+        Assert.Equal(10.3D, NTSCDec(r("xx_orascad")))
+    End Sub
+
+    <Fact>
+    Public Sub EachNewCallGetsItsDeadline()
+        Dim a As New Avvio
+        For i As Integer = 1 To 2
+            Dim r As DataRow = Nuova(a, Nothing)
+            r("op_datchia") = "02/03/2026"
+            r("xx_orachia") = "9,45"
+            r("op_prior") = 2
+            Assert.Equal(#3/3/2026#, r("op_datscad"))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub EveryLabourLineKeepsItsTimesheetRow()
+        ' Behind the licence check: the steps that SalvaChiamata_CompilaCa2 runs with module bit 128, then the data layer's save with it.
+        Dim a As New Avvio("INSERT INTO SETTINGS (se_prog, se_sezione, se_sottosez, se_chiave, se_valore) VALUES ('BSCSGCHI', 'OPZIONI', '.', 'RilevaManodoperaInTimesheet', '1');" &
+                           "INSERT INTO ANAGCA (codditt, ac_conto, ac_descr1) VALUES ('PROVA', 600, 'Costi'), ('PROVA', 700, 'Ricavi');" &
+                           "INSERT INTO NNCHIAM (codditt, op_codchia, op_codlead, op_oggetto, op_codtchi) VALUES ('PROVA', 50, 1, 'Perdita', 1);" &
+                           "INSERT INTO ATTCONSC (codditt, ac_codattc, ac_codchia, ac_opinc, ac_dataesec) VALUES ('PROVA', 70, 50, 1, '2026-03-02'), ('PROVA', 71, 50, 1, '2026-03-03');" &
+                           "INSERT INTO ATTCONSCD (codditt, acd_codattc, acd_riga, acd_tiporiga, acd_codart, acd_codlavo, acd_quant, acd_valore)" &
+                           " VALUES ('PROVA', 70, 1, 'O', 'MANOD', 3, 2, 50), ('PROVA', 71, 1, 'O', 'MANOD', 4, 1.5, 37.5);")
+        Dim ds As New DataSet
+        a.oCle.strEditMode = "N"
+        Assert.True(a.oCle.ApriChiamata(50, ds))
+        Dim dtt As New DataTable
+        Assert.True(a.oDb.GetTableStructure("PRIANA2", False, dtt))
+        ds.Tables.Add(dtt.Clone)
+        Dim dttConti As DataTable = a.oDb.OpenRecordset("SELECT * FROM ANAGCA ORDER BY ac_conto")
+        For Each dtr As DataRow In ds.Tables("ATTCONSCD").Rows
+            Dim dtrAttconsc As DataRow = ds.Tables("ATTCONSC").Select("ac_codattc = " & dtr("acd_codattc").ToString)(0)
+            Assert.True(a.oCle.SalvaChiamata_CompilaPriana2(1, 2026, 10001, dtr, dtrAttconsc, dttConti.Rows(0), dttConti.Rows(1), ds))
+        Next
+        Assert.True(a.oCle.oCldGchi.SalvaChiamata("N", ds, 0, 128, ""))
+        Assert.Equal({"1|1|3|2|70|02/03/2026 00:00:00", "2|1|4|1,5|71|03/03/2026 00:00:00"}, a.Righe("SELECT lcm_progr, lcm_codcope, lcm_codlavo, lcm_quantda, lcm_codattc, lcm_datreg FROM LAVMANO ORDER BY lcm_progr"))
+        Assert.Equal({"70|1", "71|2"}, a.Righe("SELECT DISTINCT pa2_codattc, pa2_idlavmano FROM PRIANA2 ORDER BY 1"))
+    End Sub
+
+    <Fact>
     Public Sub TimesSetTheirHoursAndAWrongTimeIsRefused()
         Dim a As New Avvio
         Dim r As DataRow = Nuova(a, Nothing)

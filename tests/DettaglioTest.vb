@@ -71,6 +71,13 @@ Public Class DettaglioTest
         Dim ds As DataSet = NuovaAttivita(a, 3)
         ' labour: cost and price of worker 1 (TABCOPE 25 / 40); kilometres: cost from the supplier's list 3, price from the lead's
         Assert.Equal({25D, 40D, 0.3D, 0.6D}, {Riga(ds, 1)("apd_prezzo"), Riga(ds, 1)("apd_prezzofa"), Riga(ds, 2)("apd_prezzo"), Riga(ds, 2)("apd_prezzofa")})
+        ' a line typed before the activity is saved takes its cost from the supplier's list too
+        Dim r As DataRow = ds.Tables("ATTIVITD").NewRow
+        r("apd_codattp") = ds.Tables("ATTIVIT").Rows(0)("ap_codattp")
+        r("apd_riga") = 3
+        ds.Tables("ATTIVITD").Rows.Add(r)
+        r("apd_codart") = "KM"
+        Assert.Equal(0.3D, r("apd_prezzo"))
     End Sub
 
     <Fact>

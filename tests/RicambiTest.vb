@@ -137,6 +137,9 @@ Public Class RicambiTest
         Dim dtr As DataRow = Ricambio(ds, "SCHEDA", 2)
         Assert.Equal(New Decimal() {1D, 1D, 150D}, New Decimal() {NTSCDec(dtr("ri_quant")), NTSCDec(dtr("ri_quantfa")), NTSCDec(dtr("ri_valorefa"))})
         Assert.Contains("|Attenzione!" & vbCrLf & "L'articolo è gestito a matricole, pertanto la quantità deve essere 1.", a.Eventi)
+        dtr("ri_quantfa") = 2
+        Assert.Equal(New Decimal() {1D, 150D}, New Decimal() {NTSCDec(dtr("ri_quantfa")), NTSCDec(dtr("ri_valorefa"))})
+        Assert.Contains("|Attenzione!" & vbCrLf & "L'articolo è gestito a matricole, pertanto la quantità da addebitare deve essere 1 o 0.", a.Eventi)
     End Sub
 
     <Fact>
