@@ -323,7 +323,7 @@ Partial Public Class CLECSGCHI
             bVisualizzaPrUm = (Val(oCldGchi.GetSettingBus("OPZIONI", ".", ".", "AbilitaPrezzoUM", "0", " ", "0")) <> 0)
 
             'Se presente raccupero il codice pagamento dalla tabella pagamenti del cliente.
-            Call oCldGchi.GetCodpagaFromClitpbf(strDittaCorrente, nCodcon, nTipoBFArrivoMat, True, dsArrResoMat)
+            Call oCldGchi.GetCodpagaFromClitpbf(strDittaCorrente, nCodcon, NTSCInt(If(bReso, nTipoBFResoMat, nTipoBFArrivoMat)), True, dsArrResoMat)
             ' A payment code set on the customer for the document type replaces the account's own
             ' payment code.
             If dsArrResoMat.Tables("CLITIPB").Rows.Count > 0 Then

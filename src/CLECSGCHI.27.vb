@@ -289,6 +289,7 @@ Partial Public Class CLECSGCHI
             With dttMessaggio.Rows(0)
                 lAgcontrop = CLN__STD.NTSCInt(.Item("an_agcontrop"))
 
+                lSedeCliven = CLN__STD.NTSCInt(.Item("an_destin"))
                 lListG = CType(oCleComm, CLELBMENU).RitornaListinoDaAnagraDestdiv(strDittaCorrente, CLN__STD.NTSCInt(.Item("an_conto")), lSedeCliven)
                 nIdes = CLN__STD.NTSCInt(.Item("an_codese"))
                 ' Only a warning. It shows when an exemption code, declaration number and expiry
@@ -309,7 +310,6 @@ Partial Public Class CLECSGCHI
                 End If
 
                 nCodpaga = CLN__STD.NTSCInt(.Item("an_codpag"))
-                lSedeCliven = CLN__STD.NTSCInt(.Item("an_destin"))
 
                 lAgente = CLN__STD.NTSCInt(.Item("an_agente"))
                 lAgente2 = CLN__STD.NTSCInt(.Item("an_agente2"))
@@ -538,6 +538,8 @@ Partial Public Class CLECSGCHI
 
                         ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129667137761191406, "ATTENZIONE: il codice articolo ricambio '|" & strCodricamb & "|' possiede i seguenti campi con valore diverso rispetto all'articolo scaricato '|" & CLN__STD.NTSCStr(aLegamiArticoli(i).Item("ri_codart")) & "|':" & ControlChars.CrLf & _
                                                                          "Unità di misura principale" & ControlChars.CrLf & "Unità di misura secondaria" & ControlChars.CrLf & "Unità di misura confezione" & ControlChars.CrLf & "Quantità unità di misura secondaria" & ControlChars.CrLf & "Quantità unità di misura confezione" & ControlChars.CrLf & "Moltiplicatore quantità/prezzo." & ControlChars.CrLf & "Elaborazione interrotta")))
+                        bInAggiornamentoRicambi = True
+                        oCldGchi.AggiornaStornaNnRicambiRirerimScarico(strDittaCorrente, strTipork, nAnno, strSerie, lNumdoc, strListaRighe, bCaAddebitaRicambi, dsShared)
                         Return False
                     End If
                 End If

@@ -261,6 +261,9 @@ CREATE TABLE SCONTI (codditt VARCHAR(12), so_conto INT DEFAULT 0, so_codart VARC
   so_clscar INT DEFAULT 0, so_scont1 DECIMAL DEFAULT 0, so_scont2 DECIMAL DEFAULT 0, so_scont3 DECIMAL DEFAULT 0,
   so_scont4 DECIMAL DEFAULT 0, so_scont5 DECIMAL DEFAULT 0, so_scont6 DECIMAL DEFAULT 0, so_datini DATETIME, so_datfin DATETIME,
   PRIMARY KEY (codditt, so_conto, so_codart, so_clscan, so_clscar));
+-- Agents' commissions by customer and article commission class (0 = any): a percentage (pv_provv) or an amount per unit (pv_vprovv).
+CREATE TABLE PROVVIGIONI (codditt VARCHAR(12), pv_codage INT DEFAULT 0, pv_clpran INT DEFAULT 0, pv_clprar INT DEFAULT 0,
+  pv_provv DECIMAL DEFAULT 0, pv_vprovv DECIMAL DEFAULT 0, PRIMARY KEY (codditt, pv_codage, pv_clpran, pv_clprar));
 
 -- ===== General lookup tables =====
 -- Company master data, one row for each company (tb_escomp = current fiscal year).

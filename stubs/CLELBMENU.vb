@@ -12,7 +12,7 @@ Public Class CLELBMENU
         oDb.Init(oApp)
     End Sub
 
-    ''' <summary>Fills the outputs that the flags ask for: price (LISTINI), discounts (SCONTI), agent commission (no rates in the schema: 0).</summary>
+    ''' <summary>Fills the outputs that the flags ask for: price (LISTINI), discounts (SCONTI), the commission of agent 1 (PROVVIGIONI, the most specific row).</summary>
     Public Sub CercaCondCommerciali(ByVal oCond As NTSCondCommerciali)
         With oCond.Input
             If oCond.bCalcolaPrezzo Then
@@ -27,7 +27,15 @@ Public Class CLELBMENU
                     oCond.OutputSconti.dSconto4 = aSc(3) : oCond.OutputSconti.dSconto5 = aSc(4) : oCond.OutputSconti.dSconto6 = aSc(5)
                 End If
             End If
-            If oCond.bCalcolaProvvigioni Then oCond.OutputProvvAgente1 = New NTSCondCommerciali.DatiProvvigione
+            If oCond.bCalcolaProvvigioni Then
+                oCond.OutputProvvAgente1 = New NTSCondCommerciali.DatiProvvigione
+                Dim dtt As DataTable = oDb.OpenRecordset("SELECT pv_provv, pv_vprovv FROM PROVVIGIONI WHERE codditt = @p0 AND pv_codage = @p1 AND pv_clpran IN (@p2, 0)" &
+                                                         " AND pv_clprar IN (@p3, 0) ORDER BY pv_clpran DESC, pv_clprar DESC", .strDitta, .nCodage1, .nClpran, .nClprar)
+                If dtt.Rows.Count > 0 Then
+                    oCond.OutputProvvAgente1.dProvv = NTSCDec(dtt.Rows(0)("pv_provv"))
+                    oCond.OutputProvvAgente1.dVprovv = NTSCDec(dtt.Rows(0)("pv_vprovv"))
+                End If
+            End If
         End With
     End Sub
 

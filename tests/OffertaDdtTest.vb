@@ -127,12 +127,12 @@ INSERT INTO NNRICAMBI (codditt, ri_codrica, ri_codchia, ri_codattp, ri_codlead, 
 
     <Fact>
     Public Sub DeliveryNotesForGoodsReceivedAndReturnedCarryTheModelAndItsSerials()
-        Dim ds As DataSet = Avvia()
+        Dim ds As DataSet = Avvia("INSERT INTO CLITIPB (codditt, ctp_conto, ctp_tipobf, ctp_codpaga) VALUES ('PROVA', 10001, 2, 8), ('PROVA', 10001, 3, 9);")
         Dim nAnno, lNumdoc As Integer, strSerie As String = ""
         For Each bReso As Boolean In {False, True}
             Dim strTipo As String = If(bReso, "B", "M")
             Assert.True(a.oCle.CreaDDTPerArrivoResoMat(nAnno, strSerie, lNumdoc, bReso), a.Testo())
-            Assert.Equal({"10001|" & If(bReso, 3, 2) & "|1"}, a.Righe("SELECT tm_conto, tm_tipobf, tm_codchia FROM TESTMAG WHERE tm_tipork = @p0 AND tm_anno = @p1 AND tm_numdoc = @p2", strTipo, nAnno, lNumdoc))
+            Assert.Equal({"10001|" & If(bReso, "3|9", "2|8") & "|1"}, a.Righe("SELECT tm_conto, tm_tipobf, tm_codpaga, tm_codchia FROM TESTMAG WHERE tm_tipork = @p0 AND tm_anno = @p1 AND tm_numdoc = @p2", strTipo, nAnno, lNumdoc))
             Assert.Equal({"1|CALD01|2|1|" & If(bReso, 6, 5)}, a.Righe("SELECT mm_riga, mm_codart, CAST(mm_quant AS INT), mm_magaz, mm_causale FROM MOVMAG WHERE mm_tipork = @p0 AND mm_numdoc = @p1", strTipo, lNumdoc))
             Assert.Equal({"1|1|M1", "1|2|M2"}, a.Righe("SELECT mma_riga, mma_rigaa, mma_matric FROM MOVMATR WHERE mma_tipork = @p0 AND mma_numdoc = @p1 ORDER BY mma_rigaa", strTipo, lNumdoc))
             Assert.True(a.oCle.SalvaChiamata(ds), a.Testo())
