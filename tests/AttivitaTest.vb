@@ -93,12 +93,18 @@ Public Class AttivitaTest
                            "INSERT INTO ORGANIG (codditt, og_progr, og_descont, og_descont2, og_codcope) VALUES ('PROVA', 3, 'Luca', 'Bruni', 2);")
         Dim ds As DataSet = NuovaChiamata(a)
         a.oCle.AttivitdInserisci(1)
+        Assert.True(a.oCle.AttivitSalva(False))
+        a.oCle.AttivitNuovo(ds)
+        a.oCle.AttivitdInserisci(1)
         Dim r As DataRow = ds.Tables("ATTIVIT").Rows(0)
         r("ap_opinc") = 3
         Assert.Equal("Luca Bruni", r("xx_apopinc"))
         Evento(a, "MSG_YESNO|", "Aggiornare il 'Costo\Prezzo unitario' relativo?")
         Dim o As DataRow = ds.Tables("ATTIVITD").Select("apd_tiporiga = 'O'")(0)
         Assert.Equal({30D, 55D}, {o("apd_prezzo"), o("apd_prezzofa")})
+        ' the labour line of the activity saved before keeps its prices
+        o = ds.Tables("ATTPREVCD").Select("apd_tiporiga = 'O'")(0)
+        Assert.Equal({0D, 40D}, {o("apd_prezzo"), o("apd_prezzofa")})
 
         r("ap_idprepag") = 7
         r("xx_oraprev") = 14.45D
@@ -108,19 +114,6 @@ Public Class AttivitaTest
         r("ap_note") = "Portare la scala"
         Assert.Equal({7, 14.75D}, {r("ac_idprepag"), r("ap_oraprev")})
         Assert.Equal({"Sostituzione scambiatore", "Centrale termica", "Sig. Rossi", "Portare la scala"}, {r("ac_oggetto"), r("ac_luogo"), r("ac_persona"), r("ac_note")})
-    End Sub
-
-    <Fact>
-    Public Sub OperatoreDiUnaAttivitaNonRiprezzaLeAltre()
-        Dim a As New Avvio(OPZIONI & "INSERT INTO TABCOPE (codditt, tb_codcope, tb_descope, tb_cosmedio, tb_prezzo) VALUES ('PROVA', 2, 'Specialista', 30, 55);" &
-                           "INSERT INTO ORGANIG (codditt, og_progr, og_descont, og_descont2, og_codcope) VALUES ('PROVA', 3, 'Luca', 'Bruni', 2);")
-        Dim ds As DataSet = NuovaChiamata(a)
-        a.oCle.AttivitdInserisci(1)
-        Assert.True(a.oCle.AttivitSalva(False))
-        a.oCle.AttivitNuovo(ds)
-        ds.Tables("ATTIVIT").Rows(0)("ap_opinc") = 3
-        Dim o As DataRow = ds.Tables("ATTPREVCD").Select("apd_tiporiga = 'O'")(0)
-        Assert.Equal({0D, 40D}, {o("apd_prezzo"), o("apd_prezzofa")})
     End Sub
 
     <Fact>
