@@ -117,7 +117,9 @@ INSERT INTO NNRICAMBI (codditt, ri_codrica, ri_codchia, ri_codattp, ri_codlead, 
 
     <Fact>
     Public Sub ScaricaRicambiDischargesThePartsThenChargesTheirReplacements()
-        Avvia("UPDATE ANAGRA SET an_destin = 2 WHERE an_conto = 10001; INSERT INTO DESTDIV (codditt, dd_conto, dd_coddest, dd_listino) VALUES ('PROVA', 10001, 2, 5);")
+        Avvia("UPDATE ANAGRA SET an_destin = 2, an_agente = 3, an_claprov = 1 WHERE an_conto = 10001; INSERT INTO DESTDIV (codditt, dd_conto, dd_coddest, dd_listino) VALUES ('PROVA', 10001, 2, 5);" &
+              "UPDATE ARTICO SET ar_claprov = 7 WHERE ar_codart = 'POMPAA';" &
+              "INSERT INTO PROVVIGIONI (codditt, pv_codage, pv_clpran, pv_clprar, pv_provv, pv_vprovv) VALUES ('PROVA', 3, 0, 0, 5, 0), ('PROVA', 3, 1, 7, 0, 2.5);")
         Dim strTipork As String = "", nAnno, lNumdoc As Integer, strSerie As String = ""
         Assert.True(a.oCle.ScaricaRicambi(strTipork, nAnno, strSerie, lNumdoc, False), a.Testo())
         Assert.Equal("Z", strTipork)
@@ -132,19 +134,10 @@ INSERT INTO NNRICAMBI (codditt, ri_codrica, ri_codchia, ri_codattp, ri_codlead, 
         ' the customer's destination 2 gives its price list 5
         Assert.Equal({"B|10001|4|2|5"}, a.Righe("SELECT tm_tipork, tm_conto, tm_tipobf, tm_coddest, tm_listino FROM TESTMAG WHERE tm_tipork = @p0 AND tm_numdoc = @p1", strTipoA, lNumdocA))
         Assert.Equal({"VALV01A|2|25", "POMPAA|3|80"}, a.Righe("SELECT mm_codart, CAST(mm_quant AS INT), CAST(mm_prezzo AS INT) FROM MOVMAG WHERE mm_tipork = 'B' AND mm_numdoc = @p0 ORDER BY mm_riga", lNumdocA))
+        ' the agent's commission: a percentage of 5 for the first part; 2,50 for each of the 3 of the second, 7,50
+        Assert.Equal({"N|5|0", "S|2,5|7,5"}, a.Righe("SELECT mm_ricimp, mm_provv, mm_vprovv FROM MOVMAG WHERE mm_tipork = 'B' ORDER BY mm_riga"))
         Dim strKeyA As String = "S|B|" & nAnnoA & "|" & lNumdocA
         Assert.Equal({strKeyA & "|1", strKeyA & "|2"}, Ricambi("ri_fatturato", "ri_mmtiporkf", "ri_mmannof", "ri_mmnumdocf", "ri_mmrigaf"))
-    End Sub
-
-    <Fact>
-    Public Sub ChargedPartsCarryTheAgentsCommissionAsAPercentageOrAnAmountPerUnit()
-        Avvia("UPDATE ANAGRA SET an_agente = 3, an_claprov = 1 WHERE an_conto = 10001; UPDATE ARTICO SET ar_claprov = 7 WHERE ar_codart = 'POMPAA';" &
-              "INSERT INTO PROVVIGIONI (codditt, pv_codage, pv_clpran, pv_clprar, pv_provv, pv_vprovv) VALUES ('PROVA', 3, 0, 0, 5, 0), ('PROVA', 3, 1, 7, 0, 2.5);")
-        Dim strTipork As String = "", nAnno, lNumdoc As Integer, strSerie As String = ""
-        Assert.True(a.oCle.ScaricaRicambi(strTipork, nAnno, strSerie, lNumdoc, False), a.Testo())
-        Assert.True(a.oCle.ScaricaRicambi(strTipork, nAnno, strSerie, lNumdoc, True), a.Testo())
-        ' a percentage of 5 for the first part; 2,50 for each of the 3 of the second, 7,50
-        Assert.Equal({"VALV01A|N|5|0", "POMPAA|S|2,5|7,5"}, a.Righe("SELECT mm_codart, mm_ricimp, mm_provv, mm_vprovv FROM MOVMAG WHERE mm_tipork = 'B' ORDER BY mm_riga"))
     End Sub
 
     <Fact>
