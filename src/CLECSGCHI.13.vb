@@ -157,9 +157,9 @@ Partial Public Class CLECSGCHI
                                                              dtrAttcd, _
                                                              dtrAttconsc, _
                                                              dttconDare.Rows(0), dttconAvere.Rows(0), ds)
+                If Not bRet Then Exit For
             Next dtrAttcd
-            ' Only the result of the last posted row reaches the caller, because bRet is
-            ' overwritten on each pass and a False does not end the loop.
+            ' The first row whose posting fails ends the loop, and its False reaches the caller.
             SalvaChiamata_CompilaCa2 = bRet
         Catch ex As Exception
             ' When the error is not rethrown it is raised as a remote event, and the function

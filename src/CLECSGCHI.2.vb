@@ -217,8 +217,9 @@ Partial Public Class CLECSGCHI
                     End If
 
                     ' Each pass moves the deadline on by half an hour and uses up half an hour of
-                    ' the count, so the count is in hours: 3 hours take 6 passes. The body always
-                    ' runs at least once, which is why a zero count is handled before this point.
+                    ' the count, so the count is in hours: 3 hours take 6 passes, and 1.25 hours take
+                    ' 3. The body always runs at least once, which is why a zero count is handled
+                    ' before this point.
                     Do
                         dOraScad += NTSCDec(0.5)
                         nNumGiorni -= NTSCDec(0.5)
@@ -282,7 +283,7 @@ Partial Public Class CLECSGCHI
                             End If
                         End If
 
-                    Loop Until nNumGiorni = 0
+                    Loop Until nNumGiorni <= 0
                     ' If the last step lands on a skipped weekend day, it moves to the next
                     ' allowed day. S allows every day.
                     Select Case NTSCStr(dtTabTsla.Rows(0).Item("tb_contfest"))

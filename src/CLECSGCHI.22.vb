@@ -584,6 +584,8 @@ Partial Public Class CLECSGCHI
                     End If
 
                     oCldGchi.ValCodiceDb(NTSCStr(aRicambi(nIndex2).Item("ri_codart")), strDittaCorrente, "ARTICO", "S", , dttArtico)
+                    ' As for the detail rows, a spare part whose article is not found gives no quote row.
+                    If dttArtico.Rows.Count = 0 Then Continue For
 
                     '<<<<<<<<<<<< INIZIO SELEZIONE RICAMBIO DA INSERIRE IN FASE ACCETTAZIONE CHIAMATA >>>>>>>>>>>>>>>>
 

@@ -260,10 +260,13 @@ Partial Public Class CLECSGCHI
                 Return False
             End If
 
+            bFlagNoteConto1 = (Val(oCldGchi.GetSettingBus("BSVEBOLL", "OPZIONI", ".", "RiportaNote1CF", "0", " ", "0")) <> 0)
+            bFlagNoteConto2 = (Val(oCldGchi.GetSettingBus("BSVEBOLL", "OPZIONI", ".", "RiportaNote2CF", "0", " ", "0")) <> 0)
             drwData = dsArrResoMat.Tables("ANAGRA").Rows(0)
             With drwData
                 nCodcon = NTSCInt(.Item("an_conto"))
                 nCodagContrp = NTSCInt(.Item("an_agcontrop"))
+                nDestin = NTSCInt(.Item("an_destin"))
                 nCodlist = CType(oCleComm, CLELBMENU).RitornaListinoDaAnagraDestdiv(strDittaCorrente, NTSCInt(.Item("an_conto")), nDestin)
                 nCodse1_CIVA = NTSCInt(.Item("an_codese"))
 
@@ -288,7 +291,6 @@ Partial Public Class CLECSGCHI
                 End If
 
                 nCodpaga = NTSCInt(.Item("an_codpag"))
-                nDestin = NTSCInt(.Item("an_destin"))
                 nCodage = NTSCInt(.Item("an_agente"))
                 nCodage2 = NTSCInt(.Item("an_agente2"))
                 nCodvettor = NTSCInt(.Item("an_vett"))
@@ -317,8 +319,6 @@ Partial Public Class CLECSGCHI
             bFlagLotto = False
             bFlagComm = False
 
-            bFlagNoteConto1 = (Val(oCldGchi.GetSettingBus("BSVEBOLL", "OPZIONI", ".", "RiportaNote1CF", "0", " ", "0")) <> 0)
-            bFlagNoteConto2 = (Val(oCldGchi.GetSettingBus("BSVEBOLL", "OPZIONI", ".", "RiportaNote2CF", "0", " ", "0")) <> 0)
             bUsaMagStockArticolo = (Val(oCldGchi.GetSettingBus("BSVEBOLL", "OPZIONI", ".", "UsaMagStockArticolo", "0", " ", "0")) <> 0)
             bVisualizzaPrUm = (Val(oCldGchi.GetSettingBus("OPZIONI", ".", ".", "AbilitaPrezzoUM", "0", " ", "0")) <> 0)
 
@@ -593,16 +593,16 @@ Partial Public Class CLECSGCHI
                 Next
             End If 'bSelMaterialMatric
 
-            ' The call is flagged before the document is saved, so a later run for the same
+            If Not oCleBoll.SalvaDocumento("N") Then
+                Return False
+            End If
+
+            ' The call is flagged once the document is saved, so a later run for the same
             ' direction asks for confirmation.
             If bReso Then
                 dsShared.Tables("NNCHIAM").Rows(0).Item("op_restmat") = "S"
             Else
                 dsShared.Tables("NNCHIAM").Rows(0).Item("op_arrmat") = "S"
-            End If
-
-            If Not oCleBoll.SalvaDocumento("N") Then
-                Return False
             End If
 
             ' Runs only after the document has been saved.

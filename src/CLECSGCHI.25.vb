@@ -402,7 +402,11 @@ Partial Public Class CLECSGCHI
 					If strComman = "" Then strComman = " "
 				End If
 
-				If Not oCleGsor.AggiungiRigaCorpo(False, NTSCStr(aRrisu(I).Item("ri_codart")), NTSCInt(IIf(NTSCStr(dttArtico.Rows(0).Item("ar_gesfasi")) = "N", 0, NTSCInt(dttArtico.Rows(0).Item("ar_ultfase")))), 0, nCausale, nMagazz) Then Return False
+				If Not oCleGsor.AggiungiRigaCorpo(False, NTSCStr(aRrisu(I).Item("ri_codart")), NTSCInt(IIf(NTSCStr(dttArtico.Rows(0).Item("ar_gesfasi")) = "N", 0, NTSCInt(dttArtico.Rows(0).Item("ar_ultfase")))), 0, nCausale, nMagazz) Then
+					' The rows already linked to this order are unlinked, as when its save fails.
+					oCldGchi.AggiornaStornaNnRicambiRirerimImpegno(strDittaCorrente, nAnno, strSerie, lNumord, strBuon, Me.dsShared)
+					Return False
+				End If
 				' AggiungiRigaCorpo appends the new line at the end of dttEC, so the last row is
 				' the line just added. Its ec_riga is then written back onto the spare-part row.
 				With CType(oCleGsor.dttEC.Rows(oCleGsor.dttEC.Rows.Count - 1), DataRow)
@@ -472,7 +476,7 @@ Partial Public Class CLECSGCHI
 			If bSetCont = True Then
 				'se ho righe dove c'è materiale da impegnare senza
 				'commessa avviso nella msgbox altrimenti vado avanti 
-				strErrore = strErrore & "Attenzione!" & vbNewLine & _
+				strErrore = "Attenzione!" & vbNewLine & _
 										"Esistono righe nel corpo dell'impegno appena creato " & _
 										"n.|'" & lNumord & NTSCStr(IIf(Trim(strSerie) <> "", "/" & strSerie, "")) & "'| " & _
 										"del |'" & NTSCStr(nAnno) & "'|" & vbNewLine & _

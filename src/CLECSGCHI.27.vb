@@ -526,11 +526,11 @@ Partial Public Class CLECSGCHI
 
                 If bCaAddebitaRicambi = True Then
                     ' Controlla che almeno i campi principali del ricambio, unita' misura principale (ar_unmis), unita' di misura secondaria (ar_unmis2),
-                    ' unita' di misura confezione (ar_conver), rapporto unita' misura secondaria (ar_qtacon2),
+                    ' unita' di misura confezione (ar_confez2), rapporto unita' misura secondaria (ar_qtacon2),
                     ' rapporto unita' misura confezione (ar_perqta) e moltiplicatore quantita / prezzo (ar_conver),
                     ' abbiano lo stesso valore dell'articolo principale associato
                     If CLN__STD.NTSCStr(dtbArticoR.Rows(0).Item("ar_unmis")).ToUpper <> CLN__STD.NTSCStr(dtbArtico.Rows(0).Item("ar_unmis")).ToUpper Or _
-                       CLN__STD.NTSCStr(dtbArticoR.Rows(0).Item("ar_conver")).ToUpper <> CLN__STD.NTSCStr(dtbArtico.Rows(0).Item("ar_conver")).ToUpper Or _
+                       CLN__STD.NTSCStr(dtbArticoR.Rows(0).Item("ar_confez2")).ToUpper <> CLN__STD.NTSCStr(dtbArtico.Rows(0).Item("ar_confez2")).ToUpper Or _
                        CLN__STD.NTSCStr(dtbArticoR.Rows(0).Item("ar_unmis2")).ToUpper <> CLN__STD.NTSCStr(dtbArtico.Rows(0).Item("ar_unmis2")).ToUpper Or _
                        CLN__STD.NTSCDec(dtbArticoR.Rows(0).Item("ar_qtacon2")) <> CLN__STD.NTSCDec(dtbArtico.Rows(0).Item("ar_qtacon2")) Or _
                        CLN__STD.NTSCDec(dtbArticoR.Rows(0).Item("ar_conver")) <> CLN__STD.NTSCDec(dtbArtico.Rows(0).Item("ar_conver")) Or _

@@ -205,8 +205,9 @@ Partial Public Class CLECSGCHI
 
         Finally
             ' Runs on every exit, including errors, so the caller's year/date check setting is put
-            ' back and stays off only while this header is built.
-            oCleBoll.bDisabilitaCheckAnnoData = bSavedSilent
+            ' back and stays off only while this header is built. There is nothing to put back when
+            ' the engine could not be created.
+            If oCleBoll IsNot Nothing Then oCleBoll.bDisabilitaCheckAnnoData = bSavedSilent
 
         End Try
 

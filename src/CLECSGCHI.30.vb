@@ -295,8 +295,8 @@ Partial Public Class CLECSGCHI
     End Function
 
     ''' <summary>
-    ''' Computes the price before the discounts, because the price can affect them. This function
-    ''' never sets its result to True.
+    ''' Computes the price before the discounts, because the price can affect them. True once the
+    ''' conditions are written.
     ''' </summary>
     Public Overridable Function SettaCondCommerciali(ByVal bSettaPrezzo As Boolean, ByVal bSettaSconti As Boolean, ByVal e As DataColumnChangeEventArgs) As Boolean
         ' Usa le condizioni commerciali con la nuova gestione:
@@ -334,6 +334,7 @@ Partial Public Class CLECSGCHI
             ' a second search, which would overwrite the discount output.
             If bSettaSconti Then SettaCondCommerciali_ScriviSconto(e, oCondCommerciali)
             If bSettaPrezzo Then SettaCondCommerciali_ScriviPrezzo(e, oCondCommerciali)
+            Return True
 
         Catch ex As Exception
             If GestErrorCallThrow() Then

@@ -65,8 +65,8 @@ Partial Public Class CLECSGCHI
                     End If
                 End If
 
-                If (NTSCDec(dsLeggiP.Tables("NNPREPAG").Rows(i).Item("nnp_qtaore")) - nOreRichieste > 0) _
-                    Or (NTSCDec(dsLeggiP.Tables("NNPREPAG").Rows(i).Item("nnp_valtick")) - nValoreRichiesto > 0) Then
+                If (NTSCStr(dsLeggiP.Tables("NNPREPAG").Rows(i).Item("nnp_fattantic")) <> "T" And NTSCDec(dsLeggiP.Tables("NNPREPAG").Rows(i).Item("nnp_qtaore")) - nOreRichieste > 0) _
+                    Or (NTSCStr(dsLeggiP.Tables("NNPREPAG").Rows(i).Item("nnp_fattantic")) = "T" And NTSCDec(dsLeggiP.Tables("NNPREPAG").Rows(i).Item("nnp_valtick")) - nValoreRichiesto > 0) Then
 
                     If NTSCStr(dsLeggiP.Tables("NNPREPAG").Rows(i).Item("nnp_assbloc")) = "S" Then
                         cApp = "Attenzione!" & vbCrLf & "L'ID prepagato '|" & NTSCStr(dsLeggiP.Tables("NNPREPAG").Rows(i).Item("nnp_numprep")) & "|' è stato sospeso." & vbCrLf & _

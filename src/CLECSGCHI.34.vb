@@ -17,8 +17,8 @@ Partial Public Class CLECSGCHI
 
 	''' <summary>
 	''' Runs the credit limit and unpaid items check for the account whose code is being set in
-	''' e.ProposedValue. Returns False when no code or account is found, when the check itself
-	''' returns False, or on a handled error.
+	''' e.ProposedValue. Returns False when no code or account is found, when the check cannot
+	''' start or itself returns False, or on a handled error.
 	''' </summary>
 	Public Overridable Function CheckFidoInsol(ByVal bAvvisa As Boolean, ByVal bShowForm As Boolean, ByVal e As System.Data.DataColumnChangeEventArgs) As Boolean
 
@@ -97,7 +97,7 @@ Partial Public Class CLECSGCHI
             AddHandler oCleGcst.RemoteEvent, AddressOf GestisciEventiEntityDcst
 
             If oCleGcst.Init(oApp, oScript, oCleComm, "", False, "", "") = False Then
-                Return True
+                Return False
             End If
 
             oCleGcst.oDcst = oDcst
@@ -231,7 +231,7 @@ Partial Public Class CLECSGCHI
 
             'Se in tabpecs è invalorizzato il di un addebito standard allora lo devo escludere dalla select
             'in modo da visualizzare all'utente un messaggio, ricambio non addebitato in quanto gratuito.
-            If NTSCStr(dtTabPecs.Rows(0).Item("tb_constaddfic")).Trim <> "" Then
+            If NTSCStr(dtTabPecs.Rows(0).Item("tb_constaddfic")).Replace(";", "").Trim <> "" Then
                 strSelect = strSelect & " AND ri_tipoadde IN ("
                 'Trasformo l'eventuale stringa in vettore di stringhe
                 strCosAdFat = NTSCStr(dtTabPecs.Rows(0).Item("tb_constaddfic"))

@@ -15,6 +15,7 @@ Public Class Avvio
 
     Public Sub New(Optional ByVal strDati As String = Nothing, Optional ByVal bInitExt As Boolean = True)
         Thread.CurrentThread.CurrentCulture = New CultureInfo("it-IT")
+        CultureInfo.DefaultThreadCurrentCulture = Thread.CurrentThread.CurrentCulture
         Dim strDir As String = AppDomain.CurrentDomain.BaseDirectory
         oApp = New CLE__APP With {.Ditta = "PROVA"}
         oApp.User.Nome = "test"

@@ -210,6 +210,16 @@ Public Class ChiamataTest
         r("xx_orachia") = "9,00"
         r("op_prior") = 2
         Assert.Equal(10.3D, NTSCDec(r("xx_orascad")))
+        ' 1,25 hours end with the half hour they fall in
+        a.oDb.Execute("UPDATE TABTSLA SET tb_ngioorealt = 1.25 WHERE tb_codtsla = 1;")
+        r = Nuova(a, Nothing)
+        r("op_datchia") = "02/03/2026"
+        r("xx_orachia") = "9,30"
+        Assert.True(Threading.Tasks.Task.Run(Sub() r("op_prior") = 2).Wait(10000))
+        Assert.Equal(11D, NTSCDec(r("xx_orascad")))
+        ' and again when the lead sets the contract (none here: the default SLA)
+        Assert.True(Threading.Tasks.Task.Run(Sub() r("op_codlead") = 1).Wait(10000))
+        Assert.Equal(11D, NTSCDec(r("xx_orascad")))
     End Sub
 
     <Fact>

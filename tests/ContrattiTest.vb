@@ -83,6 +83,9 @@ Public Class ContrattiTest
         Assert.Equal("S", r("nnp_fattantic"))
         Assert.Contains("NUOVOPREP:7|", a.Eventi)
         Assert.Contains("MSG_YESNO|Confermare l'ID prepagato proposto?", a.Eventi)
+        ' once its hours are used it is not proposed, whatever ticket value it holds
+        a = New Avvio(PACCHETTO & DODICI_ORE & "UPDATE NNPREPAG SET nnp_valtick = 100;")
+        Assert.Equal(0, Nuova(a, ds)("op_idprepag"))
     End Sub
 
     <Fact>

@@ -67,10 +67,12 @@ INSERT INTO MOVOFF (codditt, mo_tipork, mo_anno, mo_serie, mo_numord, mo_vers, m
     Public Sub AWholeCallQuoteMarksTheSparePartsOfEveryActivity()
         Dim ds As DataSet = Avvia("INSERT INTO ATTPREVC (codditt, ap_codattp, ap_codchia, ap_codlead, ap_codtchi, ap_codtaco, ap_oggetto) VALUES ('PROVA', 11, 1, 1, 1, 1, 'Verifica');
 INSERT INTO NNRICAMBI (codditt, ri_codrica, ri_codchia, ri_codattp, ri_codlead, ri_codart, ri_descr, ri_unmisfa, ri_tipoadde, ri_quantfa, ri_prezzofa, ri_valorefa)
-  VALUES ('PROVA', 21, 1, 11, 1, 'VALV', 'Valvola', 'nr', 'P', 1, 15, 15);")
+  VALUES ('PROVA', 21, 1, 11, 1, 'VALV', 'Valvola', 'nr', 'P', 1, 15, 15), ('PROVA', 22, 1, 11, 1, 'TOLTO', 'Articolo tolto', 'nr', 'P', 1, 5, 5);")
         Dim nAnno, lNumord, lVers As Integer, strSerie As String = ""
+        ' the part whose article is no longer in the master gives no quote line
         Assert.True(a.oCle.OffertaDaChiamata(0, nAnno, strSerie, lNumord, lVers), a.Testo())
-        Assert.Equal({"E", "E"}, (From r As DataRow In ds.Tables("NNRICAMBI").Rows Select NTSCStr(r("ri_conferm"))).ToArray)
+        Assert.Equal({"20", "21"}, a.Righe("SELECT mo_codrica FROM MOVOFF WHERE mo_codrica <> 0 ORDER BY mo_riga"))
+        Assert.Equal({"E", "E", "E"}, (From r As DataRow In ds.Tables("NNRICAMBI").Rows Select NTSCStr(r("ri_conferm"))).ToArray)
     End Sub
 
     <Fact>
@@ -127,12 +129,15 @@ INSERT INTO NNRICAMBI (codditt, ri_codrica, ri_codchia, ri_codattp, ri_codlead, 
 
     <Fact>
     Public Sub DeliveryNotesForGoodsReceivedAndReturnedCarryTheModelAndItsSerials()
-        Dim ds As DataSet = Avvia("INSERT INTO CLITIPB (codditt, ctp_conto, ctp_tipobf, ctp_codpaga) VALUES ('PROVA', 10001, 2, 8), ('PROVA', 10001, 3, 9);")
+        ' the account's notes are copied and its destination 2 has price list 5
+        Dim ds As DataSet = Avvia("INSERT INTO CLITIPB (codditt, ctp_conto, ctp_tipobf, ctp_codpaga) VALUES ('PROVA', 10001, 2, 8), ('PROVA', 10001, 3, 9);" &
+            "INSERT INTO SETTINGS (se_prog, se_sezione, se_sottosez, se_chiave, se_valore) VALUES ('BSVEBOLL', 'OPZIONI', '.', 'RiportaNote1CF', '1');" &
+            "UPDATE ANAGRA SET an_note = 'Citofono 3', an_destin = 2 WHERE an_conto = 10001; INSERT INTO DESTDIV (codditt, dd_conto, dd_coddest, dd_listino) VALUES ('PROVA', 10001, 2, 5);")
         Dim nAnno, lNumdoc As Integer, strSerie As String = ""
         For Each bReso As Boolean In {False, True}
             Dim strTipo As String = If(bReso, "B", "M")
             Assert.True(a.oCle.CreaDDTPerArrivoResoMat(nAnno, strSerie, lNumdoc, bReso), a.Testo())
-            Assert.Equal({"10001|" & If(bReso, "3|9", "2|8") & "|1"}, a.Righe("SELECT tm_conto, tm_tipobf, tm_codpaga, tm_codchia FROM TESTMAG WHERE tm_tipork = @p0 AND tm_anno = @p1 AND tm_numdoc = @p2", strTipo, nAnno, lNumdoc))
+            Assert.Equal({"10001|" & If(bReso, "3|9", "2|8") & "|1|Citofono 3|5"}, a.Righe("SELECT tm_conto, tm_tipobf, tm_codpaga, tm_codchia, tm_note, tm_listino FROM TESTMAG WHERE tm_tipork = @p0 AND tm_anno = @p1 AND tm_numdoc = @p2", strTipo, nAnno, lNumdoc))
             Assert.Equal({"1|CALD01|2|1|" & If(bReso, 6, 5)}, a.Righe("SELECT mm_riga, mm_codart, CAST(mm_quant AS INT), mm_magaz, mm_causale FROM MOVMAG WHERE mm_tipork = @p0 AND mm_numdoc = @p1", strTipo, lNumdoc))
             Assert.Equal({"1|1|M1", "1|2|M2"}, a.Righe("SELECT mma_riga, mma_rigaa, mma_matric FROM MOVMATR WHERE mma_tipork = @p0 AND mma_numdoc = @p1 ORDER BY mma_rigaa", strTipo, lNumdoc))
             Assert.True(a.oCle.SalvaChiamata(ds), a.Testo())
