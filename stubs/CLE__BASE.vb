@@ -18,8 +18,6 @@ Public Class CLE__BASE
     Public strActLogProg As String = ""
     Public strActLogNomOggLog As String = ""
     Public strActLogDesLog As String = ""
-    Protected nDbVersioneMaj As Integer = 0
-    Protected nDbVersioneMin As Integer = 0
 
     Public Event RemoteEvent(ByVal sender As Object, ByRef e As NTSEventArgs)
 
@@ -38,9 +36,8 @@ Public Class CLE__BASE
         Return True
     End Function
 
+    ''' <summary>The database here is built from schema.sql, so there is no version to check.</summary>
     Public Sub SetDbVersionNeeded(ByVal nMaj As Integer, ByVal nMin As Integer)
-        nDbVersioneMaj = nMaj
-        nDbVersioneMin = nMin
     End Sub
 
     ''' <summary>The modules licensed to the company: there is no licence server here, so none is.</summary>
