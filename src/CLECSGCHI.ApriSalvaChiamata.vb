@@ -62,11 +62,11 @@ Partial Public Class CLECSGCHI
     End Sub
     Public Overridable Sub RicambiAfterColUpdate_ri_codart(ByVal sender As Object, ByVal e As DataColumnChangeEventArgs)
         Try
-            Dim strDescr As String = "", dr As DataTable
-            dr = New DataTable
-            If oCldGchi.ValCodiceDb(e.ProposedValue.ToString, strDittaCorrente, "ARTICO", "S", strDescr, dr) AndAlso Not dr Is Nothing AndAlso dr.Rows.Count > 0 Then
+            Dim strDescr As String = "", dttArtico As DataTable
+            dttArtico = New DataTable
+            If oCldGchi.ValCodiceDb(e.ProposedValue.ToString, strDittaCorrente, "ARTICO", "S", strDescr, dttArtico) AndAlso Not dttArtico Is Nothing AndAlso dttArtico.Rows.Count > 0 Then
                 ' Articles with ar_gestmatr "S" always get quantity 1.
-                If NTSCStr(dr.Rows(0).Item("ar_gestmatr")) = "S" Then e.Row.Item("ri_quant") = 1
+                If NTSCStr(dttArtico.Rows(0).Item("ar_gestmatr")) = "S" Then e.Row.Item("ri_quant") = 1
             End If
         Catch Err As System.Exception
             If GestErrorCallThrow() Then Throw New NTSException(GestError(Err, Me, , oApp.InfoError))
@@ -116,19 +116,19 @@ Partial Public Class CLECSGCHI
         End Try
     End Sub
     Public Overridable Sub ChimatBeforeColUpdate_cm_codart(ByVal sender As Object, ByVal e As DataColumnChangeEventArgs)
-        Dim strSQL As String = ""
+        Dim strDescr As String = ""
         Try
             If NTSCStr(e.ProposedValue) = "" Then
                 e.ProposedValue = ""
                 e.Row.Item("xx_codart") = ""
             Else
-                If Not oCldGchi.ValCodiceDb(e.ProposedValue.ToString, strDittaCorrente, "ARTICO", "S", strSQL) Then
+                If Not oCldGchi.ValCodiceDb(e.ProposedValue.ToString, strDittaCorrente, "ARTICO", "S", strDescr) Then
                     ' An unknown article is rejected by putting back the current value, and the
                     ' user is told.
                     e.ProposedValue = e.Row(e.Column.ColumnName)
                     ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129465786337479860, "Articolo inesistente")))
                 Else
-                    e.Row.Item("xx_codart") = strSQL
+                    e.Row.Item("xx_codart") = strDescr
                 End If
             End If
         Catch Err As System.Exception

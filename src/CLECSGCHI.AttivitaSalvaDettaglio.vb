@@ -3,7 +3,6 @@ Option Explicit On
 
 Imports System
 Imports System.Data
-Imports NativeSql
 Imports System.Data.SqlClient
 Imports System.Data.SqlTypes
 Imports System.Net.Mail
@@ -249,16 +248,16 @@ Partial Public Class CLECSGCHI
 
 
     Public Overridable Function AttivitdTestPreSalva() As Boolean
-        Dim dtPrevc As DataTable
+        Dim dtAttivit As DataTable
 
         Try
             ' Only added or modified detail lines stamp the user and time on the header. Deleting
             ' a line alone does not.
             If dsShared.Tables("ATTIVITD").Select("", "", DataViewRowState.Added Or DataViewRowState.ModifiedCurrent).Length > 0 Then
-                dtPrevc = dsShared.Tables("ATTIVIT")
-                dtPrevc.Rows(0).Item("ap_opnome") = oApp.User.Nome
-                dtPrevc.Rows(0).Item("ap_ultagg") = Now()
-                dtPrevc = Nothing
+                dtAttivit = dsShared.Tables("ATTIVIT")
+                dtAttivit.Rows(0).Item("ap_opnome") = oApp.User.Nome
+                dtAttivit.Rows(0).Item("ap_ultagg") = Now()
+                dtAttivit = Nothing
             End If
             Return True
         Catch Exc As Exception
@@ -314,8 +313,8 @@ Partial Public Class CLECSGCHI
         Dim strTipo As String
         Dim lListino As Integer
         Dim lConto As Integer
-        Dim lSconto As Integer
-        Dim lCodforn As Integer = 0
+        Dim lContoCosti As Integer
+        Dim lCoddestCosti As Integer = 0
         Dim lCoddest As Integer = 0
         Dim dsFornit As System.Data.DataSet = Nothing
 
@@ -326,7 +325,7 @@ Partial Public Class CLECSGCHI
             If NTSCInt(dsShared.Tables("ATTIVIT").Rows(0).Item("ap_codattp")) = 0 Then Return True
 
             ' The type stays "G" unless the operator in ap_opinc resolves to an ORGANIG row. In
-            ' that case it becomes "P", the ORGANIG tb_codforn replaces lSconto, and lCodforn is
+            ' that case it becomes "P", the ORGANIG tb_codforn replaces lContoCosti, and lCoddestCosti is
             ' reset to 0.
             strTipo = "G"
 
@@ -339,15 +338,15 @@ Partial Public Class CLECSGCHI
                     And oCldGchi.ValCodiceDb(NTSCStr(dsShared.Tables("NNCHIAM").Rows(0).Item("op_codlead")), strDittaCorrente, "LEADS", "N", , dtLead) Then
                     lListino = NTSCInt(dtLead.Rows(0).Item("LE_LISTINO"))
                     lConto = NTSCInt(dtLead.Rows(0).Item("LE_CONTO"))
-                    lSconto = NTSCInt(dtLead.Rows(0).Item("LE_CONTO"))
+                    lContoCosti = NTSCInt(dtLead.Rows(0).Item("LE_CONTO"))
                     lCoddest = NTSCInt(dtLead.Rows(0).Item("le_coddest"))
-                    lCodforn = NTSCInt(dtLead.Rows(0).Item("le_coddest"))
+                    lCoddestCosti = NTSCInt(dtLead.Rows(0).Item("le_coddest"))
                 End If
                 If NTSCInt(drK(0).Item("ap_opinc")) <> 0 Then
                     oCldGchi.GetCodFornFromTabcage(strDittaCorrente, NTSCInt(drK(0).Item("ap_opinc")), dsFornit)
                     If dsFornit.Tables("ORGANIG").Rows.Count > 0 Then
-                        lSconto = NTSCInt(dsFornit.Tables("ORGANIG").Rows(0).Item("tb_codforn"))
-                        lCodforn = 0
+                        lContoCosti = NTSCInt(dsFornit.Tables("ORGANIG").Rows(0).Item("tb_codforn"))
+                        lCoddestCosti = 0
                         strTipo = "P"
                     End If
                 End If
@@ -356,37 +355,37 @@ Partial Public Class CLECSGCHI
                 With dtTabtchi.Rows(0)
                     AttivitdInserisci_Calcolo(NTSCStr(.Item("tb_tipoaddeo")), _
                                                     NTSCStr(.Item("tb_codarto")), _
-                                                    1, lConto, lSconto, strTipo, lListino, dtTabtchi.Rows(0), NTSCInt(drK(0).Item("ap_opinc")), lCoddest, lCodforn)
+                                                    1, lConto, lContoCosti, strTipo, lListino, dtTabtchi.Rows(0), NTSCInt(drK(0).Item("ap_opinc")), lCoddest, lCoddestCosti)
                     AttivitdInserisci_Calcolo(NTSCStr(.Item("tb_tipoaddek")), _
                                                     NTSCStr(.Item("tb_codartk")), _
-                                                    2, lConto, lSconto, strTipo, lListino, dtTabtchi.Rows(0), 0, lCoddest, lCodforn)
+                                                    2, lConto, lContoCosti, strTipo, lListino, dtTabtchi.Rows(0), 0, lCoddest, lCoddestCosti)
                     AttivitdInserisci_Calcolo(NTSCStr(.Item("tb_tipoaddec")), _
                                                  NTSCStr(.Item("tb_codartc")), _
-                                                3, lConto, lSconto, strTipo, lListino, dtTabtchi.Rows(0), 0, lCoddest, lCodforn)
+                                                3, lConto, lContoCosti, strTipo, lListino, dtTabtchi.Rows(0), 0, lCoddest, lCoddestCosti)
                     AttivitdInserisci_Calcolo(NTSCStr(.Item("tb_tipoaddev")), _
                                                  NTSCStr(.Item("tb_codartv")), _
-                                                4, lConto, lSconto, strTipo, lListino, dtTabtchi.Rows(0), 0, lCoddest, lCodforn)
+                                                4, lConto, lContoCosti, strTipo, lListino, dtTabtchi.Rows(0), 0, lCoddest, lCoddestCosti)
                     AttivitdInserisci_Calcolo(NTSCStr(.Item("tb_tipoaddeh")), _
                                                  NTSCStr(.Item("tb_codarth")), _
-                               5, lConto, lSconto, strTipo, lListino, dtTabtchi.Rows(0), 0, lCoddest, lCodforn)
+                               5, lConto, lContoCosti, strTipo, lListino, dtTabtchi.Rows(0), 0, lCoddest, lCoddestCosti)
                     AttivitdInserisci_Calcolo(NTSCStr(.Item("tb_tipoaddep")), _
                                                  NTSCStr(.Item("tb_codartp")), _
-                                6, lConto, lSconto, strTipo, lListino, dtTabtchi.Rows(0), 0, lCoddest, lCodforn)
+                                6, lConto, lContoCosti, strTipo, lListino, dtTabtchi.Rows(0), 0, lCoddest, lCoddestCosti)
                     AttivitdInserisci_Calcolo(NTSCStr(.Item("tb_tipoaddet")), _
                                                  NTSCStr(.Item("tb_codartt")), _
-                                7, lConto, lSconto, strTipo, lListino, dtTabtchi.Rows(0), 0, lCoddest, lCodforn)
+                                7, lConto, lContoCosti, strTipo, lListino, dtTabtchi.Rows(0), 0, lCoddest, lCoddestCosti)
                     AttivitdInserisci_Calcolo(NTSCStr(.Item("tb_tipoaddef")), _
                                                  NTSCStr(.Item("tb_codartf")), _
-                                8, lConto, lSconto, strTipo, lListino, dtTabtchi.Rows(0), 0, lCoddest, lCodforn)
+                                8, lConto, lContoCosti, strTipo, lListino, dtTabtchi.Rows(0), 0, lCoddest, lCoddestCosti)
                     AttivitdInserisci_Calcolo(NTSCStr(.Item("tb_tipoaddeb")), _
                                                  NTSCStr(.Item("tb_codartb")), _
-                                9, lConto, lSconto, strTipo, lListino, dtTabtchi.Rows(0), 0, lCoddest, lCodforn)
+                                9, lConto, lContoCosti, strTipo, lListino, dtTabtchi.Rows(0), 0, lCoddest, lCoddestCosti)
                     AttivitdInserisci_Calcolo(NTSCStr(.Item("tb_tipoaddea")), _
                                                  NTSCStr(.Item("tb_codarta")), _
-                               10, lConto, lSconto, strTipo, lListino, dtTabtchi.Rows(0), 0, lCoddest, lCodforn)
+                               10, lConto, lContoCosti, strTipo, lListino, dtTabtchi.Rows(0), 0, lCoddest, lCoddestCosti)
                     AttivitdInserisci_Calcolo(NTSCStr(.Item("tb_tipoadded")), _
                                                  NTSCStr(.Item("tb_codartd")), _
-                               11, lConto, lSconto, strTipo, lListino, dtTabtchi.Rows(0), 0, lCoddest, lCodforn)
+                               11, lConto, lContoCosti, strTipo, lListino, dtTabtchi.Rows(0), 0, lCoddest, lCoddestCosti)
 
 
                 End With

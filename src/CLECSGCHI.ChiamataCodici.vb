@@ -15,7 +15,7 @@ Partial Public Class CLECSGCHI
     ''' </summary>
     Public Overridable Sub BeforeColUpdate_op_codlead(ByVal sender As Object, ByVal e As DataColumnChangeEventArgs)
         Dim strErr As String
-        Dim lDsTemp As New DataTable
+        Dim dttTemp As New DataTable
         Dim strRagSoc As String = ""
 
         Try
@@ -25,7 +25,7 @@ Partial Public Class CLECSGCHI
                 e.Row("xx_codlead") = ""
                 Exit Sub
             Else
-                If Not oCldGchi.ValCodiceDb(e.ProposedValue.ToString, strDittaCorrente, "LEADS", "N", "", lDsTemp) Then
+                If Not oCldGchi.ValCodiceDb(e.ProposedValue.ToString, strDittaCorrente, "LEADS", "N", "", dttTemp) Then
                     ' Setting ProposedValue back to the row's current value cancels the edit
                     ' without an exception, so the column keeps its old code.
                     e.ProposedValue = e.Row(e.Column.ColumnName)
@@ -51,27 +51,27 @@ Partial Public Class CLECSGCHI
 
             ' Rows(0) holds the lead found by ValCodiceDb above, so this must stay after the
             ' existence check.
-            e.Row("op_conto") = NTSCInt(lDsTemp.Rows(0)("le_conto"))
-            e.Row("op_coddest") = NTSCInt(lDsTemp.Rows(0)("le_coddest"))
+            e.Row("op_conto") = NTSCInt(dttTemp.Rows(0)("le_conto"))
+            e.Row("op_coddest") = NTSCInt(dttTemp.Rows(0)("le_coddest"))
 
             ' Name, city and address are joined with line breaks, skipping blanks. For example,
             ' "Rossi", "Milano" and an empty address give "Rossi" & vbCrLf & "Milano".
-            If NTSCStr(lDsTemp.Rows(0)("le_descr1")).Trim <> "" Then
-                strRagSoc = NTSCStr(lDsTemp.Rows(0)("le_descr1")).Trim
+            If NTSCStr(dttTemp.Rows(0)("le_descr1")).Trim <> "" Then
+                strRagSoc = NTSCStr(dttTemp.Rows(0)("le_descr1")).Trim
             End If
 
-            If NTSCStr(lDsTemp.Rows(0)("le_citta")).Trim <> "" Then
+            If NTSCStr(dttTemp.Rows(0)("le_citta")).Trim <> "" Then
                 If strRagSoc.Trim <> "" Then
                     strRagSoc = strRagSoc & vbCrLf
                 End If
-                strRagSoc = strRagSoc & NTSCStr(lDsTemp.Rows(0)("le_citta")).Trim
+                strRagSoc = strRagSoc & NTSCStr(dttTemp.Rows(0)("le_citta")).Trim
             End If
 
-            If NTSCStr(lDsTemp.Rows(0)("le_indir")).Trim <> "" Then
+            If NTSCStr(dttTemp.Rows(0)("le_indir")).Trim <> "" Then
                 If strRagSoc.Trim <> "" Then
                     strRagSoc = strRagSoc & vbCrLf
                 End If
-                strRagSoc = strRagSoc & NTSCStr(lDsTemp.Rows(0)("le_indir")).Trim
+                strRagSoc = strRagSoc & NTSCStr(dttTemp.Rows(0)("le_indir")).Trim
             End If
 
             ' If all three parts are blank, xx_codlead keeps its previous text rather than being
@@ -80,8 +80,8 @@ Partial Public Class CLECSGCHI
                 e.Row("xx_codlead") = strRagSoc
             End If
 
-            lDsTemp.Clear()
-            lDsTemp.Dispose()
+            dttTemp.Clear()
+            dttTemp.Dispose()
 
             'Parte relativa al controllo di FIDO/INSOLUTO
             If strEditMode = "I" And NTSCInt(e.ProposedValue) <> 0 And bContrFidoInsolChiam Then
@@ -93,9 +93,9 @@ Partial Public Class CLECSGCHI
             ' changes op_contofat. With no billing account found, it is set to 0 and "".
             If strEditMode = "I" Then
                 'Parte relativa al Conto di Fatturazione
-                If Me.oCldGchi.RitornaContoFatturazione(Me.strDittaCorrente, NTSCInt(e.ProposedValue), lDsTemp) = True Then
-                    e.Row("op_contofat") = NTSCInt(lDsTemp.Rows(0)("Contofat"))
-                    e.Row("xx_contofat") = NTSCStr(lDsTemp.Rows(0)("Descontofat"))
+                If Me.oCldGchi.RitornaContoFatturazione(Me.strDittaCorrente, NTSCInt(e.ProposedValue), dttTemp) = True Then
+                    e.Row("op_contofat") = NTSCInt(dttTemp.Rows(0)("Contofat"))
+                    e.Row("xx_contofat") = NTSCStr(dttTemp.Rows(0)("Descontofat"))
                 Else
                     e.Row("op_contofat") = 0
                     e.Row("xx_contofat") = ""
@@ -107,15 +107,15 @@ Partial Public Class CLECSGCHI
             ' or sent as a remote event.
             strErr = GestError(ex, Me, "", oApp.InfoError, oApp.ErrorLogFile, True)
         Finally
-            lDsTemp.Clear()
-            lDsTemp.Dispose()
+            dttTemp.Clear()
+            dttTemp.Dispose()
         End Try
 
     End Sub
 
     'Controllo lookup della decode organizzazione sul primo form
     Public Overridable Sub BeforeColUpdate_op_opricc(ByVal sender As Object, ByVal e As System.Data.DataColumnChangeEventArgs)
-        Dim lDsTemp As New DataTable
+        Dim dttTemp As New DataTable
         Try
 
             If NTSCInt(e.ProposedValue) = 0 Then
@@ -124,7 +124,7 @@ Partial Public Class CLECSGCHI
                 e.Row("xx_opricc") = ""
                 Exit Sub
             Else
-                If Not oCldGchi.ValCodiceDb(e.ProposedValue.ToString, strDittaCorrente, "ORGANIG", "N", "", lDsTemp) Then
+                If Not oCldGchi.ValCodiceDb(e.ProposedValue.ToString, strDittaCorrente, "ORGANIG", "N", "", dttTemp) Then
                     e.ProposedValue = e.Row(e.Column.ColumnName)
                     ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129465492051796161, "Codice organizzazione inesistente")))
                     Exit Sub
@@ -133,7 +133,7 @@ Partial Public Class CLECSGCHI
 
             ' This field accepts only organisation members with no lead; op_respcl needs the
             ' opposite. Both give the same "inesistente" message.
-            If NTSCInt(lDsTemp.Rows(0)("og_codlead")) <> 0 Then
+            If NTSCInt(dttTemp.Rows(0)("og_codlead")) <> 0 Then
                 e.ProposedValue = e.Row(e.Column.ColumnName)
                 ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129658263775505544, "Codice organizzazione inesistente")))
                 Exit Sub
@@ -141,7 +141,7 @@ Partial Public Class CLECSGCHI
 
             ' Joined with one space, so an empty og_descont2 leaves a trailing blank, e.g.
             ' "Bianchi ".
-            e.Row("xx_opricc") = NTSCStr(lDsTemp.Rows(0)("og_descont")) & " " & NTSCStr(lDsTemp.Rows(0)("og_descont2"))
+            e.Row("xx_opricc") = NTSCStr(dttTemp.Rows(0)("og_descont")) & " " & NTSCStr(dttTemp.Rows(0)("og_descont2"))
 
         Catch ex As Exception
             ' GestErrorCallThrow decides whether the caller gets an NTSException or a remote
@@ -156,14 +156,14 @@ Partial Public Class CLECSGCHI
 
     'Controllo lookup della decode organizzazione sul primo form
     Public Overridable Sub BeforeColUpdate_op_respcl(ByVal sender As Object, ByVal e As System.Data.DataColumnChangeEventArgs)
-        Dim lDsTemp As New DataTable
+        Dim dttTemp As New DataTable
         Try
             If NTSCInt(e.ProposedValue) = 0 Then
                 e.ProposedValue = 0
                 e.Row("xx_respcl") = ""
                 Exit Sub
             Else
-                If Not oCldGchi.ValCodiceDb(e.ProposedValue.ToString, strDittaCorrente, "ORGANIG", "N", "", lDsTemp) Then
+                If Not oCldGchi.ValCodiceDb(e.ProposedValue.ToString, strDittaCorrente, "ORGANIG", "N", "", dttTemp) Then
                     e.ProposedValue = e.Row(e.Column.ColumnName)
                     ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129465524265177640, "Codice organizzazione inesistente")))
                     Exit Sub
@@ -171,13 +171,13 @@ Partial Public Class CLECSGCHI
             End If
 
             ' Only organisation members linked to a lead (og_codlead not 0) are accepted here.
-            If NTSCInt(lDsTemp.Rows(0)("og_codlead")) = 0 Then
+            If NTSCInt(dttTemp.Rows(0)("og_codlead")) = 0 Then
                 e.ProposedValue = e.Row(e.Column.ColumnName)
                 ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129658262279689108, "Codice organizzazione inesistente")))
                 Exit Sub
             End If
 
-            e.Row("xx_respcl") = NTSCStr(lDsTemp.Rows(0)("og_descont")) & " " & NTSCStr(lDsTemp.Rows(0)("og_descont2"))
+            e.Row("xx_respcl") = NTSCStr(dttTemp.Rows(0)("og_descont")) & " " & NTSCStr(dttTemp.Rows(0)("og_descont2"))
 
         Catch ex As Exception
             If GestErrorCallThrow() Then
@@ -190,14 +190,14 @@ Partial Public Class CLECSGCHI
 
     'Controllo lookup della decode organizzazione sul primo form
     Public Overridable Sub BeforeColUpdate_op_opresp(ByVal sender As Object, ByVal e As System.Data.DataColumnChangeEventArgs)
-        Dim lDsTemp As New DataTable
+        Dim dttTemp As New DataTable
         Try
             If NTSCInt(e.ProposedValue) = 0 Then
                 e.ProposedValue = 0
                 e.Row("xx_opresp") = ""
                 Exit Sub
             Else
-                If Not oCldGchi.ValCodiceDb(e.ProposedValue.ToString, strDittaCorrente, "ORGANIG", "N", "", lDsTemp) Then
+                If Not oCldGchi.ValCodiceDb(e.ProposedValue.ToString, strDittaCorrente, "ORGANIG", "N", "", dttTemp) Then
                     e.ProposedValue = e.Row(e.Column.ColumnName)
                     ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129465494317402068, "Codice organizzazione inesistente")))
                     Exit Sub
@@ -206,7 +206,7 @@ Partial Public Class CLECSGCHI
 
             ' Unlike op_opricc and op_respcl, any organisation member is accepted, whatever its
             ' og_codlead.
-            e.Row("xx_opresp") = NTSCStr(lDsTemp.Rows(0)("og_descont")) & " " & NTSCStr(lDsTemp.Rows(0)("og_descont2"))
+            e.Row("xx_opresp") = NTSCStr(dttTemp.Rows(0)("og_descont")) & " " & NTSCStr(dttTemp.Rows(0)("og_descont2"))
 
         Catch ex As Exception
             If GestErrorCallThrow() Then
@@ -219,21 +219,21 @@ Partial Public Class CLECSGCHI
 
     'Controllo lookup della decode organizzazione sul primo form
     Public Overridable Sub BeforeColUpdate_op_opinc(ByVal sender As Object, ByVal e As System.Data.DataColumnChangeEventArgs)
-        Dim lDsTemp As New DataTable
+        Dim dttTemp As New DataTable
         Try
             If NTSCInt(e.ProposedValue) = 0 Then
                 e.ProposedValue = 0
                 e.Row("xx_opinc") = ""
                 Exit Sub
             Else
-                If Not oCldGchi.ValCodiceDb(e.ProposedValue.ToString, strDittaCorrente, "ORGANIG", "N", "", lDsTemp) Then
+                If Not oCldGchi.ValCodiceDb(e.ProposedValue.ToString, strDittaCorrente, "ORGANIG", "N", "", dttTemp) Then
                     e.ProposedValue = e.Row(e.Column.ColumnName)
                     ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129465517068522365, "Codice organizzazione inesistente")))
                     Exit Sub
                 End If
             End If
 
-            e.Row("xx_opinc") = NTSCStr(lDsTemp.Rows(0)("og_descont")) & " " & NTSCStr(lDsTemp.Rows(0)("og_descont2"))
+            e.Row("xx_opinc") = NTSCStr(dttTemp.Rows(0)("og_descont")) & " " & NTSCStr(dttTemp.Rows(0)("og_descont2"))
 
         Catch ex As Exception
             If GestErrorCallThrow() Then
@@ -274,7 +274,7 @@ Partial Public Class CLECSGCHI
 
     'Controllo lookup della decode Articoli sul primo form
     Public Overridable Sub BeforeColUpdate_op_codart(ByVal sender As Object, ByVal e As System.Data.DataColumnChangeEventArgs)
-        Dim lDstemp As New DataTable
+        Dim dttTemp As New DataTable
         Dim strTemp As String = ""
 
         Try
@@ -284,10 +284,10 @@ Partial Public Class CLECSGCHI
                 Exit Sub
             End If
 
-            If oCldGchi.ValCodiceDb(e.ProposedValue.ToString, strDittaCorrente, "ARTICO", "S", strTemp, lDstemp) Then
+            If oCldGchi.ValCodiceDb(e.ProposedValue.ToString, strDittaCorrente, "ARTICO", "S", strTemp, dttTemp) Then
                 ' A True result with an empty table is still treated as an unknown article.
-                If Not lDstemp Is Nothing AndAlso lDstemp.Rows.Count > 0 Then
-                    e.Row("xx_codart") = lDstemp.Rows(0)("ar_descr")
+                If Not dttTemp Is Nothing AndAlso dttTemp.Rows.Count > 0 Then
+                    e.Row("xx_codart") = dttTemp.Rows(0)("ar_descr")
                 Else
                     e.ProposedValue = e.Row(e.Column.ColumnName)
                     ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129465498165395702, "Articolo inesistente")))

@@ -17,20 +17,20 @@ Partial Public Class CLECSGCHI
     ''' </summary>
     Public Overridable Function SalvaChiamata_CompilaPriana2_ConOrigine_B(ByVal nCodcaca As Integer, ByVal nCodesco As Integer, ByVal lContocli As Integer, _
                                       ByVal dtrAttcd As DataRow, ByVal dtrAttconsc As DataRow, ByVal dtrConDare As DataRow, ByVal dtrConAvere As DataRow, ByRef ds As DataSet) As Boolean
-        Dim nRetStd As Integer = 0
+        Dim nProgr As Integer = 0
         Try
             Dim PRIANA2 As DataRow
             Dim PRIANA2CtrPar As DataRow
 
             'Inserimento PRIANA2 - Record a Debito
             'Legge Prima Nota Numeratore Analitica e aggiorna Numeratori
-            nRetStd = oCldGchi.LegNuma(strDittaCorrente, "PX", " ", 0, True)
-            oCldGchi.AggNuma(strDittaCorrente, "PX", " ", 0, nRetStd, False, False, "", Nothing)
+            nProgr = oCldGchi.LegNuma(strDittaCorrente, "PX", " ", 0, True)
+            oCldGchi.AggNuma(strDittaCorrente, "PX", " ", 0, nProgr, False, False, "", Nothing)
             ds.Tables("PRIANA2").Rows.Add(ds.Tables("PRIANA2").NewRow)
             ' Rows.Add appends, so the last row is the one just added.
             PRIANA2 = ds.Tables("PRIANA2").Rows(ds.Tables("PRIANA2").Rows.Count - 1)
             PRIANA2("codditt") = strDittaCorrente
-            PRIANA2("pa2_progr") = nRetStd
+            PRIANA2("pa2_progr") = nProgr
             PRIANA2("pa2_origine") = "B"
             PRIANA2("pa2_codcaca") = nCodcaca
             PRIANA2("pa2_escomp") = nCodesco
@@ -166,9 +166,9 @@ Partial Public Class CLECSGCHI
             End If
 
             'Se lo status è chiuso e non è stata indicata la data di chiusura, dà errore
-            Dim strNote As String = NTSCStr(ds.Tables("NNCHIAM").Rows(0).Item("op_status"))
+            Dim strStatus As String = NTSCStr(ds.Tables("NNCHIAM").Rows(0).Item("op_status"))
             ' Statuses "C" and "Z" both count as closed and both need a closing date.
-            If strNote = "C" OrElse strNote = "Z" _
+            If strStatus = "C" OrElse strStatus = "Z" _
             Then
                 If NTSCStr(ds.Tables("NNCHIAM").Rows(0).Item("op_datchiu")) = "" Then
                     strMsg = "Attenzione!" & vbCrLf & "Se lo status della chiamata è '|" & DecodificaStatus(NTSCStr(ds.Tables("NNCHIAM").Rows(0).Item("op_status"))) & "|'" & vbCrLf & _
@@ -278,7 +278,7 @@ Partial Public Class CLECSGCHI
         Dim a_Prepagato_Rimanente As Decimal
         Dim a_Quantita_Usata As Decimal
         Dim rows() As DataRow
-        Dim lnRighe As Integer
+        Dim lCodattc As Integer
 
         Dim evMsg As NTSEventArgs = Nothing
         Dim dtbAttivita As New DataTable
@@ -300,7 +300,7 @@ Partial Public Class CLECSGCHI
                 nTickAcq = 0
                 nTickUsati = 0
                 'cerca attività eseguita -> ac_codattc
-                lnRighe = 0
+                lCodattc = 0
                 rowsAttivita = dsShared.Tables("ATTCONSC").Select("ac_idprepag = " & NTSCStr(v("ac_idprepag")))
                 For Each d As DataRow In rowsAttivita
                     rows = dsShared.Tables("ATTCONSCD").Select("acd_tipoadde = 'R' AND acd_codattc = " & NTSCStr(d("ac_codattc")))
@@ -309,10 +309,10 @@ Partial Public Class CLECSGCHI
                         ' nTickUsati, over all 'R' lines of every linked activity.
                         nTickAcq += NTSCDec(drt("acd_quantfa"))
                         nTickUsati += NTSCDec(drt("acd_valorefa"))
-                        ' lnRighe keeps the first activity, in table order, whose running totals
+                        ' lCodattc keeps the first activity, in table order, whose running totals
                         ' are nonzero; the warning names that number.
-                        If (nTickAcq <> 0 Or nTickUsati <> 0) And lnRighe = 0 Then
-                            lnRighe = NTSCInt(d("ac_codattc"))
+                        If (nTickAcq <> 0 Or nTickUsati <> 0) And lCodattc = 0 Then
+                            lCodattc = NTSCInt(d("ac_codattc"))
                         End If
                     Next
                 Next
@@ -385,7 +385,7 @@ Partial Public Class CLECSGCHI
 
                         messaggio_prepagato = messaggio_prepagato & NTSCStr(IIf(nnp_fattantic = "T", "Sono stati indicati valori",
                                                            "Sono state indicate quantità")) &
-                                        " nell'Attività eseguita n. '|" & NTSCStr(lnRighe) & "|'." & vbCrLf &
+                                        " nell'Attività eseguita n. '|" & NTSCStr(lCodattc) & "|'." & vbCrLf &
                                         "Confermare ugualmente?"
 
                         evMsg = New NTSEventArgs("MSG_YESNO", oApp.Tr(Me, 129640075619553402,

@@ -9,7 +9,7 @@ Partial Public Class CLECSGCHI
 
     Public Overridable Sub AttivitdInserisci_Calcolo(ByVal strTipo As String, ByVal strCodArt As String, ByVal lRiga As Integer, ByVal lConto As Integer, ByVal lConto1 As Integer, ByVal strTipoVal As String, ByVal nListinoLead As Integer, ByVal dtrTchi As DataRow, ByVal nOpinc As Integer, ByVal lCoddest As Integer, ByVal lCoddest1 As Integer)
 
-        Dim dsTempTabtass As DataSet = Nothing
+        Dim dsArtico As DataSet = Nothing
         Dim dCosUni As Decimal = 0
         Dim dPrez As Decimal = 0
         Dim dCostoUniOperaio As Decimal = 0
@@ -33,27 +33,27 @@ Partial Public Class CLECSGCHI
 
                 If strCodArt <> " " Then
 
-                    oCldGchi.GetArticoFaseConcova(strDittaCorrente, strCodArt, dsTempTabtass)
+                    oCldGchi.GetArticoFaseConcova(strDittaCorrente, strCodArt, dsArtico)
                     ' With no ARTICO row, phase 0, account 0 and an empty unit are still passed to
                     ' the lookups.
-                    If dsTempTabtass.Tables("ARTICO").Rows.Count > 0 Then
+                    If dsArtico.Tables("ARTICO").Rows.Count > 0 Then
                         ' IIf evaluates both branches, so ar_ultfase is read even when phases are
                         ' off; the phase is 0 whenever ar_gesfasi is "N".
-                        nFase = CLN__STD.NTSCInt(IIf(CLN__STD.NTSCStr(dsTempTabtass.Tables("ARTICO").Rows(0).Item("ar_gesfasi")) = "N", 0, CLN__STD.NTSCInt(dsTempTabtass.Tables("ARTICO").Rows(0).Item("ar_ultfase"))))
+                        nFase = CLN__STD.NTSCInt(IIf(CLN__STD.NTSCStr(dsArtico.Tables("ARTICO").Rows(0).Item("ar_gesfasi")) = "N", 0, CLN__STD.NTSCInt(dsArtico.Tables("ARTICO").Rows(0).Item("ar_ultfase"))))
                         ' An empty tb_concova leaves the account at 0 instead of converting an
                         ' empty string.
-                        If CLN__STD.NTSCStr(dsTempTabtass.Tables("ARTICO").Rows(0).Item("tb_concova")) <> "" Then
-                            lConcova = CLN__STD.NTSCInt(dsTempTabtass.Tables("ARTICO").Rows(0).Item("tb_concova"))
+                        If CLN__STD.NTSCStr(dsArtico.Tables("ARTICO").Rows(0).Item("tb_concova")) <> "" Then
+                            lConcova = CLN__STD.NTSCInt(dsArtico.Tables("ARTICO").Rows(0).Item("tb_concova"))
                         End If
-                        strUnmis = CLN__STD.NTSCStr(dsTempTabtass.Tables("ARTICO").Rows(0).Item("ar_unmis"))
+                        strUnmis = CLN__STD.NTSCStr(dsArtico.Tables("ARTICO").Rows(0).Item("ar_unmis"))
                     End If
 
                     ' The cost lookup uses lConto1/lCoddest1 and the caller's value type. The
                     ' price lookup below uses lConto/lCoddest, type "P", the lead's price list and
                     ' the unit of measure. Both are dated Now.
-                    Dim oCommercialeTempTabtass As NTSCondCommerciali = IstanziaNTSCondCommerciali()
-                    oCommercialeTempTabtass.bCalcolaPrezzo = True
-                    With oCommercialeTempTabtass
+                    Dim oCondComm As NTSCondCommerciali = IstanziaNTSCondCommerciali()
+                    oCondComm.bCalcolaPrezzo = True
+                    With oCondComm
                         .Input.strDitta = strDittaCorrente
                         .Input.strCodart = strCodArt
                         .Input.lConto = lConto1
@@ -63,8 +63,8 @@ Partial Public Class CLECSGCHI
                         .Input.bConspromo = True
                         .Input.dtDatdoc = Now
                     End With
-                    CType(oCleComm, CLELBMENU).CercaCondCommerciali(oCommercialeTempTabtass)
-                    dCosUni = oCommercialeTempTabtass.OutputPrezzo.dPrezzo
+                    CType(oCleComm, CLELBMENU).CercaCondCommerciali(oCondComm)
+                    dCosUni = oCondComm.OutputPrezzo.dPrezzo
 
                     ' Verifico se è presente un contratto prepagato e se risulta già fatturato.
                     If CLN__STD.NTSCInt(dsShared.Tables("NNCHIAM").Rows(0).Item("op_idprepag")) > 0 Then
@@ -83,9 +83,9 @@ Partial Public Class CLECSGCHI
                         ' The object still holds the cost lookup's inputs (lConto1, lCoddest1,
                         ' strTipoVal), so it is cleared before the price lookup. bCalcolaPrezzo is
                         ' set again after clearing rather than relied on to survive it.
-                        oCommercialeTempTabtass.SvuotaDati()
-                        oCommercialeTempTabtass.bCalcolaPrezzo = True
-                        With oCommercialeTempTabtass
+                        oCondComm.SvuotaDati()
+                        oCondComm.bCalcolaPrezzo = True
+                        With oCondComm
                             .Input.strDitta = strDittaCorrente
                             .Input.strCodart = strCodArt
                             .Input.lConto = lConto
@@ -97,8 +97,8 @@ Partial Public Class CLECSGCHI
                             .Input.nListino = nListinoLead
                             .Input.strUnmis = strUnmis
                         End With
-                        CType(oCleComm, CLELBMENU).CercaCondCommerciali(oCommercialeTempTabtass)
-                        dPrez = oCommercialeTempTabtass.OutputPrezzo.dPrezzo
+                        CType(oCleComm, CLELBMENU).CercaCondCommerciali(oCondComm)
+                        dPrez = oCondComm.OutputPrezzo.dPrezzo
                     End If
                 End If
 
@@ -240,7 +240,7 @@ Partial Public Class CLECSGCHI
         Dim lNumDoc As Integer
         Dim tmpFind As String = ""
         Dim dsTempTabtaco As DataSet = Nothing
-        Dim dsTempTabtchi As New DataTable
+        Dim dttTabtchi As New DataTable
         Dim tmpRows As DataRow() = Nothing
 
         Try
@@ -260,7 +260,6 @@ Partial Public Class CLECSGCHI
                 ' Time as zero-padded "HH,MM", e.g. 9:05 becomes "09,05".
                 .Item("xx_oraesec") = Right("00" & CLN__STD.NTSCStr(Hour(Now)), 2) & "," & Right("00" & CLN__STD.NTSCStr(Minute(Now)), 2)
 
-                'SetPlanFields ATTPREVC
                 If ds.Tables("ATTPREVC").Select("ap_codattp = " & CLN__STD.NTSCInt(dsShared.Tables("ATTIVIT").Rows(0)("ap_codattp"))).Length > 0 Then
 
                     tmpRows = ds.Tables("ATTPREVC").Select("ap_codattp = " & CLN__STD.NTSCInt(dsShared.Tables("ATTIVIT").Rows(0)("ap_codattp")))
@@ -291,12 +290,12 @@ Partial Public Class CLECSGCHI
 
                     ' AndAlso keeps ValCodiceDb from running when the call has no call type
                     ' (op_codtchi 0 or less).
-                    If CLN__STD.NTSCInt(ds.Tables("NNCHIAM").Rows(0).Item("op_codtchi")) > 0 AndAlso oCldGchi.ValCodiceDb(CLN__STD.NTSCStr(ds.Tables("NNCHIAM").Rows(0).Item("op_codtchi")), strDittaCorrente, "TABTCHI", "N", "", dsTempTabtchi, "", "", "") AndAlso Not dsTempTabtchi Is Nothing AndAlso dsTempTabtchi.Rows.Count > 0 Then
-                        .Item("ac_codtaco") = CLN__STD.NTSCStr(dsTempTabtchi.Rows(0).Item("tb_apcodtaco"))
+                    If CLN__STD.NTSCInt(ds.Tables("NNCHIAM").Rows(0).Item("op_codtchi")) > 0 AndAlso oCldGchi.ValCodiceDb(CLN__STD.NTSCStr(ds.Tables("NNCHIAM").Rows(0).Item("op_codtchi")), strDittaCorrente, "TABTCHI", "N", "", dttTabtchi, "", "", "") AndAlso Not dttTabtchi Is Nothing AndAlso dttTabtchi.Rows.Count > 0 Then
+                        .Item("ac_codtaco") = CLN__STD.NTSCStr(dttTabtchi.Rows(0).Item("tb_apcodtaco"))
 
                         ' A blank call-type subject falls back to the call's own subject.
-                        If Trim(CLN__STD.NTSCStr(dsTempTabtchi.Rows(0).Item("tb_apoggetto"))) <> "" Then
-                            .Item("ac_oggetto") = CLN__STD.NTSCStr(dsTempTabtchi.Rows(0).Item("tb_apoggetto"))
+                        If Trim(CLN__STD.NTSCStr(dttTabtchi.Rows(0).Item("tb_apoggetto"))) <> "" Then
+                            .Item("ac_oggetto") = CLN__STD.NTSCStr(dttTabtchi.Rows(0).Item("tb_apoggetto"))
                         Else
                             .Item("ac_oggetto") = CLN__STD.NTSCStr(ds.Tables("NNCHIAM").Rows(0).Item("op_oggetto"))
                         End If
@@ -334,7 +333,6 @@ Partial Public Class CLECSGCHI
     ''' </summary>
     Public Overridable Function RicambiApri(ByRef dsGchi As DataSet) As Boolean
 
-        Dim dtrNewRow As DataRow
         Dim i As Integer
         Try
 
@@ -343,8 +341,7 @@ Partial Public Class CLECSGCHI
 
             Dim tmpRows As DataRow() = dsGchi.Tables("NNRICAMBI").Select("ri_codattp = " & dsGchi.Tables("ATTIVIT").Rows(0).Item("ap_codattp").ToString)
             For i = 0 To tmpRows.Length - 1
-                dtrNewRow = tmpRows(i)
-                dsGchi.Tables("RICAMBI").ImportRow(dtrNewRow)
+                dsGchi.Tables("RICAMBI").ImportRow(tmpRows(i))
             Next
 
             ' Imported rows keep their original row state; accepting marks them unchanged so they

@@ -13,27 +13,27 @@ Partial Public Class CLECSGCHI
 	''' be seeded.
 	''' </summary>
 	Public Overridable Sub AttivitdBeforeColUpdate_xx_quant(ByVal sender As Object, ByVal e As System.Data.DataColumnChangeEventArgs)
-		Dim wok As Boolean = True
-		Dim ErrMess As String = ""
+		Dim bOk As Boolean = True
+		Dim strQtaFormattata As String = ""
 		Dim MsgTextBox As String = ""
 		Try
 			
 			If NTSCStr(e.Row("apd_tiporiga")) = "O" Then
 				
-				ErrMess = NTSCStr(Format(e.ProposedValue, oApp.FormatQta))
+				strQtaFormattata = NTSCStr(Format(e.ProposedValue, oApp.FormatQta))
 				
 				' The last three characters of the formatted quantity are read as minutes times
 				' ten. "450" passes as 45 minutes, "600" fails as over 59, and "455" fails because
 				' the last digit is not 0.
-				Dim minuti As Integer = NTSCInt(Right(ErrMess, 3))
+				Dim minuti As Integer = NTSCInt(Right(strQtaFormattata, 3))
 				If minuti >= 0 And minuti <= 590 Then
-					If Right(ErrMess, 1) <> "0" Then
-						wok = False
+					If Right(strQtaFormattata, 1) <> "0" Then
+						bOk = False
 					End If
 				Else
-					wok = False
+					bOk = False
 				End If
-				If wok Then
+				If bOk Then
 					' apd_quant gets the converted value, not the typed one. The value below is
 					' calculated from apd_quant.
 					e.Row("apd_quant") = ConvOra60Ora100(NTSCDec(e.ProposedValue), oApp.NDecSuTempiDiba)
@@ -60,15 +60,15 @@ Partial Public Class CLECSGCHI
 			' The billing quantity is seeded only while it is still zero, so a billing quantity
 			' already entered is never overwritten.
 			If NTSCDec(e.ProposedValue) <> 0 And NTSCDec(e.Row("apd_quantfa")) = 0 Then
-				Dim ltipoadde As String = NTSCStr(e.Row("apd_tipoadde"))
-				If ltipoadde = "P" OrElse ltipoadde = "Q" Then
+				Dim strTipoadde As String = NTSCStr(e.Row("apd_tipoadde"))
+				If strTipoadde = "P" OrElse strTipoadde = "Q" Then
 					' This method never writes apd_quantfa. The product on the next line depends
 					' on whatever updates it when xx_quantfa is set.
 					e.Row("xx_quantfa") = NTSCDec(e.ProposedValue)
 					' In the P and Q modes the billing value is rounded to TrovaNdec(0) decimals.
 					' In the R mode it is not rounded.
 					e.Row("apd_valorefa") = ArrDbl(NTSCDec(e.Row("apd_quantfa")) * NTSCDec(e.Row("apd_prezzofa")), oCldGchi.TrovaNdec(0))
-				ElseIf ltipoadde = "R" Then
+				ElseIf strTipoadde = "R" Then
 					' This reads the first row of NNCHIAM, so that table must hold at least one
 					' row. Any non-empty nnp_fattantic copies the quantity, and only "S" leaves
 					' the billing value as it was.
@@ -107,8 +107,8 @@ Partial Public Class CLECSGCHI
 	''' writes apd_quantfa and always recalculates apd_valorefa without rounding.
 	''' </summary>
 	Public Overridable Sub AttivitdBeforeColUpdate_xx_quantfa(ByVal sender As Object, ByVal e As System.Data.DataColumnChangeEventArgs)
-		Dim wok As Boolean = True
-		Dim ErrMess As String = ""
+		Dim bOk As Boolean = True
+		Dim strQtaFormattata As String = ""
 		Dim MsgTextBox As String = ""
 
 
@@ -116,17 +116,17 @@ Try
 			
 			If NTSCStr(e.Row("apd_tiporiga")) = "O" Then
 				
-				ErrMess = NTSCStr(Format(e.ProposedValue, oApp.FormatQta))
+				strQtaFormattata = NTSCStr(Format(e.ProposedValue, oApp.FormatQta))
 				
-				Dim minuti As Integer = NTSCInt(Right(ErrMess, 3))
+				Dim minuti As Integer = NTSCInt(Right(strQtaFormattata, 3))
 				If minuti >= 0 And minuti <= 590 Then
-					If Right(ErrMess, 1) <> "0" Then
-						wok = False
+					If Right(strQtaFormattata, 1) <> "0" Then
+						bOk = False
 					End If
 				Else
-					wok = False
+					bOk = False
 				End If
-				If wok Then
+				If bOk Then
 					e.Row("apd_quantfa") = ConvOra60Ora100(NTSCDec(e.ProposedValue), oApp.NDecSuTempiDiba)
 				Else
 					ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 130441165478980298, "Attenzione!" & ControlChars.CrLf & _
@@ -181,24 +181,24 @@ Try
     ''' same seeding of the billing quantity.
     ''' </summary>
     Public Overridable Sub AttivitdBeforeColUpdate_xxx_quant(ByVal sender As Object, ByVal e As System.Data.DataColumnChangeEventArgs)
-        Dim wok As Boolean = True
-        Dim ErrMess As String = ""
+        Dim bOk As Boolean = True
+        Dim strQtaFormattata As String = ""
         Dim MsgTextBox As String = ""
         Try
 
             If NTSCStr(e.Row("acd_tiporiga")) = "O" Then
 
-                ErrMess = NTSCStr(Format(e.ProposedValue, oApp.FormatQta))
+                strQtaFormattata = NTSCStr(Format(e.ProposedValue, oApp.FormatQta))
 
-                Dim minuti As Integer = NTSCInt(Right(ErrMess, 3))
+                Dim minuti As Integer = NTSCInt(Right(strQtaFormattata, 3))
                 If minuti >= 0 And minuti <= 590 Then
-                    If Right(ErrMess, 1) <> "0" Then
-                        wok = False
+                    If Right(strQtaFormattata, 1) <> "0" Then
+                        bOk = False
                     End If
                 Else
-                    wok = False
+                    bOk = False
                 End If
-                If wok Then
+                If bOk Then
                     e.Row("acd_quant") = ConvOra60Ora100(NTSCDec(e.ProposedValue), oApp.NDecSuTempiDiba)
                 Else
                     MsgTextBox = "Attenzione!" & ControlChars.CrLf & _
@@ -218,11 +218,11 @@ Try
 
             ' As on the apd_ side, the billing quantity is only filled while acd_quantfa is zero.
             If NTSCDec(e.ProposedValue) <> 0 And NTSCDec(e.Row("acd_quantfa")) = 0 Then
-                Dim ltipoadde As String = NTSCStr(e.Row("acd_tipoadde"))
-                If ltipoadde = "P" OrElse ltipoadde = "Q" Then
+                Dim strTipoadde As String = NTSCStr(e.Row("acd_tipoadde"))
+                If strTipoadde = "P" OrElse strTipoadde = "Q" Then
                     e.Row("xxx_quantfa") = NTSCDec(e.ProposedValue)
                     e.Row("acd_valorefa") = ArrDbl(NTSCDec(e.Row("acd_quantfa")) * NTSCDec(e.Row("acd_prezzofa")), oCldGchi.TrovaNdec(0))
-                ElseIf ltipoadde = "R" Then
+                ElseIf strTipoadde = "R" Then
                     ' NNCHIAM must have a row here as well. nnp_fattantic controls the copy of the
                     ' quantity and the recalculation of the value separately.
                     If NTSCStr(dsShared.Tables("NNCHIAM").Rows(0).Item("nnp_fattantic")) <> "" Then
@@ -257,8 +257,8 @@ Try
     ''' handlers, but the warning text is different.
     ''' </summary>
     Public Overridable Sub AttivitdBeforeColUpdate_xxx_quantfa(ByVal sender As Object, ByVal e As System.Data.DataColumnChangeEventArgs)
-        Dim wok As Boolean = True
-        Dim ErrMess As String = ""
+        Dim bOk As Boolean = True
+        Dim strQtaFormattata As String = ""
         Dim MsgTextBox As String = ""
 
 
@@ -266,17 +266,17 @@ Try
 
             If NTSCStr(e.Row("acd_tiporiga")) = "O" Then
 
-                ErrMess = NTSCStr(Format(e.ProposedValue, oApp.FormatQta))
+                strQtaFormattata = NTSCStr(Format(e.ProposedValue, oApp.FormatQta))
 
-                Dim minuti As Integer = NTSCInt(Right(ErrMess, 3))
+                Dim minuti As Integer = NTSCInt(Right(strQtaFormattata, 3))
                 If minuti >= 0 And minuti <= 590 Then
-                    If Right(ErrMess, 1) <> "0" Then
-                        wok = False
+                    If Right(strQtaFormattata, 1) <> "0" Then
+                        bOk = False
                     End If
                 Else
-                    wok = False
+                    bOk = False
                 End If
-                If wok Then
+                If bOk Then
                     e.Row("acd_quantfa") = ConvOra60Ora100(NTSCDec(e.ProposedValue), oApp.NDecSuTempiDiba)
                 Else
                     MsgTextBox = "Attenzione!" & ControlChars.CrLf & _

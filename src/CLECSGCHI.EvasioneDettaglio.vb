@@ -17,7 +17,7 @@ Partial Public Class CLECSGCHI
     ''' </summary>
     Public Overridable Sub AttivitBeforeColUpdate_ap_flevas(ByVal sender As Object, ByVal e As DataColumnChangeEventArgs)
         Dim r As DataRow
-        Dim rNNak As DataRow
+        Dim dtrCons As DataRow
         Dim k As Integer = 0
         Dim iAttcons As Integer = 0
         Dim FiltroDs As New DataSet
@@ -124,11 +124,11 @@ Partial Public Class CLECSGCHI
                 End If
                 ' The filter is built from the numeric ac_codattc. It must run before the reset
                 ' below sets that code to 0.
-                For Each rNNak In dsShared.Tables("ATTCONSC").Select("ac_codattc = " & dsShared.Tables("ATTIVIT").Rows(0).Item("ac_codattc").ToString)
-                    rNNak.Delete()
+                For Each dtrCons In dsShared.Tables("ATTCONSC").Select("ac_codattc = " & dsShared.Tables("ATTIVIT").Rows(0).Item("ac_codattc").ToString)
+                    dtrCons.Delete()
                 Next
-                For Each rNNak In dsShared.Tables("ATTCONSCD").Select("acd_codattc = " & dsShared.Tables("ATTIVIT").Rows(0).Item("ac_codattc").ToString)
-                    rNNak.Delete()
+                For Each dtrCons In dsShared.Tables("ATTCONSCD").Select("acd_codattc = " & dsShared.Tables("ATTIVIT").Rows(0).Item("ac_codattc").ToString)
+                    dtrCons.Delete()
                 Next
                 With dsShared.Tables("ATTIVIT").Rows(0)
                     .Item("ac_codattc") = 0

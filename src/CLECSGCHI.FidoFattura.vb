@@ -139,37 +139,37 @@ Partial Public Class CLECSGCHI
     ''' come back exactly as passed.
     ''' </summary>
     Public Overridable Function DesTipork(ByVal strTiporkIn As String) As String
-        Dim strTipork As String = strTiporkIn
+        Dim strDescr As String = strTiporkIn
         ' The return value is set before the Try, so if an error is caught the caller still gets
         ' the input back.
         DesTipork = strTiporkIn
 
         Try
             Select Case strTiporkIn.ToUpper
-                Case "A" : strTipork = "Fattura Imm. emessa"
-                Case "B" : strTipork = "DDT emesso"
-                Case "C" : strTipork = "Corrispettivo emesso"
-                Case "E" : strTipork = "Nota di Addeb. emessa"
-                Case "F" : strTipork = "Ric.Fiscale Emessa"
-                Case "I" : strTipork = "Riemissione Ric.Fiscali"
-                Case "J" : strTipork = "Nota Accr. ricevuta"
-                Case "L" : strTipork = "Fattura Imm. ricevuta"
-                Case "M" : strTipork = "DDT ricevuto"
-                Case "N" : strTipork = "Nota Accr. emessa"
-                Case "S" : strTipork = "Fatt.Ric.Fisc. Emessa"
-                Case "T" : strTipork = "Carico da produzione"
-                Case "W" : strTipork = "Nota di prelievo"
-                Case "Z" : strTipork = "Bolla di mov. interna"
-                Case "R" : strTipork = "Impegno cliente"
-                Case "O" : strTipork = "Ordine fornitore"
-                Case "H" : strTipork = "Ordine di produzione"
-                Case "X" : strTipork = "Impegno Trasferimento"
-                Case "Q" : strTipork = "Preventivo"
-                Case "#" : strTipork = "Impegno di commessa"
-                Case "V" : strTipork = "Impegno cliente aperto"
-                Case "$" : strTipork = "Ordine fornitore aperto"
+                Case "A" : strDescr = "Fattura Imm. emessa"
+                Case "B" : strDescr = "DDT emesso"
+                Case "C" : strDescr = "Corrispettivo emesso"
+                Case "E" : strDescr = "Nota di Addeb. emessa"
+                Case "F" : strDescr = "Ric.Fiscale Emessa"
+                Case "I" : strDescr = "Riemissione Ric.Fiscali"
+                Case "J" : strDescr = "Nota Accr. ricevuta"
+                Case "L" : strDescr = "Fattura Imm. ricevuta"
+                Case "M" : strDescr = "DDT ricevuto"
+                Case "N" : strDescr = "Nota Accr. emessa"
+                Case "S" : strDescr = "Fatt.Ric.Fisc. Emessa"
+                Case "T" : strDescr = "Carico da produzione"
+                Case "W" : strDescr = "Nota di prelievo"
+                Case "Z" : strDescr = "Bolla di mov. interna"
+                Case "R" : strDescr = "Impegno cliente"
+                Case "O" : strDescr = "Ordine fornitore"
+                Case "H" : strDescr = "Ordine di produzione"
+                Case "X" : strDescr = "Impegno Trasferimento"
+                Case "Q" : strDescr = "Preventivo"
+                Case "#" : strDescr = "Impegno di commessa"
+                Case "V" : strDescr = "Impegno cliente aperto"
+                Case "$" : strDescr = "Ordine fornitore aperto"
             End Select
-            DesTipork = strTipork
+            DesTipork = strDescr
         Catch ex As Exception
             If GestErrorCallThrow() Then
                 Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
@@ -186,7 +186,7 @@ Partial Public Class CLECSGCHI
     ''' </summary>
     Public Overridable Function TestPreGeneraFattura(ByRef bReso As Boolean, ByRef bAttivit As Boolean, ByRef bRicambi As Boolean) As Boolean
         Dim dsOff As New DataSet
-        Dim strArticoli() As String
+        Dim strTipiAdde() As String
         Dim strSelect As String = ""
         Dim dtTabPecs As New DataTable
         Dim strCosAdFat As String
@@ -237,11 +237,11 @@ Partial Public Class CLECSGCHI
                 strCosAdFat = NTSCStr(dtTabPecs.Rows(0).Item("tb_constaddfic"))
                 ' Empty entries between separators are skipped. For example, "A;B;" yields
                 ' "ri_fatturato = 'N' AND ri_scamat = 'S' AND ri_tipoadde IN ('A', 'B') ".
-                strArticoli = strCosAdFat.Split(";"c)
-                For Each strArt As String In strArticoli
-                    If strArt.Trim = "" Then Continue For
+                strTipiAdde = strCosAdFat.Split(";"c)
+                For Each strTipoAdde As String In strTipiAdde
+                    If strTipoAdde.Trim = "" Then Continue For
 
-                    strSelect = strSelect & CStrSQL(strArt) & ", "
+                    strSelect = strSelect & CStrSQL(strTipoAdde) & ", "
                 Next
 
                 ' Drops the trailing ", " left by the loop and closes the IN list.

@@ -35,13 +35,13 @@ Partial Public Class CLECSGCHI
 		Dim nPagame As Integer
 		Dim nTcontro As Integer
 		Dim nTmagazz As Integer
-		Dim nTransaz As Integer
+		Dim nContoca As Integer
 		Dim nVett1 As Integer
 		Dim nVett2 As Integer
 		Dim strBanc1 As String
 		Dim strBanc2 As String
 		Dim strBuon As String = ""
-		Dim strComman As String
+		Dim strUbicaz As String
 		Dim strErrore As String = ""
 		Dim strPorto As String
 		Dim dblScont As Decimal
@@ -50,7 +50,7 @@ Partial Public Class CLECSGCHI
 		Dim dstUbicaz As DataSet = Nothing
 		Dim dstUbicazDestinaz As DataSet = Nothing
 		Dim evnNuof As NTSEventArgs = Nothing
-		Dim lNuNote As String = ""
+		Dim strNote As String = ""
 		Dim bRiportaNote1CF As Boolean
 		Dim bRiportaNote2CF As Boolean
 		Dim bUsaMagStockArticolo As Boolean
@@ -227,9 +227,9 @@ Partial Public Class CLECSGCHI
 			nCodbanc = NTSCInt(dttTabcata.Rows(0).Item("an_codbanc"))
 
 			'Riporto le note sul cliente se lo prevede il customer service.
-			If bRiportaNote1CF And Trim(NTSCStr(dttTabcata.Rows(0).Item("an_note"))) <> "" Then lNuNote = NTSCStr(dttTabcata.Rows(0).Item("an_note"))
+			If bRiportaNote1CF And Trim(NTSCStr(dttTabcata.Rows(0).Item("an_note"))) <> "" Then strNote = NTSCStr(dttTabcata.Rows(0).Item("an_note"))
 			' When both options are enabled, the second note replaces the first.
-			If bRiportaNote2CF And Trim(NTSCStr(dttTabcata.Rows(0).Item("an_note2"))) <> "" Then lNuNote = NTSCStr(dttTabcata.Rows(0).Item("an_note2"))
+			If bRiportaNote2CF And Trim(NTSCStr(dttTabcata.Rows(0).Item("an_note2"))) <> "" Then strNote = NTSCStr(dttTabcata.Rows(0).Item("an_note2"))
 
 			'se trovo una destinazione diversa ricerco i vettori e gli agenti associati 
 			If nCodDest > 0 Then
@@ -329,7 +329,7 @@ Partial Public Class CLECSGCHI
 				.Item("et_codagen2") = nAgente2
 
 				'Se la relativa opzione prevede il riporto delle note sul cliente allora le riporto.
-				.Item("et_note") = lNuNote
+				.Item("et_note") = strNote
 
 				.Item("et_codcena") = NTSCInt(Me.dsShared.Tables("NNCHIAM").Rows(0).Item("op_codcena"))
 				.Item("et_commeca") = NTSCInt(Me.dsShared.Tables("NNCHIAM").Rows(0).Item("op_commeca"))
@@ -374,8 +374,7 @@ Partial Public Class CLECSGCHI
 				If bUsaMagStockArticolo And Not NTSCInt(dttArtico.Rows(0).Item("ar_magstock")) = 0 AndAlso _
 					oCldGchi.ValCodiceDb(NTSCStr(dttArtico.Rows(0).Item("ar_magstock")), strDittaCorrente, "TABMAGA", "N", "", Nothing, "", "", "") = True Then nMagazz = NTSCInt(dttArtico.Rows(0).Item("ar_magstock"))
 
-				nTransaz = 0
-				nTransaz = NTSCInt(aRrisu(I).Item("RI_CONTOCA"))
+				nContoca = NTSCInt(aRrisu(I).Item("RI_CONTOCA"))
 
 				' With module bit 128 on, the counter-entry comes from the row itself. Otherwise
 				' it is derived from the bill type, article and agent.
@@ -385,21 +384,21 @@ Partial Public Class CLECSGCHI
 					RitornaContropartitaCentro(nCodgrup, NTSCStr(aRrisu(I).Item("RI_CODART")), nAgcontrop, "#", NTSCInt(aRrisu(I).Item("RI_CONTROP")), nControp)
 				End If
 				'carico l'ubicazione dell'articolo 
-				strComman = " "
+				strUbicaz = " "
 				If NTSCStr(dttArtico.Rows(0).Item("ar_gesubic")) = "S" Then
 					'Controllo l'ubicazione nel magazzino associato all'articolo.
 					'Se non la trovo controllo quella presente sull'articolo.
 					oCldGchi.GetUbicazFromArtmaga(strDittaCorrente, NTSCStr(aRrisu(I).Item("ri_codart")), nMagazz, dstUbicazDestinaz)
 
 					If dstUbicazDestinaz.Tables("ARTMAGA").Rows.Count > 0 Then
-						If NTSCStr(dstUbicazDestinaz.Tables("ARTMAGA").Rows(0).Item("am_ubicaz")) <> "" Then strComman = NTSCStr(dstUbicazDestinaz.Tables("ARTMAGA").Rows(0).Item("am_ubicaz"))
+						If NTSCStr(dstUbicazDestinaz.Tables("ARTMAGA").Rows(0).Item("am_ubicaz")) <> "" Then strUbicaz = NTSCStr(dstUbicazDestinaz.Tables("ARTMAGA").Rows(0).Item("am_ubicaz"))
 					End If
-					If Trim(strComman) = "" Then
-						If NTSCStr(dttArtico.Rows(0).Item("ar_ubicaz")) <> "" Then strComman = NTSCStr(dttArtico.Rows(0).Item("ar_ubicaz"))
+					If Trim(strUbicaz) = "" Then
+						If NTSCStr(dttArtico.Rows(0).Item("ar_ubicaz")) <> "" Then strUbicaz = NTSCStr(dttArtico.Rows(0).Item("ar_ubicaz"))
 					End If
 					' The location is never left as an empty string; a single space stands for no
 					' location.
-					If strComman = "" Then strComman = " "
+					If strUbicaz = "" Then strUbicaz = " "
 				End If
 
 				If Not oCleGsor.AggiungiRigaCorpo(False, NTSCStr(aRrisu(I).Item("ri_codart")), NTSCInt(IIf(NTSCStr(dttArtico.Rows(0).Item("ar_gesfasi")) = "N", 0, NTSCInt(dttArtico.Rows(0).Item("ar_ultfase")))), 0, nCausale, nMagazz) Then
@@ -437,7 +436,7 @@ Partial Public Class CLECSGCHI
 					.Item("ec_commeca") = NTSCInt(dsShared.Tables("NNCHIAM").Rows(0).Item("op_commeca"))
 					.Item("ec_valore") = NTSCDec(aRrisu(I).Item("ri_valore"))
 
-					.Item("ec_contocontr") = nTransaz
+					.Item("ec_contocontr") = nContoca
 
 					' The row's analytic centre wins over the call's. If both are 0, the field is
 					' left as set when the line was added.
@@ -450,7 +449,7 @@ Partial Public Class CLECSGCHI
 					.Item("ec_flkit") = NTSCStr(dttArtico.Rows(0).Item("ar_tipokit"))
 					' An empty serial number is stored as a single space.
 					.Item("ec_matric") = IIf(NTSCStr(aRrisu(I).Item("ri_matric")) = "", " ", NTSCStr(aRrisu(I).Item("ri_matric"))).ToString
-					.Item("ec_ubicaz") = strComman
+					.Item("ec_ubicaz") = strUbicaz
 					.Item("ec_ultagg") = NTSCDate(strNuofData)
 				End With
 

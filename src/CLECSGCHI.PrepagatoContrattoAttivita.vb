@@ -12,7 +12,7 @@ Partial Public Class CLECSGCHI
 
     Overridable Sub BeforeColUpdate_op_idprepag(ByVal sender As Object, ByVal e As System.Data.DataColumnChangeEventArgs)
 
-        Dim strAssBlocNNP As String = ""
+        Dim strMsg As String = ""
         Dim dsTmp As DataSet = Nothing
 
         Try
@@ -45,21 +45,21 @@ Partial Public Class CLECSGCHI
                     ' therefore accepted with a warning and not rejected.
                     e.Row("nnp_fattantic") = dsTmp.Tables.Item("NNPREPAG").Rows(0).Item("nnp_fattantic")
                     If NTSCStr(dsTmp.Tables.Item("NNPREPAG").Rows(0).Item("nnp_assbloc")) = "S" Then
-                        strAssBlocNNP = "Attenzione!" & vbNewLine & "Il prepagato selezionato risulta essere bloccato"
+                        strMsg = "Attenzione!" & vbNewLine & "Il prepagato selezionato risulta essere bloccato"
                         ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, _
                                                                       130080980139341934, _
-                                                                      strAssBlocNNP)))
+                                                                      strMsg)))
 
                         Exit Sub
                     End If
                 Else
                     ' An unknown ID is reset to zero, and its nnp_fattantic is cleared.
-                    strAssBlocNNP = "Attenzione!" & vbNewLine & "Il prepagato indicato risulta essere inesistente"
+                    strMsg = "Attenzione!" & vbNewLine & "Il prepagato indicato risulta essere inesistente"
                     e.ProposedValue = 0
                     e.Row("nnp_fattantic") = ""
                     ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, _
                                                                       130080979739026872, _
-                                                                      strAssBlocNNP)))
+                                                                      strMsg)))
                     Exit Sub
                 End If
 

@@ -8,14 +8,14 @@ Partial Public Class CLECSGCHI
     Public Overridable Function PropostaPrepagato(ByVal e As System.Data.DataColumnChangeEventArgs) As Boolean
         Dim dtP As New DataTable
         Dim nOreRichieste As Decimal
-        Dim curConto As Integer
+        Dim lConto As Integer
         Dim bTrovatoAltriPrepagati As Boolean
         Dim nNuovoPrep As Integer
         Dim dsLeggiP As DataSet = Nothing
         Dim dsA As DataSet = Nothing
         Dim NewEvent As NTSEventArgs = Nothing
         Dim i As Integer
-        Dim codDest As Integer
+        Dim lCoddest As Integer
         Dim cApp As String = ""
 
         Try
@@ -29,20 +29,20 @@ Partial Public Class CLECSGCHI
             If NTSCInt(e.Row.Item("op_codlead")) = 0 Or NTSCInt(e.Row.Item("op_idprepag")) <> 0 Or NTSCStr(e.Row.Item("op_status")) = "C" Or NTSCStr(e.Row.Item("op_status")) = "Z" Then
                 Return False
             End If
-            curConto = 0
-            codDest = 0
+            lConto = 0
+            lCoddest = 0
 
             ' Account and destination are read from the first row of the shared call table, not
             ' from the edited row.
-            curConto = NTSCInt(dsShared.Tables("NNCHIAM").Rows(0).Item("op_conto"))
-            codDest = NTSCInt(dsShared.Tables("NNCHIAM").Rows(0).Item("op_coddest"))
+            lConto = NTSCInt(dsShared.Tables("NNCHIAM").Rows(0).Item("op_conto"))
+            lCoddest = NTSCInt(dsShared.Tables("NNCHIAM").Rows(0).Item("op_coddest"))
 
-            If curConto = 0 Then
+            If lConto = 0 Then
                 Return False
             End If
             nNuovoPrep = 0
             bTrovatoAltriPrepagati = False
-            oCldGchi.PropostaPrepagato(strDittaCorrente, curConto, NTSCStr(e.Row.Item("op_datchia")), bConsideraCoddestPerPrepag, codDest, dsLeggiP)
+            oCldGchi.PropostaPrepagato(strDittaCorrente, lConto, NTSCStr(e.Row.Item("op_datchia")), bConsideraCoddestPerPrepag, lCoddest, dsLeggiP)
 
             For i = 0 To dsLeggiP.Tables("NNPREPAG").Rows.Count - 1
                 nOreRichieste = 0

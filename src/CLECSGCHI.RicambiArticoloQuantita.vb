@@ -30,10 +30,10 @@ Partial Public Class CLECSGCHI
     ''' are rewritten here, so article-derived fields always follow the latest valid code.
     ''' </summary>
     Public Overridable Sub RicambiBeforeColUpdate_ri_codart(ByVal sender As Object, ByVal e As DataColumnChangeEventArgs)
-        Dim sWhere As String = ""
+        Dim strDescr As String = ""
         Dim dTestArt As New DataTable
         Dim sMsg As String = ""
-        Dim dQuantificaG As New DataTable
+        Dim dttTabcove As New DataTable
         Try
             ' Codes are stored upper case, so every lookup and comparison below sees the
             ' uppercased value.
@@ -52,7 +52,7 @@ Partial Public Class CLECSGCHI
 
             ' An unknown code puts back the column's current value, so the change is rejected
             ' rather than stored.
-            If Not oCldGchi.ValCodiceDb(e.ProposedValue.ToString, strDittaCorrente, "ARTICO", "S", sWhere, dTestArt, "", "", "") Then
+            If Not oCldGchi.ValCodiceDb(e.ProposedValue.ToString, strDittaCorrente, "ARTICO", "S", strDescr, dTestArt, "", "", "") Then
                 e.ProposedValue = e.Row.Item(e.Column.ColumnName)
                 Me.ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129479386431327772, "Articolo inesistente")))
                 Exit Sub
@@ -123,8 +123,7 @@ Partial Public Class CLECSGCHI
                     End If
             End Select
 
-            ' sWhere is the text returned by the ARTICO lookup above.
-            e.Row.Item("ri_descr") = sWhere
+            e.Row.Item("ri_descr") = strDescr
 
             If NTSCStr(dTestArt.Rows(0).Item("ar_desint")) = "" Then
                 ' A blank internal description is stored as a single space, not as an empty
@@ -197,8 +196,8 @@ Partial Public Class CLECSGCHI
             ' RI_CONTOCA is taken from tb_concova of the article's ar_contros entry. If that entry
             ' is zero or not found, the line keeps its value.
             If NTSCInt(dTestArt.Rows(0).Item("ar_contros")) <> 0 And oCldGchi.ValCodiceDb(NTSCStr(dTestArt.Rows(0).Item("ar_contros")), _
-                                  strDittaCorrente, "TABCOVE", "N", "", dQuantificaG, "", "", "") Then
-                e.Row.Item("RI_CONTOCA") = dQuantificaG.Rows(0).Item("tb_concova")
+                                  strDittaCorrente, "TABCOVE", "N", "", dttTabcove, "", "", "") Then
+                e.Row.Item("RI_CONTOCA") = dttTabcove.Rows(0).Item("tb_concova")
             End If
 
 
@@ -223,14 +222,14 @@ Partial Public Class CLECSGCHI
     ''' e.ProposedValue.
     ''' </summary>
     Public Overridable Sub RicambiBeforeColUpdate_ri_quant(ByVal sender As Object, ByVal e As DataColumnChangeEventArgs)
-        Dim dQuantificaG As New DataTable
+        Dim dttArtico As New DataTable
         Dim nPerQta As Decimal
         Dim sMsg As String = ""
         Try
-            If NTSCStr(e.Row.Item("ri_codart")) <> "" AndAlso oCldGchi.ValCodiceDb(NTSCStr(e.Row.Item("ri_codart")), strDittaCorrente, "ARTICO", "S", "", dQuantificaG, "", "", "") Then
+            If NTSCStr(e.Row.Item("ri_codart")) <> "" AndAlso oCldGchi.ValCodiceDb(NTSCStr(e.Row.Item("ri_codart")), strDittaCorrente, "ARTICO", "S", "", dttArtico, "", "", "") Then
                 ' A serial-tracked article forces quantity 1 and exits before RI_VALORE is
                 ' recomputed.
-                If NTSCStr(dQuantificaG.Rows(0).Item("ar_gestmatr")) = "S" AndAlso _
+                If NTSCStr(dttArtico.Rows(0).Item("ar_gestmatr")) = "S" AndAlso _
                     NTSCInt(e.ProposedValue) <> 1 Then
                     sMsg = "Attenzione!" & vbCrLf & "L'articolo è gestito a matricole, " & _
                                           "pertanto la quantità deve essere 1."
@@ -238,7 +237,7 @@ Partial Public Class CLECSGCHI
                     e.ProposedValue = 1
                     Exit Sub
                 End If
-                nPerQta = NTSCDec(dQuantificaG.Rows(0).Item("ar_perqta"))
+                nPerQta = NTSCDec(dttArtico.Rows(0).Item("ar_perqta"))
                 ' A zero per-quantity divisor is treated as 1, so the division never fails.
                 If nPerQta = 0 Then nPerQta = 1
                 ' Value = quantity × price / per-quantity, rounded to TrovaNdec(0) decimals.
@@ -267,10 +266,10 @@ Partial Public Class CLECSGCHI
     ''' </summary>
     Public Overridable Sub RicambiBeforeColUpdate_ri_prezzo(ByVal sender As Object, ByVal e As DataColumnChangeEventArgs)
         Dim nPerQta As Decimal
-        Dim dQuantificaG As New DataTable
+        Dim dttArtico As New DataTable
         Try
-            If NTSCStr(e.Row.Item("ri_codart")) <> "" And oCldGchi.ValCodiceDb(NTSCStr(e.Row.Item("ri_codart")), strDittaCorrente, "ARTICO", "S", "", dQuantificaG, "", "", "") Then
-                nPerQta = NTSCDec(dQuantificaG.Rows(0).Item("ar_perqta"))
+            If NTSCStr(e.Row.Item("ri_codart")) <> "" And oCldGchi.ValCodiceDb(NTSCStr(e.Row.Item("ri_codart")), strDittaCorrente, "ARTICO", "S", "", dttArtico, "", "", "") Then
+                nPerQta = NTSCDec(dttArtico.Rows(0).Item("ar_perqta"))
                 If nPerQta = 0 Then nPerQta = 1
                 e.Row.Item("RI_VALORE") = ArrDbl((NTSCDec(e.Row.Item("ri_quant")) * NTSCDec(e.ProposedValue)) / nPerQta, oCldGchi.TrovaNdec(0))
 
@@ -282,13 +281,13 @@ Partial Public Class CLECSGCHI
     End Sub
 
     Public Overridable Sub RicambiBeforeColUpdate_ri_quantfa(ByVal sender As Object, ByVal e As DataColumnChangeEventArgs)
-        Dim dQuantificaG As New DataTable
+        Dim dttArtico As New DataTable
         Dim sMsg As String = ""
         Try
-            If NTSCStr(e.Row.Item("ri_codart")) <> "" And oCldGchi.ValCodiceDb(NTSCStr(e.Row.Item("ri_codart")), strDittaCorrente, "ARTICO", "S", "", dQuantificaG, "", "", "") Then
+            If NTSCStr(e.Row.Item("ri_codart")) <> "" And oCldGchi.ValCodiceDb(NTSCStr(e.Row.Item("ri_codart")), strDittaCorrente, "ARTICO", "S", "", dttArtico, "", "", "") Then
                 ' Serial-tracked articles accept a chargeable quantity of 0 or 1. On a violation
                 ' the old value is put back and the method exits before SettaValorefaRicambio.
-                If NTSCStr(dQuantificaG.Rows(0).Item("ar_gestmatr")) = "S" AndAlso _
+                If NTSCStr(dttArtico.Rows(0).Item("ar_gestmatr")) = "S" AndAlso _
                     (NTSCInt(e.ProposedValue) <> 0 And NTSCInt(e.ProposedValue) <> 1) Then
                     sMsg = "Attenzione!" & vbCrLf & "L'articolo è gestito a matricole, " & _
                                           "pertanto la quantità da addebitare deve essere 1 o 0."
@@ -317,7 +316,7 @@ Partial Public Class CLECSGCHI
     End Sub
 
     Public Overridable Sub RicambiBeforeColUpdate_ri_codiva(ByVal sender As Object, ByVal e As DataColumnChangeEventArgs)
-        Dim sWhere As String = ""
+        Dim strDescr As String = ""
         Try
             ' A zero VAT code is stored as "0" and its description is cleared.
             If NTSCInt(e.ProposedValue) = 0 Then
@@ -325,14 +324,14 @@ Partial Public Class CLECSGCHI
                 e.Row.Item("xx_codiva") = ""
                 Exit Sub
             End If
-            ' An unknown VAT code puts back the previous value. sWhere then holds the description
+            ' An unknown VAT code puts back the previous value. strDescr then holds the description
             ' copied to xx_codiva.
-            If Not oCldGchi.ValCodiceDb(e.ProposedValue.ToString, strDittaCorrente, "TABCIVA", "N", sWhere, Nothing, "", "", "") Then
+            If Not oCldGchi.ValCodiceDb(e.ProposedValue.ToString, strDittaCorrente, "TABCIVA", "N", strDescr, Nothing, "", "", "") Then
                 e.ProposedValue = e.Row.Item(e.Column.ColumnName)
                 Me.ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129479535648062570, "Cod. iva inesistente")))
                 Exit Sub
             End If
-            e.Row.Item("xx_codiva") = sWhere
+            e.Row.Item("xx_codiva") = strDescr
 
         Catch ex As Exception
             If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))

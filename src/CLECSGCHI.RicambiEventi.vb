@@ -189,15 +189,15 @@ Partial Public Class CLECSGCHI
         End Try
     End Sub
     Public Overridable Sub OnAddNewRowRicambi(ByVal sender As Object, ByVal e As System.Data.DataColumnChangeEventArgs)
-        Dim dstTCHI As New DataSet, nNumaFase As Integer
+        Dim dstTCHI As New DataSet, lCodrica As Integer
         Try
 
             ' Reads the "C2" counter and then advances it. The value returned by AggNuma becomes
             ' the row's ri_codrica.
-            nNumaFase = oCldGchi.LegNuma(strDittaCorrente, "C2", " ", 0, True)
-            nNumaFase = oCldGchi.AggNuma(strDittaCorrente, "C2", " ", 0, nNumaFase, True, True, "", Nothing)
+            lCodrica = oCldGchi.LegNuma(strDittaCorrente, "C2", " ", 0, True)
+            lCodrica = oCldGchi.AggNuma(strDittaCorrente, "C2", " ", 0, lCodrica, True, True, "", Nothing)
 
-            e.Row.Item("ri_codrica") = nNumaFase
+            e.Row.Item("ri_codrica") = lCodrica
             e.Row.Item("codditt") = strDittaCorrente
             ' Defaults come from the first row of NNCHIAM and ATTIVIT, so both tables must hold at
             ' least one row.

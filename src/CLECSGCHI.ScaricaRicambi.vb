@@ -11,7 +11,7 @@ Partial Public Class CLECSGCHI
     ''' </summary>
     Public Overridable Function ScaricaRicambi(ByRef strTipork As String, ByRef nAnno As Integer, ByRef strSerie As String, ByRef lNumdoc As Integer, ByVal bCaAddebitaRicambi As Boolean) As Boolean
         Dim args As NTSEventArgs = Nothing
-        Dim dttMessaggio As New DataTable
+        Dim dttTmp As New DataTable
         Dim aRicambiToScarica() As DataRow = Nothing
         Dim aLegamiArticoli() As DataRow = Nothing
         Dim dsDestDiv As DataSet = Nothing
@@ -33,7 +33,7 @@ Partial Public Class CLECSGCHI
         Dim lVettore2 As Integer
         Dim lVettoreDest As Integer
         Dim lListG As Integer
-        Dim lCodntra As Integer
+        Dim lConto As Integer
         Dim lCodntraAnagra As Integer
         Dim strPorto As String
         Dim lAbi As Integer
@@ -41,7 +41,7 @@ Partial Public Class CLECSGCHI
         Dim strBanc1 As String
         Dim strBanc2 As String
         Dim lCodBanc As Integer
-        Dim lCodBancEsp As Integer
+        Dim lCoddestLead As Integer
         Dim lLingDoc As Integer
         Dim lClaDoc As Integer = 0
         Dim nCodpaga As Integer
@@ -73,7 +73,7 @@ Partial Public Class CLECSGCHI
         Dim strCodricamb As String = ""
 
         Dim strListaRighe As String = ""
-        Dim nIdes As Integer
+        Dim nCodese As Integer
         Dim bGestLotti As Boolean = False
         Dim bGestComm As Boolean = False
 
@@ -101,14 +101,14 @@ Partial Public Class CLECSGCHI
                 ' Controllo che tra le righe da scaricare non vi siano articoli gestiti a matricola per i quali non e' stata specificata una matricola
                 For i As Integer = 0 To aRicambiToScarica.Length - 1
                     With aRicambiToScarica(i)
-                        ' On success dttMessaggio holds the article row, which the Rows(0) read
+                        ' On success dttTmp holds the article row, which the Rows(0) read
                         ' below relies on. The serial check runs only when discharging; rows being
                         ' charged were already discharged.
-                        If oCldGchi.ValCodiceDb(CLN__STD.NTSCStr(.Item("RI_CODART")), strDittaCorrente, "ARTICO", "S", "", dttMessaggio, "", "", "") = False Then
+                        If oCldGchi.ValCodiceDb(CLN__STD.NTSCStr(.Item("RI_CODART")), strDittaCorrente, "ARTICO", "S", "", dttTmp, "", "", "") = False Then
                             ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129478710998287824, "Articolo inesistente.")))
                             Return False
                         End If
-                        If CLN__STD.NTSCStr(dttMessaggio.Rows(0).Item("ar_gestmatr")) = "S" Then
+                        If CLN__STD.NTSCStr(dttTmp.Rows(0).Item("ar_gestmatr")) = "S" Then
                             If CLN__STD.NTSCStr(.Item("ri_matric")).Trim = "" Then
                                 strMess = "Attenzione!" & ControlChars.CrLf & "L'articolo indicato '|" & CLN__STD.NTSCStr(.Item("RI_CODART")) & "|' gestito a matricole deve essere specificata una matricola valida."
                                 ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129478710966186524, strMess)))
@@ -250,19 +250,19 @@ Partial Public Class CLECSGCHI
 
             Select Case strNuosTipork
                 Case "M", "Z"
-                    lCodntra = lContoScarico
+                    lConto = lContoScarico
                 Case Else
 
                     ' Se il conto di scarico indicato dal Customer non e' un conto valido allora, per questi casi e per questi tipi documento (Bolle o Fatture al cliente),
                     ' viene intercettato il conto cliente del lead riportato in testata.
                     oCldGchi.GetContoCoddestCodvett(strDittaCorrente, CLN__STD.NTSCStr(dsShared.Tables("NNCHIAM").Rows(0).Item("op_codlead")), dsDestDiv)
                     If dsDestDiv.Tables("DESTDIV").Rows.Count > 0 Then
-                        lCodntra = CLN__STD.NTSCInt(dsDestDiv.Tables("DESTDIV").Rows(0).Item("LE_CONTO"))
-                        lCodBancEsp = CLN__STD.NTSCInt(dsDestDiv.Tables("DESTDIV").Rows(0).Item("le_coddest"))
+                        lConto = CLN__STD.NTSCInt(dsDestDiv.Tables("DESTDIV").Rows(0).Item("LE_CONTO"))
+                        lCoddestLead = CLN__STD.NTSCInt(dsDestDiv.Tables("DESTDIV").Rows(0).Item("le_coddest"))
                         If CLN__STD.NTSCStr(dsDestDiv.Tables("DESTDIV").Rows(0).Item("dd_vett")) <> "" Then
                             lVettoreDest = CLN__STD.NTSCInt(dsDestDiv.Tables("DESTDIV").Rows(0).Item("dd_vett"))
                         End If
-                        If lCodntra = 0 Then
+                        If lConto = 0 Then
                             strMess = "Attenzione!" & ControlChars.CrLf & "Il Lead indicato in testata NON è associato ad un cliente valido." & ControlChars.CrLf & "Generazione documento di magazzino non possibile."
                             ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129478729625013626, strMess)))
                             Return False
@@ -275,33 +275,33 @@ Partial Public Class CLECSGCHI
             End Select
 
             ' CONTROLLO ESISTENZA CONTO CLIENTE DA DOCUMENTARE
-            If (lCodntra > 0 And oCldGchi.ValCodiceDb(CLN__STD.NTSCStr(lCodntra), strDittaCorrente, "ANAGRA", "N", "", dttMessaggio, "", "", "")) = False Then
+            If (lConto > 0 And oCldGchi.ValCodiceDb(CLN__STD.NTSCStr(lConto), strDittaCorrente, "ANAGRA", "N", "", dttTmp, "", "", "")) = False Then
                 If strNuosTipork = "M" Or strNuosTipork = "Z" Then
-                    ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129667121507636719, "ATTENZIONE: Il conto '|" & CLN__STD.NTSCStr(lCodntra) & "|' indicato in 'Personalizzazione Customer Service' è inesistente.")))
+                    ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129667121507636719, "ATTENZIONE: Il conto '|" & CLN__STD.NTSCStr(lConto) & "|' indicato in 'Personalizzazione Customer Service' è inesistente.")))
                 Else
-                    ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129667121788027344, "ATTENZIONE: Il conto '|" & CLN__STD.NTSCStr(lCodntra) & "|' associato al Lead indicato in testata è inesistente.")))
+                    ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129667121788027344, "ATTENZIONE: Il conto '|" & CLN__STD.NTSCStr(lConto) & "|' associato al Lead indicato in testata è inesistente.")))
                 End If
                 Return False
             End If
 
-            ' dttMessaggio holds the account row only until the TABPAGA and TABCAUM lookups below
+            ' dttTmp holds the account row only until the TABPAGA and TABCAUM lookups below
             ' reuse it, so every account value is copied out inside this block.
-            With dttMessaggio.Rows(0)
+            With dttTmp.Rows(0)
                 lAgcontrop = CLN__STD.NTSCInt(.Item("an_agcontrop"))
 
                 lSedeCliven = CLN__STD.NTSCInt(.Item("an_destin"))
                 lListG = CType(oCleComm, CLELBMENU).RitornaListinoDaAnagraDestdiv(strDittaCorrente, CLN__STD.NTSCInt(.Item("an_conto")), lSedeCliven)
-                nIdes = CLN__STD.NTSCInt(.Item("an_codese"))
+                nCodese = CLN__STD.NTSCInt(.Item("an_codese"))
                 ' Only a warning. It shows when an exemption code, declaration number and expiry
                 ' are all set, the TABCIVA rate is 0, and the expiry is before the new document
                 ' date; the run goes on.
-                If nIdes <> 0 And Trim(CLN__STD.NTSCStr(.Item("an_numdic"))) <> "" And CLN__STD.NTSCStr(.Item("an_scaddic")) <> "" Then
-                    If nIdes > 0 And oCldGchi.ValCodiceDb(CLN__STD.NTSCStr(nIdes), strDittaCorrente, "TABCIVA", "N", "", dtbTabeCiva, "", "", "") Then
+                If nCodese <> 0 And Trim(CLN__STD.NTSCStr(.Item("an_numdic"))) <> "" And CLN__STD.NTSCStr(.Item("an_scaddic")) <> "" Then
+                    If nCodese > 0 And oCldGchi.ValCodiceDb(CLN__STD.NTSCStr(nCodese), strDittaCorrente, "TABCIVA", "N", "", dtbTabeCiva, "", "", "") Then
                         ' RECUPERO DEL CODICE ESENZIONE DALLA TABCIVA (file tecnico)
-                        If CLN__STD.NTSCInt(dtbTabeCiva.Rows(0).Item("tb_aliq")) = 0 And CLN__STD.NTSCDate(dttMessaggio.Rows(0).Item("an_scaddic")) < CLN__STD.NTSCDate(strNuosData) Then
+                        If CLN__STD.NTSCInt(dtbTabeCiva.Rows(0).Item("tb_aliq")) = 0 And CLN__STD.NTSCDate(dttTmp.Rows(0).Item("an_scaddic")) < CLN__STD.NTSCDate(strNuosData) Then
                             strMess = "Attenzione!" & _
-                            "Nell'anagrafica cliente/fornitore è ancora presente un codice di esenzione (|" & CLN__STD.NTSCStr(nIdes) & "|)," & ControlChars.CrLf & _
-                            "mentre la data scadenza della dichiarazione intenti (|" & CLN__STD.NTSCStr(dttMessaggio.Rows(0).Item("an_scaddic")) & "|)" & _
+                            "Nell'anagrafica cliente/fornitore è ancora presente un codice di esenzione (|" & CLN__STD.NTSCStr(nCodese) & "|)," & ControlChars.CrLf & _
+                            "mentre la data scadenza della dichiarazione intenti (|" & CLN__STD.NTSCStr(dttTmp.Rows(0).Item("an_scaddic")) & "|)" & _
                             " è antecedente alla data del nuovo documento che si vuole creare."
                             ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129478740753265306, strMess)))
 
@@ -353,7 +353,7 @@ Partial Public Class CLECSGCHI
                 If dtbTabtpbf.Rows.Count = 0 Then
                     If strNuosTipork = "M" Or strNuosTipork = "Z" Then
                         ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129667122672578125, "Attenzione!" & ControlChars.CrLf & _
-                                                                                               "Il tipo Bolla/Fattura per lo scarico dei materiali associato al conto '|" & CLN__STD.NTSCStr(lCodntra) & "|' è inesistente." & ControlChars.CrLf & _
+                                                                                               "Il tipo Bolla/Fattura per lo scarico dei materiali associato al conto '|" & CLN__STD.NTSCStr(lConto) & "|' è inesistente." & ControlChars.CrLf & _
                                                                                                "Scarico ricambi non possibile.")))
                     Else
                         ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129667122779375000, "Attenzione!" & ControlChars.CrLf & _
@@ -393,20 +393,20 @@ Partial Public Class CLECSGCHI
 
             ' Inizializza i valori di default di Bolla e Fattura, in base all'opzione inserita all'interno di Personalizzazione Customer Service,
             ' questi valori sono x la testata e non x la singola riga
-            oCldGchi.GetCodpagaFromClitpbf(strDittaCorrente, lCodntra, lNewCausale, True, dsDestDiv)
+            oCldGchi.GetCodpagaFromClitpbf(strDittaCorrente, lConto, lNewCausale, True, dsDestDiv)
             If dsDestDiv.Tables("CLITIPB").Rows.Count > 0 Then
                 nCodpaga = CLN__STD.NTSCInt(dsDestDiv.Tables("CLITIPB").Rows(0).Item("ctp_codpaga"))
             End If
 
             ' nScpagaDef stays 0 when the payment code is 0 or not found in TABPAGA.
-            If nCodpaga > 0 And oCldGchi.ValCodiceDb(CLN__STD.NTSCStr(nCodpaga), strDittaCorrente, "TABPAGA", "N", "", dttMessaggio, "", "", "") Then
-                nScpagaDef = CLN__STD.NTSCDec(dttMessaggio.Rows(0).Item("tb_scopaga"))
+            If nCodpaga > 0 And oCldGchi.ValCodiceDb(CLN__STD.NTSCStr(nCodpaga), strDittaCorrente, "TABPAGA", "N", "", dttTmp, "", "", "") Then
+                nScpagaDef = CLN__STD.NTSCDec(dttTmp.Rows(0).Item("tb_scopaga"))
             End If
 
             ' Values of the customer's site replace the agents and carriers only when they are not
             ' 0.
             If lSedeCliven <> 0 Then
-                oCldGchi.GetDestdiv(strDittaCorrente, lCodntra, lSedeCliven, dsDestDiv)
+                oCldGchi.GetDestdiv(strDittaCorrente, lConto, lSedeCliven, dsDestDiv)
                 If dsDestDiv.Tables("DESTDIV").Rows.Count > 0 Then
                     If CLN__STD.NTSCInt(dsDestDiv.Tables("DESTDIV").Rows(0).Item("dd_agente")) <> 0 Then
                         lAgente = CLN__STD.NTSCInt(dsDestDiv.Tables("DESTDIV").Rows(0).Item("dd_agente"))
@@ -472,8 +472,8 @@ Partial Public Class CLECSGCHI
 
 
             ' Aggiorna la sede (conto/sede) se diverso tra conto di scarico e conto cliente dell'ultimo accesso
-            If lCodBancEsp <> 0 Then
-                lSedeCliven = lCodBancEsp
+            If lCoddestLead <> 0 Then
+                lSedeCliven = lCoddestLead
             End If
             If lVettoreDest <> 0 Then
                 lVettore = lVettoreDest
@@ -481,15 +481,15 @@ Partial Public Class CLECSGCHI
 
             ' A non-zero secondary causale (lCausaleDaMagAMag) disables the stock-warehouse choice
             ' in the row loop.
-            If nTcaumag > 0 And oCldGchi.ValCodiceDb(CLN__STD.NTSCStr(nTcaumag), strDittaCorrente, "TABCAUM", "N", "", dttMessaggio, "", "", "") Then
-                lCausaleDaMagAMag = CLN__STD.NTSCInt(dttMessaggio.Rows(0).Item("tb_causec"))
+            If nTcaumag > 0 And oCldGchi.ValCodiceDb(CLN__STD.NTSCStr(nTcaumag), strDittaCorrente, "TABCAUM", "N", "", dttTmp, "", "", "") Then
+                lCausaleDaMagAMag = CLN__STD.NTSCInt(dttTmp.Rows(0).Item("tb_causec"))
             End If
             ' The header is created before any row. Line breaks in xx_codlead become spaces, and
             ' module flag 128 of the company is passed through.
-            ScaricaRicambiInsertTestmag(strDittaCorrente, lCodntra, strTipork, nAnno, strSerie, lNumdoc, CLN__STD.NTSCStr(dsShared.Tables("NNCHIAM").Rows(0).Item("xx_codlead")).Replace(ControlChars.CrLf, " "), _
+            ScaricaRicambiInsertTestmag(strDittaCorrente, lConto, strTipork, nAnno, strSerie, lNumdoc, CLN__STD.NTSCStr(dsShared.Tables("NNCHIAM").Rows(0).Item("xx_codlead")).Replace(ControlChars.CrLf, " "), _
                                         lNewCausale, nCodpaga, lAgente, lCodntraAnagra, lListG, _
                                         nTcontro, nScpagaDef, nTmagazz, nTmagazz2, lVettore, nTcautra, strPorto, _
-                                        nIdes, lSedeCliven, lAgente2, strNote, nTcaumag, _
+                                        nCodese, lSedeCliven, lAgente2, strNote, nTcaumag, _
                                         CLN__STD.NTSCInt(dsShared.Tables("NNCHIAM").Rows(0).Item("op_codcena")), _
                                         lAbi, lCab, _
                                         strBanc1, strBanc2, _
@@ -557,7 +557,7 @@ Partial Public Class CLECSGCHI
                 ' secondary causale, and ar_magstock is above 0 and exists in TABMAGA.
                 If bUsaMagStockArticolo = True And lCausaleDaMagAMag = 0 Then
                     If CLN__STD.NTSCInt(dtbArticoR.Rows(0).Item("ar_magstock")) > 0 Then
-                        If oCldGchi.ValCodiceDb(CLN__STD.NTSCStr(dtbArticoR.Rows(0).Item("ar_magstock")), strDittaCorrente, "TABMAGA", "N", "", dttMessaggio, "", "", "") Then
+                        If oCldGchi.ValCodiceDb(CLN__STD.NTSCStr(dtbArticoR.Rows(0).Item("ar_magstock")), strDittaCorrente, "TABMAGA", "N", "", dttTmp, "", "", "") Then
                             nMagazz = CLN__STD.NTSCInt(dtbArticoR.Rows(0).Item("ar_magstock"))
                         End If
                     End If
@@ -677,7 +677,7 @@ Partial Public Class CLECSGCHI
                                             dtbArticoR.Rows(0), _
                                             ((ModuliSupDittaDitt(strDittaCorrente) And 128) <> 0), _
                                             bCaAddebitaRicambi, _
-                                            lCodntra, _
+                                            lConto, _
                                             lClaDoc, _
                                             lAgente, _
                                             nScpagaDef, _

@@ -53,7 +53,7 @@ Partial Public Class CLECSGCHI
 
         Dim bRes As Boolean = False
         Dim dtsDati As DataSet = Nothing
-        Dim bSavedSilent As Boolean
+        Dim bDisabilitaCheckAnnoDataPrec As Boolean
 
         Dim dttTmp As New DataTable
 
@@ -71,7 +71,7 @@ Partial Public Class CLECSGCHI
 
             ' Saved before being changed so that the Finally block can restore the caller's value
             ' rather than a fixed one.
-            bSavedSilent = oCleBoll.bDisabilitaCheckAnnoData
+            bDisabilitaCheckAnnoDataPrec = oCleBoll.bDisabilitaCheckAnnoData
 
             oCleBoll.bDisabilitaCheckAnnoData = True
 
@@ -207,7 +207,7 @@ Partial Public Class CLECSGCHI
             ' Runs on every exit, including errors, so the caller's year/date check setting is put
             ' back and stays off only while this header is built. There is nothing to put back when
             ' the engine could not be created.
-            If oCleBoll IsNot Nothing Then oCleBoll.bDisabilitaCheckAnnoData = bSavedSilent
+            If oCleBoll IsNot Nothing Then oCleBoll.bDisabilitaCheckAnnoData = bDisabilitaCheckAnnoDataPrec
 
         End Try
 

@@ -120,8 +120,8 @@ Partial Public Class CLECSGCHI
 	                                                       ByVal nContropRicambio As Integer, _
 	                                                       ByRef lControp As Integer) As Boolean
 
-		Dim dtrGen As New DataTable
-		Dim dtrArt As New DataTable
+		Dim dttGen As New DataTable
+		Dim dttCove As New DataTable
 
 		Try
 
@@ -132,14 +132,14 @@ Partial Public Class CLECSGCHI
 				If oCldGchi.ValCodiceDb(NTSCStr(nTipobf), _
 				                        strDittaCorrente, _
 				                        "TABTPBF", _
-				                        "N", "", dtrGen, "", "", "") Then
+				                        "N", "", dttGen, "", "", "") Then
 					' For type "#" the table counter-account is always used; other types use it
 					' only when tb_new506 is "S".
 					If strTipork = "#" Then
-						lControp = NTSCInt(dtrGen.Rows(0)("tb_tcontro"))
+						lControp = NTSCInt(dttGen.Rows(0)("tb_tcontro"))
 					Else
-						If NTSCStr(dtrGen.Rows(0)("tb_new506")) = "S" Then
-							lControp = NTSCInt(dtrGen.Rows(0)("tb_tcontro"))
+						If NTSCStr(dttGen.Rows(0)("tb_new506")) = "S" Then
+							lControp = NTSCInt(dttGen.Rows(0)("tb_tcontro"))
 						End If
 					End If
 					' The agent offset is kept only if the sum exists in TABCOVE; otherwise the
@@ -149,7 +149,7 @@ Partial Public Class CLECSGCHI
 						If oCldGchi.ValCodiceDb(NTSCStr(lControp + lAgControp), _
 						                        strDittaCorrente, _
 						                        "TABCOVE", _
-						                        "N", "", dtrGen, "", "", "") Then
+						                        "N", "", dttGen, "", "", "") Then
 							lControp = lControp + lAgControp
 						End If
 					End If
@@ -166,17 +166,17 @@ Partial Public Class CLECSGCHI
 						   oCldGchi.ValCodiceDb(strCodart, _
 						                        strDittaCorrente, _
 						                        "ARTICO", _
-						                        "S", "", dtrGen, "", "", "") Then
+						                        "S", "", dttGen, "", "", "") Then
 							' The ar_contros value takes precedence; ar_controp is used only when
 							' ar_contros is zero.
-							lControp = NTSCInt(IIf(NTSCInt(dtrGen.Rows(0)("ar_contros")) <> 0, _
-							                       NTSCInt(dtrGen.Rows(0)("ar_contros")), _
-							                       NTSCInt(dtrGen.Rows(0)("ar_controp"))))
+							lControp = NTSCInt(IIf(NTSCInt(dttGen.Rows(0)("ar_contros")) <> 0, _
+							                       NTSCInt(dttGen.Rows(0)("ar_contros")), _
+							                       NTSCInt(dttGen.Rows(0)("ar_controp"))))
 							If lControp + lAgControp > 0 Then
 								If oCldGchi.ValCodiceDb(NTSCStr(lControp + lAgControp), _
 								                        strDittaCorrente, _
 								                        "TABCOVE", _
-								                        "N", "", dtrArt, "", "", "") Then
+								                        "N", "", dttCove, "", "", "") Then
 									lControp = lControp + lAgControp
 								End If
 							End If
@@ -187,7 +187,7 @@ Partial Public Class CLECSGCHI
 							If oCldGchi.ValCodiceDb(NTSCStr(lControp + lAgControp), _
 							                        strDittaCorrente, _
 							                        "TABCOVE", _
-							                        "N", "", dtrArt, "", "", "") Then
+							                        "N", "", dttCove, "", "", "") Then
 								lControp = lControp + lAgControp
 							End If
 						End If

@@ -410,8 +410,8 @@ Partial Public Class CLECSGCHI
     Dim dTemp As Decimal
     Dim strTipoAddeBase As String
     '
-    Dim cOutRouterV As NTSCondCommerciali
-    Dim cOutRouterF As NTSCondCommerciali
+    Dim oCondcoV As NTSCondCommerciali
+    Dim oCondcoF As NTSCondCommerciali
     '
     Try
       '
@@ -423,10 +423,10 @@ Partial Public Class CLECSGCHI
           dTemp = 0
         Else
           '
-          cOutRouterV = Me.IstanziaNTSCondCommerciali
-          cOutRouterV.bCalcolaPrezzo = True
+          oCondcoV = Me.IstanziaNTSCondCommerciali
+          oCondcoV.bCalcolaPrezzo = True
           '
-          With cOutRouterV
+          With oCondcoV
             .Input.strDitta = strDittaCorrente
             .Input.strCodart = strCodartAtt
             ' The sale price uses the possibly replaced account and destination, with no list
@@ -441,8 +441,8 @@ Partial Public Class CLECSGCHI
             .Input.dtDatdoc = Now
           End With
           '
-          oCleComm.CercaCondCommerciali(cOutRouterV)
-          dTemp = cOutRouterV.OutputPrezzo.dPrezzo
+          oCleComm.CercaCondCommerciali(oCondcoV)
+          dTemp = oCondcoV.OutputPrezzo.dPrezzo
           '
         End If
         '
@@ -462,10 +462,10 @@ Partial Public Class CLECSGCHI
             dTemp = 0
           Else
             '
-            cOutRouterF = Me.IstanziaNTSCondCommerciali
-            cOutRouterF.bCalcolaPrezzo = True
+            oCondcoF = Me.IstanziaNTSCondCommerciali
+            oCondcoF.bCalcolaPrezzo = True
             '
-            With cOutRouterF
+            With oCondcoF
               .Input.strDitta = strDittaCorrente
               .Input.strCodart = strCodartAtt
               ' The prezzofa price always uses the lead's account, destination and price list,
@@ -480,8 +480,8 @@ Partial Public Class CLECSGCHI
               .Input.dtDatdoc = Now
             End With
             '
-            oCleComm.CercaCondCommerciali(cOutRouterF)
-            dTemp = cOutRouterF.OutputPrezzo.dPrezzo
+            oCleComm.CercaCondCommerciali(oCondcoF)
+            dTemp = oCondcoF.OutputPrezzo.dPrezzo
             '
           End If
           e.Row(strPrefisso & "prezzofa") = dTemp

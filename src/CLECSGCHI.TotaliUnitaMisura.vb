@@ -15,17 +15,17 @@ Partial Public Class CLECSGCHI
         Dim nIndex As Integer = 0
         Dim oDtChiamata As New DataTable
         Dim dAliquota As Decimal = 0
-        Dim dRidDue As Decimal = -1
+        Dim dAliquotaLead As Decimal = -1
         Try
 
             ' This needs at least one NNCHIAM row. An empty table throws and goes to the Catch.
             Dim oRowChiamata As DataRow = dsShared.Tables("NNCHIAM").Rows(0)
             'Controllo se esiste un'aliquota non legata all'articolo
-            Call oCldGchi.GetAliquotaLead(NTSCStr(oRowChiamata("codditt")), NTSCInt(oRowChiamata("op_codlead")), dRidDue)
+            Call oCldGchi.GetAliquotaLead(NTSCStr(oRowChiamata("codditt")), NTSCInt(oRowChiamata("op_codlead")), dAliquotaLead)
             ' A rate found on the call's lead overrides every row's article rate. -1 means none
             ' was found.
-            If dRidDue <> -1 Then
-                dAliquota = dRidDue
+            If dAliquotaLead <> -1 Then
+                dAliquota = dAliquotaLead
             End If
             Dim oRowAttConsCD As DataRow
             For Each oRowAttConsCD In dsShared.Tables("ATTCONSCD").Rows
@@ -33,7 +33,7 @@ Partial Public Class CLECSGCHI
                 ' caller must pass them in at zero.
                 dTotale = dTotale + NTSCDec(oRowAttConsCD("acd_valorefa"))
                 'Righe senza aliquota di testa
-                If dRidDue = -1 Then
+                If dAliquotaLead = -1 Then
                     'Ricarico l'aliquota dell'articolo
                     Call oCldGchi.GetAliquotaArticolo(NTSCStr(oRowAttConsCD("codditt")), NTSCStr(oRowAttConsCD("acd_codart")), dAliquota)
                 End If
@@ -51,7 +51,7 @@ Partial Public Class CLECSGCHI
             For Each oRowRicambi In dsShared.Tables("NNRICAMBI").Rows
                 dTotale = dTotale + NTSCDec(oRowRicambi("ri_valorefa"))
                 'Righe senza aliquota di testa
-                If dRidDue = -1 Then
+                If dAliquotaLead = -1 Then
                     'Ricarico l'aliquota dell'articolo
                     Call oCldGchi.GetAliquotaArticolo(NTSCStr(oRowRicambi("codditt")), NTSCStr(oRowRicambi("ri_codart")), dAliquota)
                 End If

@@ -250,18 +250,18 @@ Partial Public Class CLECSGCHI
     End Sub
 
     Public Overridable Function InitExt() As Boolean
-        Dim dttTabpepr As New DataTable
+        Dim dttTabpeve As New DataTable
         Try
 
             ' Vendite settings are required: a failed read or an empty table stops initialisation
             ' with a message.
-            If oCldGchi.ValCodiceDb("1", strDittaCorrente, "TABPEVE", "N", "", dttTabpepr, "", "", "") AndAlso dttTabpepr IsNot Nothing AndAlso dttTabpepr.Rows.Count > 0 Then
+            If oCldGchi.ValCodiceDb("1", strDittaCorrente, "TABPEVE", "N", "", dttTabpeve, "", "", "") AndAlso dttTabpeve IsNot Nothing AndAlso dttTabpeve.Rows.Count > 0 Then
                 ' Only the first row is read.
-                strScorpoPeve = NTSCStr(dttTabpepr.Rows(0)("tb_vscorpo"))
-                nTipoBfPeve = NTSCInt(dttTabpepr.Rows(0)("tb_vtipobf"))
-                nContropPeve = NTSCInt(dttTabpepr.Rows(0)("tb_vcontro"))
-                nMagazPeve = NTSCInt(dttTabpepr.Rows(0)("tb_vmagazz"))
-                nCaustraPeve = NTSCInt(dttTabpepr.Rows(0)("tb_vcautra"))
+                strScorpoPeve = NTSCStr(dttTabpeve.Rows(0)("tb_vscorpo"))
+                nTipoBfPeve = NTSCInt(dttTabpeve.Rows(0)("tb_vtipobf"))
+                nContropPeve = NTSCInt(dttTabpeve.Rows(0)("tb_vcontro"))
+                nMagazPeve = NTSCInt(dttTabpeve.Rows(0)("tb_vmagazz"))
+                nCaustraPeve = NTSCInt(dttTabpeve.Rows(0)("tb_vcautra"))
             Else
                 ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 127791222101093750, "Tabella 'Personalizzazione Vendite' non compilata. Impostarla prima di proseguire")))
                 Return False
