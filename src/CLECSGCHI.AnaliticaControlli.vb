@@ -17,7 +17,6 @@ Partial Public Class CLECSGCHI
         Dim lContoCliente As Integer
         Dim dtrCaca As DataRow = Nothing
         Dim dtrEsco As DataRow = Nothing
-        Dim strPimpiantiOk As String = "N"
 
         Dim dtrAttconsc As DataRow = Nothing
 
@@ -346,7 +345,6 @@ Partial Public Class CLECSGCHI
             ByRef ds As DataSet _
             ) As Boolean
         Dim Ris As Boolean = True
-        Dim lMaxRec As Integer
 
         Try
             ' Labour rows ("O") go through the timesheet only when bRilevaManodoperaInTimesheet is
@@ -355,7 +353,6 @@ Partial Public Class CLECSGCHI
             Select Case NTSCStr(dtrAttcd("acd_tiporiga"))
                 Case "O"
                     If bRilevaManodoperaInTimesheet Then
-                        lMaxRec = 0
 
                         Ris = SalvaChiamata_CompilaPriana2_CercaSalvareTimesheet( _
                             nCodcaca, _

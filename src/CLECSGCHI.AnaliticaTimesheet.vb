@@ -163,7 +163,6 @@ Partial Public Class CLECSGCHI
             rwLavMano.Item("lcm_codcfam") = CLN__STD.NTSCStr(ds.Tables("NNCHIAM").Rows(0).Item("op_codcfam"))
             rwLavMano.Item("lcm_commeca") = CLN__STD.NTSCStr(ds.Tables("NNCHIAM").Rows(0).Item("op_commeca"))
             rwLavMano.Item("lcm_codart") = CLN__STD.NTSCStr(dtrAttcd.Item("acd_codart"))
-            rwLavMano.Item("lcm_codcli") = lContocli
             ' The unit is fixed to hours, and the analytic entries copy it from here.
             rwLavMano.Item("lcm_unmis") = "HR"
             rwLavMano.Item("lcm_conto") = CLN__STD.NTSCInt(dtrConDare.Item("ac_conto"))

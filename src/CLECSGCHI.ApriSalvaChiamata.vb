@@ -10,7 +10,7 @@ Partial Public Class CLECSGCHI
     '************************************************************************
 #Region " Bottoni Pannello "
     Public Overridable Sub RicambiBeforeColUpdate_ri_contropco(ByVal sender As Object, ByVal e As DataColumnChangeEventArgs)
-        Dim strContropco As String = "", dr As DataTable = New DataTable
+        Dim strContropco As String = ""
         Dim tb As DataTable = New DataTable
         Try
             ' Zero, blank or non-numeric codes are stored as "0" and the description is cleared.
@@ -151,7 +151,7 @@ Partial Public Class CLECSGCHI
                 lCodchiaOpen = oCldGchi.AggNuma(strDittaCorrente, "C3", " ", 0, lCodchiaOpen, True, True, "", Nothing)
             End If
 
-            bOk = oCldGchi.ApriChiamata(strDittaCorrente, lCodchiaOpen, IIf(strEditMode = "I", True, False), ds)
+            bOk = oCldGchi.ApriChiamata(strDittaCorrente, lCodchiaOpen, strEditMode = "I", ds)
             ' On failure the working tables are not built and the function returns False.
             If Not bOk Then Exit Function
 

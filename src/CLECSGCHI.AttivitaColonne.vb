@@ -22,7 +22,6 @@ Partial Public Class CLECSGCHI
     Dim j As Integer
     Dim mPrezzo As Decimal = 0
     Dim mCosto As Decimal = 0
-    Dim mCosMin As Decimal = 0
     Dim dtRit As New DataTable
     Dim evnt As NTSEventArgs = Nothing
 
@@ -184,7 +183,6 @@ Partial Public Class CLECSGCHI
     Dim i As Integer
     Dim mPrezzo As Decimal = 0
     Dim mCosto As Decimal = 0
-    Dim mCosMin As Decimal = 0
     Dim dtRit As New DataTable
     Dim evnt As NTSEventArgs = Nothing
 
@@ -298,7 +296,6 @@ Partial Public Class CLECSGCHI
       ' untouched.
       If CLN__STD.NTSCInt(e.Row.Item("ac_codattc")) = 0 Then
         e.Row.Item("ac_note") = e.ProposedValue
-      Else
       End If
     Catch ex As Exception
       If GestErrorCallThrow() Then

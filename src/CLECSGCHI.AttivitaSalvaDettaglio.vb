@@ -17,11 +17,7 @@ Partial Public Class CLECSGCHI
 
     Public Overridable Function AttivitTestPreCancella() As Boolean
         Dim dsMovoff As System.Data.DataSet = Nothing
-        Dim dtAttivitD As DataTable
         Dim strErr As String = ""
-        Dim lContaAttivitD As Integer = 0
-
-        dtAttivitD = New DataTable
 
         Try
 
@@ -69,20 +65,17 @@ Partial Public Class CLECSGCHI
             End If
             ThrowRemoteEvent(New NTSEventArgs("", GestError(Exc, Me, , oApp.InfoError)))
             Return False
-        Finally
-            dtAttivitD.Clear()
         End Try
     End Function
 
     Public Overridable Function AttivitSalva(ByVal bDelete As Boolean) As Boolean
-        Dim bHasChanges As Boolean = False
         Dim lCodattp As Integer = 0
         Dim lCodattc As Integer = 0
         Dim lRow As Integer = -1
         Dim lScanRow As Integer
 
 
-        Dim dr, drNew, drC, drCD As DataRow
+        Dim dr, drC, drCD As DataRow
         Dim drColumn As DataColumn
 
         Try
@@ -273,7 +266,6 @@ Partial Public Class CLECSGCHI
         ' This only commits the detail edits in the shared DataSet. The header stamping in
         ' AttivitdTestPreSalva must run first, because AcceptChanges clears the row states it
         ' inspects.
-        Dim bHasChanges As Boolean = False
 
 
         Try

@@ -236,7 +236,7 @@ Partial Public Class CLECSGCHI
 
                     ' Each pass consumes one half-hour slot, and dOra ends as the end of that
                     ' slot. Example with shifts 8-12 and 14-18, call at 11 and 2 hours: the slots
-                    ' end at 11.5, 12 and 14.5 (the jump at 223), then 15. That gives 1 hour in
+                    ' end at 11.5, 12 and 14.5 (the jump to the second shift), then 15. That gives 1 hour in
                     ' each shift. A count that is not a whole number of half hours ends with the
                     ' slot it falls in, so 1.25 hours takes three slots.
                     Do

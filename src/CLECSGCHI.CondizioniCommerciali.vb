@@ -94,7 +94,7 @@ Partial Public Class CLECSGCHI
             SettaPrezzo = True
         Catch ex As Exception
             ' When the error is not rethrown, it is raised as a remote event and the function
-            ' returns its default value: False, or 0 for GetNumCommeca.
+            ' returns its default value, False.
             If GestErrorCallThrow() Then
                 Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
             Else

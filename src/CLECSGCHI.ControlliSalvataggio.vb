@@ -284,7 +284,6 @@ Partial Public Class CLECSGCHI
         Dim dtbAttivita As New DataTable
         Dim dtbGroup As New CLEGROUPBY
         Dim rowsAttivita() As DataRow = Nothing
-        Dim lCodPrepag As Integer = 0
         Dim nTickAcq As Decimal = 0
         Dim nTickUsati As Decimal = 0
         Dim messaggio_prepagato As String = ""
@@ -292,7 +291,6 @@ Partial Public Class CLECSGCHI
         Dim Differenza_Usato_Acquistato As Decimal
 
         Try
-            dtbGroup = New CLEGROUPBY
             ' Builds one row per distinct nonzero ac_idprepag. A grouping failure returns False
             ' with no message.
             If Not dtbGroup.NTSGroupBy(dsShared.Tables("ATTCONSC"), dtbAttivita, "ac_idprepag", "ac_idprepag <> 0", "ac_idprepag") Then Return False
@@ -366,20 +364,20 @@ Partial Public Class CLECSGCHI
 
                         Select Case nnp_fattantic
                             Case "T"
-                                messaggio_prepagato &= NTSCStr(Format(a_Valore_Acquistato, oApp.FormatImporti)) & "€ di valore ticket," & vbCrLf
+                                messaggio_prepagato &= Format(a_Valore_Acquistato, oApp.FormatImporti) & "€ di valore ticket," & vbCrLf
                             Case Else
                                 ' Hours go through ConvOra100Ora60 and are shown as HH,mm, as the
                                 ' message text says.
-                                messaggio_prepagato &= NTSCStr(Format(ConvOra100Ora60(a_Valore_Acquistato), "##.00")) &
+                                messaggio_prepagato &= Format(ConvOra100Ora60(a_Valore_Acquistato), "##.00") &
                                                        " ore (HH,mm)," & vbCrLf
                         End Select
 
                         messaggio_prepagato &= "è superato di "
                         Select Case nnp_fattantic
                             Case "T"
-                                messaggio_prepagato &= NTSCStr(Format(Differenza_Usato_Acquistato, oApp.FormatImporti)) & "€." & vbCrLf
+                                messaggio_prepagato &= Format(Differenza_Usato_Acquistato, oApp.FormatImporti) & "€." & vbCrLf
                             Case Else
-                                messaggio_prepagato &= NTSCStr(Format(ConvOra100Ora60(Differenza_Usato_Acquistato), "##.00")) &
+                                messaggio_prepagato &= Format(ConvOra100Ora60(Differenza_Usato_Acquistato), "##.00") &
                                                        " ore (HH,mm)." & vbCrLf
                         End Select
 

@@ -11,7 +11,6 @@ Partial Public Class CLECSGCHI
     Public Overridable Function CreaDDTPerArrivoResoMat(ByRef nAnno As Integer, ByRef strSerie As String, ByRef lNumdoc As Integer, bReso As Boolean) As Boolean
 
         Dim nCodcon As Integer
-        Dim nCodagContrp As Integer
         Dim nCodlist As Integer
         Dim nCodage As Integer
         Dim nCodage2 As Integer
@@ -24,7 +23,6 @@ Partial Public Class CLECSGCHI
         Dim strBanc1 As String
         Dim strBanc2 As String
         Dim nCodbanc As Integer
-        Dim nCodling As Integer
         Dim strTmp As String
         Dim strTestoTipoDoc As String = ""
         Dim strNote As String = ""
@@ -265,7 +263,6 @@ Partial Public Class CLECSGCHI
             drwData = dsArrResoMat.Tables("ANAGRA").Rows(0)
             With drwData
                 nCodcon = NTSCInt(.Item("an_conto"))
-                nCodagContrp = NTSCInt(.Item("an_agcontrop"))
                 nDestin = NTSCInt(.Item("an_destin"))
                 nCodlist = CType(oCleComm, CLELBMENU).RitornaListinoDaAnagraDestdiv(strDittaCorrente, NTSCInt(.Item("an_conto")), nDestin)
                 nCodse1_CIVA = NTSCInt(.Item("an_codese"))
@@ -302,7 +299,6 @@ Partial Public Class CLECSGCHI
                 strBanc1 = NTSCStr(.Item("an_banc1"))
                 strBanc2 = NTSCStr(.Item("an_banc2"))
                 nCodbanc = NTSCInt(.Item("an_codbanc"))
-                nCodling = NTSCInt(.Item("an_codling"))
 
                 If bFlagNoteConto1 Then
                     If Trim(NTSCStr(.Item("an_note"))) <> "" Then
@@ -323,7 +319,7 @@ Partial Public Class CLECSGCHI
             bVisualizzaPrUm = (Val(oCldGchi.GetSettingBus("OPZIONI", ".", ".", "AbilitaPrezzoUM", "0", " ", "0")) <> 0)
 
             'Se presente raccupero il codice pagamento dalla tabella pagamenti del cliente.
-            Call oCldGchi.GetCodpagaFromClitpbf(strDittaCorrente, nCodcon, NTSCInt(If(bReso, nTipoBFResoMat, nTipoBFArrivoMat)), True, dsArrResoMat)
+            Call oCldGchi.GetCodpagaFromClitpbf(strDittaCorrente, nCodcon, If(bReso, nTipoBFResoMat, nTipoBFArrivoMat), True, dsArrResoMat)
             ' A payment code set on the customer for the document type replaces the account's own
             ' payment code.
             If dsArrResoMat.Tables("CLITIPB").Rows.Count > 0 Then
@@ -391,7 +387,7 @@ Partial Public Class CLECSGCHI
 
             ' Takes the next number for the document type ("B" or "M"), series and year. The same
             ' key is passed to NuovoDocumento.
-            lNumdoc = oCldGchi.LegNuma(strDittaCorrente, If(bReso, "B", "M").ToString(), strSerie, NTSCInt(nAnno), True)
+            lNumdoc = oCldGchi.LegNuma(strDittaCorrente, If(bReso, "B", "M"), strSerie, NTSCInt(nAnno), True)
 
             ' Without bModTCO, nAnnoTCO and nCodstag stay 0 and go to the header as 0.
             If bModTCO Then
@@ -462,7 +458,7 @@ Partial Public Class CLECSGCHI
             bDisabAnnoData = CType(oCleBoll, CLEMGDOCU).bDisabilitaCheckAnnoData
             CType(oCleBoll, CLEMGDOCU).bDisabilitaCheckAnnoData = True
 
-            If Not oCleBoll.NuovoDocumento(strDittaCorrente, If(bReso, "B", "M").ToString(), nAnno, strSerie, lNumdoc) Then
+            If Not oCleBoll.NuovoDocumento(strDittaCorrente, If(bReso, "B", "M"), nAnno, strSerie, lNumdoc) Then
                 Return False
             End If
 
@@ -475,7 +471,7 @@ Partial Public Class CLECSGCHI
                 .Item("et_datdoc") = NTSCDate(strNuofData)
                 .Item("et_conto") = nCodcon
                 ' The document type matches the direction, the same one validated above.
-                .Item("et_tipobf") = NTSCInt(If(bReso, nTipoBFResoMat, nTipoBFArrivoMat))
+                .Item("et_tipobf") = If(bReso, nTipoBFResoMat, nTipoBFArrivoMat)
                 .Item("et_codese") = nCodse1_CIVA
                 If Not bReso Then
                     .Item("et_flspinc") = "N"
@@ -613,7 +609,7 @@ Partial Public Class CLECSGCHI
             If bFlagLotto Or bFlagComm Then
                 strTmp = "Creazione DDT |" & _
                          IIf(bReso, oApp.Tr(Me, 129661075428691407, "emesso"), oApp.Tr(Me, 129661075446533204, "ricevuto")).ToString() & _
-                         "| N° '|" & lNumdoc & NTSCStr(If(Trim(strSerie) <> "", "/" & strSerie, "")) & _
+                         "| N° '|" & lNumdoc & If(Trim(strSerie) <> "", "/" & strSerie, "") & _
                          "'| del '|" & nAnno & _
                          "|' terminata." & vbCrLf & _
                          "Attenzione!" & vbCrLf & _

@@ -238,8 +238,6 @@ Partial Public Class CLECSGCHI
     Public Overridable Sub InizializzaAttconsc(ByRef ds As DataSet)
 
         Dim lNumDoc As Integer
-        Dim tmpFind As String = ""
-        Dim dsTempTabtaco As DataSet = Nothing
         Dim dttTabtchi As New DataTable
         Dim tmpRows As DataRow() = Nothing
 

@@ -15,12 +15,12 @@ Partial Public Class CLECSGCHI
 	Public Overridable Sub AttivitdBeforeColUpdate_xx_quant(ByVal sender As Object, ByVal e As System.Data.DataColumnChangeEventArgs)
 		Dim bOk As Boolean = True
 		Dim strQtaFormattata As String = ""
-		Dim MsgTextBox As String = ""
+		Dim strMsg As String = ""
 		Try
 			
 			If NTSCStr(e.Row("apd_tiporiga")) = "O" Then
 				
-				strQtaFormattata = NTSCStr(Format(e.ProposedValue, oApp.FormatQta))
+				strQtaFormattata = Format(e.ProposedValue, oApp.FormatQta)
 				
 				' The last three characters of the formatted quantity are read as minutes times
 				' ten. "450" passes as 45 minutes, "600" fails as over 59, and "455" fails because
@@ -38,10 +38,10 @@ Partial Public Class CLECSGCHI
 					' calculated from apd_quant.
 					e.Row("apd_quant") = ConvOra60Ora100(NTSCDec(e.ProposedValue), oApp.NDecSuTempiDiba)
 				Else
-					MsgTextBox = "Attenzione!" & ControlChars.CrLf & _
+					strMsg = "Attenzione!" & ControlChars.CrLf & _
 								 "Se il tipo riga indicato è '|" & DecodificaTipoRiga(NTSCStr(e.Row("APD_TIPORIGA"))) & "|'" & ControlChars.CrLf & _
 								 "i minuti devono essere compresi fra 0 e 59."
-					ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129473349763005640, MsgTextBox)))
+					ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129473349763005640, strMsg)))
 					' Putting back the row's current value cancels the edit. Exit Sub then leaves
 					' the value and billing fields unchanged.
 					e.ProposedValue = e.Row(e.Column.ColumnName)
@@ -109,14 +109,13 @@ Partial Public Class CLECSGCHI
 	Public Overridable Sub AttivitdBeforeColUpdate_xx_quantfa(ByVal sender As Object, ByVal e As System.Data.DataColumnChangeEventArgs)
 		Dim bOk As Boolean = True
 		Dim strQtaFormattata As String = ""
-		Dim MsgTextBox As String = ""
 
 
 Try
 			
 			If NTSCStr(e.Row("apd_tiporiga")) = "O" Then
 				
-				strQtaFormattata = NTSCStr(Format(e.ProposedValue, oApp.FormatQta))
+				strQtaFormattata = Format(e.ProposedValue, oApp.FormatQta)
 				
 				Dim minuti As Integer = NTSCInt(Right(strQtaFormattata, 3))
 				If minuti >= 0 And minuti <= 590 Then
@@ -183,12 +182,12 @@ Try
     Public Overridable Sub AttivitdBeforeColUpdate_xxx_quant(ByVal sender As Object, ByVal e As System.Data.DataColumnChangeEventArgs)
         Dim bOk As Boolean = True
         Dim strQtaFormattata As String = ""
-        Dim MsgTextBox As String = ""
+        Dim strMsg As String = ""
         Try
 
             If NTSCStr(e.Row("acd_tiporiga")) = "O" Then
 
-                strQtaFormattata = NTSCStr(Format(e.ProposedValue, oApp.FormatQta))
+                strQtaFormattata = Format(e.ProposedValue, oApp.FormatQta)
 
                 Dim minuti As Integer = NTSCInt(Right(strQtaFormattata, 3))
                 If minuti >= 0 And minuti <= 590 Then
@@ -201,10 +200,10 @@ Try
                 If bOk Then
                     e.Row("acd_quant") = ConvOra60Ora100(NTSCDec(e.ProposedValue), oApp.NDecSuTempiDiba)
                 Else
-                    MsgTextBox = "Attenzione!" & ControlChars.CrLf & _
+                    strMsg = "Attenzione!" & ControlChars.CrLf & _
                                  "Se il tipo riga indicato è '|" & DecodificaTipoRiga(NTSCStr(e.Row("ACD_TIPORIGA"))) & "|'" & ControlChars.CrLf & _
                                  "i minuti devono essere compresi fra 0 e 59."
-                    ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 130438645996887480, MsgTextBox)))
+                    ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 130438645996887480, strMsg)))
                     e.ProposedValue = e.Row(e.Column.ColumnName)
                     Exit Sub
                 End If
@@ -259,14 +258,14 @@ Try
     Public Overridable Sub AttivitdBeforeColUpdate_xxx_quantfa(ByVal sender As Object, ByVal e As System.Data.DataColumnChangeEventArgs)
         Dim bOk As Boolean = True
         Dim strQtaFormattata As String = ""
-        Dim MsgTextBox As String = ""
+        Dim strMsg As String = ""
 
 
         Try
 
             If NTSCStr(e.Row("acd_tiporiga")) = "O" Then
 
-                strQtaFormattata = NTSCStr(Format(e.ProposedValue, oApp.FormatQta))
+                strQtaFormattata = Format(e.ProposedValue, oApp.FormatQta)
 
                 Dim minuti As Integer = NTSCInt(Right(strQtaFormattata, 3))
                 If minuti >= 0 And minuti <= 590 Then
@@ -279,11 +278,11 @@ Try
                 If bOk Then
                     e.Row("acd_quantfa") = ConvOra60Ora100(NTSCDec(e.ProposedValue), oApp.NDecSuTempiDiba)
                 Else
-                    MsgTextBox = "Attenzione!" & ControlChars.CrLf & _
+                    strMsg = "Attenzione!" & ControlChars.CrLf & _
                             "Se il tipo riga indicato è '|" & DecodificaTipoRiga(NTSCStr(e.Row("ACD_TIPORIGA"))) & "|'" & ControlChars.CrLf & _
                             "la quantità fatturazione deve riferirsi all'ora o frazione di ora in formato decimale."
 
-                    ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 130438648452426738, MsgTextBox)))
+                    ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 130438648452426738, strMsg)))
                     e.ProposedValue = e.Row(e.Column.ColumnName)
                     Exit Sub
                 End If

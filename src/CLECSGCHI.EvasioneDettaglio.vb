@@ -20,7 +20,6 @@ Partial Public Class CLECSGCHI
         Dim dtrCons As DataRow
         Dim k As Integer = 0
         Dim iAttcons As Integer = 0
-        Dim FiltroDs As New DataSet
         Dim MyEvent As NTSEventArgs = Nothing
         Try
             ' Only the C-to-S transition copies and links the spare parts.
@@ -46,7 +45,7 @@ Partial Public Class CLECSGCHI
                     .Item("ac_oggetto") = NTSCStr(.Item("ap_oggetto"))
                     .Item("ac_codtaco") = NTSCStr(.Item("ap_codtaco"))
                     .Item("ac_salcon") = "S"
-                    .Item("ac_commeca") = (.Item("ap_commeca"))
+                    .Item("ac_commeca") = .Item("ap_commeca")
                     .Item("ac_paprogr") = 0
                     .Item("ac_codcrac") = .Item("ap_codcrac")
                     .Item("ac_codlavo") = 0
@@ -83,7 +82,7 @@ Partial Public Class CLECSGCHI
                 For Each r In dsShared.Tables("ATTIVITD").Rows
                     r.Item("acd_codattc") = iAttcons
                     r.Item("acd_riga") = r.Item("apd_riga")
-                    r.Item("acd_codattp") = CType(dsShared.Tables("ATTIVIT").Rows(0), DataRow).Item("ap_codattp")
+                    r.Item("acd_codattp") = dsShared.Tables("ATTIVIT").Rows(0).Item("ap_codattp")
 
                     ' acd_rigap keeps the planned line number so each completed line can be traced
                     ' back to its planned line.
@@ -179,7 +178,6 @@ Partial Public Class CLECSGCHI
     Public Overridable Sub AttivitdAfterColUpdate(ByVal sender As Object, ByVal e As DataColumnChangeEventArgs)
         Dim sPrgTmp As String
         Dim mTmpMeth As System.Reflection.MethodInfo
-        Dim MyEvent As NTSEventArgs
         Try
             ' Before-update appends "COLUMN;" when the value did not really change. Here that
             ' token is consumed and the handler exits, so a no-op write neither sets the change
@@ -190,8 +188,7 @@ Partial Public Class CLECSGCHI
             End If
             bAttivitHasChanges = True
             bHasChanges = True
-            MyEvent = New NTSEventArgs("GRIAGG", e.Column.Table.TableName & "§" & e.Column.ColumnName)
-            ThrowRemoteEvent(MyEvent)
+            ThrowRemoteEvent(New NTSEventArgs("GRIAGG", e.Column.Table.TableName & "§" & e.Column.ColumnName))
             e.Row.EndEdit()
             e.Row.EndEdit()
             sPrgTmp = "AttivitdAfterColUpdate_" & e.Column.ColumnName.ToLower

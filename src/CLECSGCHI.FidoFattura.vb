@@ -280,7 +280,6 @@ Partial Public Class CLECSGCHI
     ''' </summary>
     Public Overridable Function ControllaAttivitaEPrepagato() As Boolean
         Dim strErr As String = ""
-        Dim dsPrep As DataSet = Nothing
 
         Dim rowRiga As DataRow
         Try

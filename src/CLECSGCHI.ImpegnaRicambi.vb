@@ -49,7 +49,6 @@ Partial Public Class CLECSGCHI
 		Dim dttTabiva As New DataTable
 		Dim dstUbicaz As DataSet = Nothing
 		Dim dstUbicazDestinaz As DataSet = Nothing
-		Dim evnNuof As NTSEventArgs = Nothing
 		Dim strNote As String = ""
 		Dim bRiportaNote1CF As Boolean
 		Dim bRiportaNote2CF As Boolean
@@ -262,8 +261,7 @@ Partial Public Class CLECSGCHI
 			If oCldGchi.ValCodiceDb(NTSCStr(nPagame), strDittaCorrente, "TABPAGA", "N", "", dttTabcata, "", "", "") Then dblScont = NTSCDec(dttTabcata.Rows(0).Item("tb_scopaga"))
 
 			Me.nNuofTipo = 2
-			evnNuof = New NTSEventArgs("NUOVAOFFE:", "")
-			Me.ThrowRemoteEvent(evnNuof)
+			Me.ThrowRemoteEvent(New NTSEventArgs("NUOVAOFFE:", ""))
 			' The year, series and date of the new order are read only after the NUOVAOFFE: event.
 			' The method stops if bNuofAnnullato is set.
 			If bNuofAnnullato Then Return False
@@ -295,7 +293,7 @@ Partial Public Class CLECSGCHI
 
 			oCleGsor.NuovoOrdine(strDittaCorrente, "#", NTSCDate(Now.ToShortDateString).Year, strSerie, lNumord)
 			oCleGsor.bInNuovoDocSilent = True
-			With CType(oCleGsor.dttET.Rows(0), DataRow)
+			With oCleGsor.dttET.Rows(0)
 				' The order was numbered for the current year. If the chosen year differs, take a
 				' new number for that year and set it on the header.
 				If nAnno <> NTSCDate(Now.ToShortDateString).Year Then
@@ -408,7 +406,7 @@ Partial Public Class CLECSGCHI
 				End If
 				' AggiungiRigaCorpo appends the new line at the end of dttEC, so the last row is
 				' the line just added. Its ec_riga is then written back onto the spare-part row.
-				With CType(oCleGsor.dttEC.Rows(oCleGsor.dttEC.Rows.Count - 1), DataRow)
+				With oCleGsor.dttEC.Rows(oCleGsor.dttEC.Rows.Count - 1)
 					.Item("ec_datcons") = NTSCDate(strNuofData)
 					' Articles without phase management always get phase 0.
 					.Item("ec_fase") = IIf(NTSCStr(dttArtico.Rows(0).Item("ar_gesfasi")) = "N", 0, NTSCStr(dttArtico.Rows(0).Item("ar_ultfase")))
@@ -491,7 +489,7 @@ Partial Public Class CLECSGCHI
 			' were added. Errors from the undo are swallowed so that the original exception is the
 			' one reported.
 			If Not oCleGsor Is Nothing And Not strBuon.Trim = "" Then
-				If CType(oCleGsor.dttEC, DataTable).Rows.Count > 0 Then
+				If oCleGsor.dttEC.Rows.Count > 0 Then
 					Try
 
 						oCldGchi.AggiornaStornaNnRicambiRirerimImpegno(strDittaCorrente, nAnno, strSerie, lNumord, strBuon, Me.dsShared)

@@ -12,8 +12,6 @@ Partial Public Class CLECSGCHI
     ''' </summary>
     Public Overridable Sub InizializzaChiamata(ByRef ds As DataSet)
 
-        Dim strTabres As String = ""
-        Dim wdt As New DataTable()
 
         Try
 
@@ -129,9 +127,9 @@ Partial Public Class CLECSGCHI
             ' A blank article code falls back to "D".
             strCodartFatturazioneRicambiInterventi = IIf(NTSCStr(wRow("tb_codartfric")) = "", "D", NTSCStr(wRow("tb_codartfric"))).ToString
             ' Only "S" counts as true. Any other value, including blank, is False.
-            bConsideraCoddestPerNumcontr = CBool(IIf(NTSCStr(wRow("tb_consdestcon")) = "S", True, False))
-            bConsideraCoddestPerPrepag = CBool(IIf(NTSCStr(wRow("tb_consdestpre")) = "S", True, False))
-            bContrFidoInsolChiam = CBool(IIf(NTSCStr(wRow("tb_contrfidochi")) = "S", True, False))
+            bConsideraCoddestPerNumcontr = NTSCStr(wRow("tb_consdestcon")) = "S"
+            bConsideraCoddestPerPrepag = NTSCStr(wRow("tb_consdestpre")) = "S"
+            bContrFidoInsolChiam = NTSCStr(wRow("tb_contrfidochi")) = "S"
             nTipoAttivitaRicambi = NTSCInt(wRow("tb_codtacoscr"))
             strOggettoTipoAttivitaRicambi = NTSCStr(wRow("tb_oggettoscr"))
 
@@ -296,7 +294,6 @@ Partial Public Class CLECSGCHI
     ''' Replaces the current activity with a single new row and fills it from the call.
     ''' </summary>
     Public Overridable Sub AttivitNuovo(ByRef ds As DataSet)
-        Dim bErrore As Boolean = False
         Try
             ' An empty value array builds a row from column defaults only.
             ds.Tables("ATTIVIT").Rows.Add(New Object() {})

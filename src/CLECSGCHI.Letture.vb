@@ -205,12 +205,8 @@ Partial Public Class CLECSGCHI
 	''' </summary>
 	Public Overridable Function PropostaIDContratto(ByVal bDaMatric1 As Boolean, ByVal e As DataColumnChangeEventArgs) As Boolean
 		Dim dsTmp As DataSet
-		Dim nMod As Integer
-		Dim nIDR As Integer
 		Dim nConto As Integer
 		Dim nCoddest As Integer
-		Dim nUsatoIDPLUG As Integer
-		Dim dtbTmp As New DataTable
 		Dim strMsgTmp As String = ""
 		Dim evMsgTmp As NTSEventArgs = Nothing
 		Dim strMatric1 As String = ""

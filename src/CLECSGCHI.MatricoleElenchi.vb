@@ -9,7 +9,6 @@ Partial Public Class CLECSGCHI
 
 
     Public Overridable Function DchiTestPreSalva() As Boolean
-        Dim strMessage As String = ""
         Dim dtr() As DataRow
         Dim dtr2() As DataRow
         Dim i As Integer = 0
@@ -270,7 +269,6 @@ Partial Public Class CLECSGCHI
     Public Overridable Function NnricambiTestPreSalva2() As Boolean
         Dim dtrGestmatr() As DataRow, i As Integer = 0
         Dim dttTmp As New DataTable
-        Dim SOLNONEXEvent As NTSEventArgs = Nothing
 
         Try
             ' Only new or edited spare-part rows are checked. The checks run in a fixed order and

@@ -13,14 +13,12 @@ Partial Public Class CLECSGCHI
         Dim bOkRica As Boolean
         '--------------------------------------------------------------------------
         Dim nCambio As Decimal
-        Dim nPerqta As Decimal
         Dim nPrezzo As Decimal
         Dim nQuanta1 As Decimal
         Dim nValore As Decimal
         '-----------------------------------------------------------------------
         Dim dsTestOff As DataSet
         Dim dsTmp As DataSet
-        Dim dsTmpC As DataSet
         Dim aRicambi() As DataRow
         Dim lRicambiOfferta As New List(Of DataRow)
         Dim dttArtico As DataTable
@@ -33,13 +31,11 @@ Partial Public Class CLECSGCHI
         Dim nAnagCodcab As Integer
         Dim nAnagCodDest As Integer
         Dim nAnagContoDest As Integer
-        Dim nContoBk As Integer
         Dim nAnagCodcata As Integer
         Dim nAnagCodagen2 As Integer
         Dim nAnagCodese As Integer
         Dim nCodiva As Integer
         Dim nAnagCodpag As Integer
-        Dim nUlfase As Integer
         Dim nAnagCodlist As Integer
         Dim nNuovaOffe As Integer
         Dim nAnagTipobf As Integer
@@ -56,7 +52,6 @@ Partial Public Class CLECSGCHI
         Dim strOpInc As String
         Dim strAnagScorpo As String
         Dim strAttPrevEscl As String
-        Dim cUnmisRic As String = ""
         '-----------------------------------------------------------------------
         Dim aAtt() As DataRow
         Dim aAttDetta() As DataRow
@@ -64,11 +59,9 @@ Partial Public Class CLECSGCHI
         Dim dtrTestOff As DataRow
 
         dsTestOff = Nothing
-        dsTmpC = Nothing
         oEve = Nothing
         dttTmp = New DataTable
         dsTmp = Nothing
-        nContoBk = 0
         aRicambi = Nothing
         strAttPrevEscl = ""
         bGenOffer = False
@@ -645,9 +638,6 @@ Partial Public Class CLECSGCHI
                         If nCodiva = 0 Then
                             nCodiva = NTSCInt(dttTmp.Rows(0).Item("ar_codiva"))
                         End If
-                        cUnmisRic = NTSCStr(dttTmp.Rows(0).Item("ar_unmis"))
-                        nPerqta = NTSCDec(dttTmp.Rows(0).Item("ar_perqta"))
-                        nUlfase = NTSCInt(dttTmp.Rows(0).Item("ar_ultfase"))
                     End If
 
                     oCleGsof.dttEC.Rows.Add(oCleGsof.dttEC.NewRow)

@@ -6,7 +6,6 @@ Partial Public Class CLECSGCHI
     Inherits CLE__BASE
 
     Public Overridable Function PropostaPrepagato(ByVal e As System.Data.DataColumnChangeEventArgs) As Boolean
-        Dim dtP As New DataTable
         Dim nOreRichieste As Decimal
         Dim lConto As Integer
         Dim bTrovatoAltriPrepagati As Boolean

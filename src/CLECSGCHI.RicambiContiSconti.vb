@@ -168,7 +168,6 @@ Partial Public Class CLECSGCHI
     End Sub
 
     Overridable Public Sub RicambiBeforeColUpdate_ri_genimp(ByVal sender As Object, ByVal e As System.Data.DataColumnChangeEventArgs) '*** Test on ri_genimp changed
-        Dim sValDescriz As String = ""
         Dim sMsg As String = ""
         Dim MsgEventArgs As NTSEventArgs = Nothing
         Try
@@ -204,7 +203,6 @@ Partial Public Class CLECSGCHI
     End Sub
 
     Overridable Public Sub RicambiBeforeColUpdate_ri_scamat(ByVal sender As Object, ByVal e As System.Data.DataColumnChangeEventArgs) '*** Test on ri_scamat changed
-        Dim sValDescriz As String = ""
         Dim sMsg As String = ""
         Dim MsgEventArgs As NTSEventArgs = Nothing
         Try
@@ -235,7 +233,6 @@ Partial Public Class CLECSGCHI
     End Sub
 
     Overridable Public Sub RicambiBeforeColUpdate_ri_fatturato(ByVal sender As Object, ByVal e As System.Data.DataColumnChangeEventArgs) '*** Test on ri_fatturato changed
-        Dim sValDescriz As String = ""
         Dim sMsg As String = ""
         Dim MsgEventArgs As NTSEventArgs = Nothing
         Try

@@ -29,7 +29,6 @@ Partial Public Class CLECSGCHI
 
         Dim e As NTSEventArgs
         Dim i As Integer = 0
-        Dim objHT As Object
 
         Tblrt = New DataTable
 
@@ -157,8 +156,6 @@ Partial Public Class CLECSGCHI
 
     Public Overridable Function RicambiSalva(bDelete As Boolean) As Boolean
 
-        Dim e As NTSEventArgs
-        Dim objHT As Object
 
         Try
 

@@ -10,7 +10,6 @@ Partial Public Class CLECSGCHI
     ''' NTSException or sent as a remote event.
     ''' </summary>
     Public Overridable Function ScaricaRicambi(ByRef strTipork As String, ByRef nAnno As Integer, ByRef strSerie As String, ByRef lNumdoc As Integer, ByVal bCaAddebitaRicambi As Boolean) As Boolean
-        Dim args As NTSEventArgs = Nothing
         Dim dttTmp As New DataTable
         Dim aRicambiToScarica() As DataRow = Nothing
         Dim aLegamiArticoli() As DataRow = Nothing
@@ -231,10 +230,9 @@ Partial Public Class CLECSGCHI
             'strNuosSerie As String
             'bNuosAnnullato As Boolean
 
-            args = New NTSEventArgs("NUOVONUOS:", IIf(bCaAddebitaRicambi = True, "*", "").ToString)
             ' Handlers of NUOVONUOS set strNuosTipork, nNuosAnno, strNuosSerie and bNuosAnnullato.
             ' The "*" argument marks charge mode.
-            ThrowRemoteEvent(args)
+            ThrowRemoteEvent(New NTSEventArgs("NUOVONUOS:", IIf(bCaAddebitaRicambi = True, "*", "").ToString))
             If bNuosAnnullato Then Return False
 
             ' Types M (received delivery note) and Z (internal transfer) are booked to
@@ -457,8 +455,7 @@ Partial Public Class CLECSGCHI
                     lCodstagTCO = CLN__STD.NTSCInt(oCldGchi.GetSettingBus("BSVEBOLL", "RECENT", ".", "CodstagTCO", "0", " ", "0"))
                 End If
                 If nAnnoTCO = 0 Then
-                    Dim dtaData As DateTime = CLN__STD.NTSCDate(strNuosData)
-                    nAnnoTCO = dtaData.Year
+                    nAnnoTCO = CLN__STD.NTSCDate(strNuosData).Year
                 End If
 
                 If lCodstagTCO = 0 Then
@@ -563,8 +560,6 @@ Partial Public Class CLECSGCHI
                     End If
                 End If
 
-                ' Reset per row, so the header notes never reach the rows.
-                strNote = ""
                 strDesArt = CLN__STD.NTSCStr(aLegamiArticoli(i).Item("RI_DESCR"))
                 strDesInt = CLN__STD.NTSCStr(aLegamiArticoli(i).Item("RI_DESINT"))
                 strNote = CLN__STD.NTSCStr(aLegamiArticoli(i).Item("RI_NOTE"))

@@ -17,7 +17,6 @@ Partial Public Class CLECSGCHI
                                ByVal strNote As String, ByRef dtrArti As DataRow, ByVal bCa2 As Boolean, _
                                     ByVal bCaAddebitaRicambi As Boolean, ByVal lConto As Integer, ByVal nClpran As Integer, _
                                         ByVal nAgente1 As Integer, ByVal dScopaga As Decimal, ByVal dttMovord As DataTable, Optional ByVal lCoddest As Integer = 0) As Boolean
-        Dim dsTemp As DataSet = Nothing
         Dim dttTipoBF As New DataTable
         Dim bRicAGeni As Boolean = False
         Dim dProvv As Decimal = 0
@@ -107,7 +106,6 @@ Partial Public Class CLECSGCHI
                     ' Other types with no order row leave ec_contocontr as the new row has it.
                     If strTipork = "M" Or strTipork = "Z" Then
                         .Item("ec_contocontr") = dtrRic("RI_CONTOCA")
-                    Else
                     End If
                 End If
 

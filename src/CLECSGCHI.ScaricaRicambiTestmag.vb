@@ -51,8 +51,6 @@ Partial Public Class CLECSGCHI
         ' Attenzione: La funzione è diversa per il campo dell'emessa fatture, Il campo è et_datdoc e è
         '             coinvolto nel join delle testate magazzino poichè da quello si ricava l'ordinamento!!
 
-        Dim bRes As Boolean = False
-        Dim dtsDati As DataSet = Nothing
         Dim bDisabilitaCheckAnnoDataPrec As Boolean
 
         Dim dttTmp As New DataTable

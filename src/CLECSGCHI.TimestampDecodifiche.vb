@@ -293,7 +293,6 @@ Partial Public Class CLECSGCHI
     Dim dttTemp As New DataTable
     '
     Dim strTipoArt As String = ""
-    Dim strApplicList As String = ""
     '
     Try
       '

@@ -13,7 +13,6 @@ Partial Public Class CLECSGCHI
         Dim oListAliquote As New List(Of Decimal)
         Dim oListTotali As New List(Of Decimal)
         Dim nIndex As Integer = 0
-        Dim oDtChiamata As New DataTable
         Dim dAliquota As Decimal = 0
         Dim dAliquotaLead As Decimal = -1
         Try
