@@ -1,4 +1,4 @@
-' Issue 12: serials of a call, screen lists and lookups, SQL texts for the host, calendar, job order, labels.
+' Serials of a call, screen lists and lookups, SQL texts for the host, calendar, job order, labels.
 Public Class ElenchiTest
     Private Const Dati As String =
         "INSERT INTO ANAGRA (codditt, an_conto, an_descr1, an_tipo) VALUES ('PROVA', 10003, 'Verdi snc', 'C');" &

@@ -1,4 +1,4 @@
-' Spare parts of an activity committed into a job-commitment order (issue 7) and discharged into a warehouse document (issue 8).
+' Spare parts of an activity committed into a job-commitment order and discharged into a warehouse document.
 Public Class ImpegnoScaricoTest
     ' Unloading account 20001 (type 3: warehouse 2, reason 5; agent offset 1); call 1 of lead 1 (account 10001), activity 10 with spare parts 20 and 21 on warehouse 2.
     Private Const DATI As String = "

@@ -1,4 +1,4 @@
-' A quote from the call (issue 9) and the delivery note for goods received or returned (issue 10).
+' A quote from the call and the delivery note for goods received or returned.
 Public Class OffertaDdtTest
     ' Call 1 of lead 1: model CALD01 (serial-tracked) with two serials; activity 10 with two billable lines and a billable spare part.
     Private Const CHIAMATA As String = "

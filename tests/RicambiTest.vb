@@ -1,4 +1,4 @@
-' Spare parts of an activity (issue 6): lines numbered from series C2, article data, price and discounts, values, checks and save.
+' Spare parts of an activity: lines numbered from series C2, article data, price and discounts, values, checks and save.
 Public Class RicambiTest
     ' The unloading account 20001 gives warehouse 2 and reason 5; lead 1 (account 10001, list 1) buys the two spare parts.
     Private Const DATI As String =
